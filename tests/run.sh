@@ -4,7 +4,7 @@ cd "$(dirname "$0")/.." || exit 1
 export MONO_IOMAP=all
 dotnet build BMPTool.slnx -c Release -nologo -v q || exit 1
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
-xvfb-run -a mono "$runner" tests/bin/Release/net48/Tests.dll -noshadow -parallel none "$@" | tee /tmp/xunit-summary.txt
+xvfb-run -a mono "$runner" tests/bin/Release/net48/Tests.dll -noshadow -parallel none -appdomains denied "$@" | tee /tmp/xunit-summary.txt
 summary=$(grep -E 'Total: [0-9]+' /tmp/xunit-summary.txt | tail -n 1)
 [ -n "$summary" ] || { echo "0 passed, 1 failed"; exit 1; }
 total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$summary")

@@ -14,6 +14,14 @@ Public Class clsBMPSpreadsheet
     ''' </summary>
     Public Const g_SquareFeetPerAcre As Integer = 43560
 
+    ''' <summary>
+    ''' Cards of the BMP database that hold a column, for GetColumnValue.
+    ''' </summary>
+    Public Enum eColumn
+        DDAreaImpervious = 715
+        ConstantCost = 805
+    End Enum
+
     Sub New(ByVal aFileName As String)
         MyBase.New(aFileName)
     End Sub

@@ -382,7 +382,7 @@ Public Class clsRun
                                 ' Picks the cheapest solution whose percent for the optimized
                                 ' constituent is under the limit derived from field 7.
                                 lCheapestSolution = lSolutions.MinCostUnderPercent(lPercentRemoval, 0)
-                                Logger.Dbg("Found solution: " & String.Join(vbTab, lCheapestSolution.Fields()))
+                                Logger.Dbg("Found solution: " & String.Join(vbTab, lCheapestSolution.Fields))
                             End If
 
                             ' BestSolutions.out is rebuilt to hold only the chosen solution: the

@@ -77,6 +77,17 @@ Public Class clsSpecificationFile : Inherits atcWorkbook
     ''' </summary>
     Public CompileResults As Integer = 0
     Public OptimizationMode As Integer = 2
+
+    Public Enum eCompileResults
+        CompileDataOnly = 1
+    End Enum
+
+    ''' <summary>
+    ''' Values of OptimizationMode; 0 evaluates the placed units without optimizing.
+    ''' </summary>
+    Public Enum eOptimizationMode
+        CompileBMPtracking = 0
+    End Enum
 #End Region
 
     ''' <summary>

@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports MapWinUtility
 
-Module modUCI
+Public Module modUCI
     Public UCIFilename As String
     Private pUCI As atcUCI.HspfUci
     Private pMsg As atcUCI.HspfMsg

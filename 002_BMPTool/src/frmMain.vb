@@ -270,7 +270,7 @@ Public Class frmMain
             Dim lEnd As Date
             ' pSpecFile is read directly here, not through SpecFile(); the SpecFile() call a few
             ' lines above has just filled it, so that call must stay before this loop.
-            For Each lData As List(Of String) In pSpecFile.ReadSection("Optimize")
+            For Each lData As List(Of String) In pSpecFile.ReadSection("Optimize", Nothing)
                 InputFile.GetStartEndDates(lStart, lEnd, lData)
                 ' A single Optimize row spanning under 3 days is enough to show the
                 ' solutions-per-exceedance fields; later rows are not checked.

@@ -1,0 +1,18 @@
+Namespace My
+    ''' <summary>
+    ''' The Windows Forms application start: frmMain is the main form, and the program ends when it
+    ''' closes.
+    ''' </summary>
+    Partial Friend Class MyApplication
+        Public Sub New()
+            MyBase.New(Global.Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+            Me.IsSingleInstance = False
+            Me.EnableVisualStyles = True
+            Me.ShutDownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
+        End Sub
+
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.BMPTool.frmMain
+        End Sub
+    End Class
+End Namespace

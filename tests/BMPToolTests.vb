@@ -1,0 +1,69 @@
+Imports BMPTool
+Imports MapWinUtility
+Imports Xunit
+
+Public Class BMPToolTests
+    ''' <summary>The main form as the application makes it; no status monitor is found, the search is cancelled.</summary>
+    Private Shared Function NewMainForm() As frmMain
+        Logger.Answers.Enqueue("")
+        Return New frmMain
+    End Function
+
+    <Fact>
+    Public Sub StartRestoresTheSpecificationAndEnablesItsButtons()
+        Dim lSpec As String = IO.Path.Combine(CopyToNewFolder, "sample.bmpspec.txt")
+        IO.File.WriteAllText(lSpec, "")
+        SaveSetting("JALRIBEXEnhancedBMPTool", "Defaults", "txtSpecFile", lSpec)
+        Using lForm As frmMain = NewMainForm()
+            Assert.Equal(lSpec, lForm.txtSpecFile.Text)
+            Assert.True(lForm.btnEditSpecFile.Enabled)
+            Assert.True(lForm.btnRun.Enabled)
+        End Using
+        SaveSetting("JALRIBEXEnhancedBMPTool", "Defaults", "txtSpecFile", lSpec & ".gone")
+        Using lForm As frmMain = NewMainForm()
+            Assert.False(lForm.btnWriteInputs.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LP3WritesFrequencyTableOfAnnualMaxima()
+        'five years of daily flow whose annual maxima are 10, 20, 40, 80 and 160: their logarithms are
+        'evenly spread, so the skew is 0 and the 2-year value is their geometric mean, 40
+        Dim lValues As New List(Of String)
+        For lDay As Integer = 0 To 5 * 365 - 1
+            lValues.Add(If(lDay Mod 365 = 100, (10 * 2 ^ (lDay \ 365)).ToString, "1"))
+        Next
+        Dim lFile As String = IO.Path.Combine(CopyToNewFolder, "flow.wdm")
+        IO.File.WriteAllText(lFile, "DSN 1 2001/01/01 00:00 4 1" & vbLf & "LOC=RCH12" & vbLf & "CONS=FLOW" & vbLf & String.Join(" ", lValues) & vbLf & _
+                                    "DSN 2 2001/01/01 00:00 4 1" & vbLf & "LOC=RCH12" & vbLf & "CONS=SED" & vbLf & "1 2 3" & vbLf)
+        Using NewMainForm()
+            GenLP3({"LP3", lFile, "FLOW"})
+        End Using
+        Dim lLines() As String = IO.File.ReadAllLines(IO.Path.ChangeExtension(lFile, ".LP3.txt"))
+        Assert.Equal(2, lLines.Length) 'heading and the FLOW series only
+        Assert.Equal("2-year", lLines(0).Split(vbTab)(6))
+        Dim lFields() As String = lLines(1).Split(vbTab)
+        Assert.Equal({"RCH12", "FLOW", "5"}, lFields.Take(3).ToArray)
+        Assert.Equal(Math.Log10(40), CDbl(lFields(3)), 3)
+        Assert.Equal(0, CDbl(lFields(5)), 3)
+        Assert.Equal(40, CDbl(lFields(6)), 1)
+        Assert.InRange(CDbl(lFields(11)), 511, 513) '100-year: 10 ^ (mean + 2.326 standard deviations)
+    End Sub
+
+    <Fact>
+    Public Sub SpecifyGraphListsConstituentsOfSolutionFiles()
+        Dim lFolder As String = CopyToNewFolder()
+        Dim lOne As String = IO.Path.Combine(lFolder, "BestSolutions.out")
+        IO.File.WriteAllText(lOne, "Solutions" & vbLf & "x" & vbTab & "Solution#" & vbTab & "Cost" & vbTab & "1000_SED_%_1" & vbTab & "1_NUMUNIT" & vbLf)
+        Dim lTwo As String = IO.Path.Combine(lFolder, "CECurve_Solutions.out")
+        IO.File.WriteAllText(lTwo, "Solutions" & vbLf & "x" & vbTab & "Solution#" & vbTab & "Cost" & vbTab & "SED_1" & vbTab & "NO3N_1" & vbTab & "1_NUMUNIT" & vbLf)
+        Dim lConstituents As New List(Of String)
+        Dim lX As Single = 0.45, lY As Single = 0.55
+        Using lForm As New frmSpecifyGraph
+            AddHandler lForm.Shown, Sub() lForm.AcceptButton.PerformClick()
+            Assert.True(lForm.AskUser(New List(Of String) From {lOne, lTwo}, lConstituents, lX, lY))
+        End Using
+        Assert.Equal({"SED", "SED_1", "NO3N_1"}, lConstituents.ToArray)
+        Assert.Equal(0.45F, lX)
+    End Sub
+End Class
