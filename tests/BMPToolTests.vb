@@ -13,6 +13,7 @@ Public Class BMPToolTests
     Public Sub StartRestoresTheSpecificationAndEnablesItsButtons()
         Dim lSpec As String = IO.Path.Combine(CopyToNewFolder, "sample.bmpspec.txt")
         IO.File.WriteAllText(lSpec, "")
+        Dim lRemembered As String = GetSetting("JALRIBEXEnhancedBMPTool", "Defaults", "txtSpecFile", "")
         SaveSetting("JALRIBEXEnhancedBMPTool", "Defaults", "txtSpecFile", lSpec)
         Using lForm As frmMain = NewMainForm()
             Assert.Equal(lSpec, lForm.txtSpecFile.Text)
@@ -23,6 +24,7 @@ Public Class BMPToolTests
         Using lForm As frmMain = NewMainForm()
             Assert.False(lForm.btnWriteInputs.Enabled)
         End Using
+        SaveSetting("JALRIBEXEnhancedBMPTool", "Defaults", "txtSpecFile", lRemembered)
     End Sub
 
     <Fact>
