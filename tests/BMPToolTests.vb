@@ -3,12 +3,6 @@ Imports MapWinUtility
 Imports Xunit
 
 Public Class BMPToolTests
-    ''' <summary>The main form as the application makes it; no status monitor is found, the search is cancelled.</summary>
-    Private Shared Function NewMainForm() As frmMain
-        Logger.Answers.Enqueue("")
-        Return New frmMain
-    End Function
-
     <Fact>
     Public Sub StartRestoresTheSpecificationAndEnablesItsButtons()
         Dim lSpec As String = IO.Path.Combine(CopyToNewFolder, "sample.bmpspec.txt")

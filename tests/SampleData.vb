@@ -8,4 +8,10 @@ Module SampleData
         Next
         Return lFolder
     End Function
+
+    ''' <summary>The main form as the application makes it; no status monitor is found, the search is cancelled.</summary>
+    Function NewMainForm() As BMPTool.frmMain
+        MapWinUtility.Logger.Answers.Enqueue("")
+        Return New BMPTool.frmMain
+    End Function
 End Module
