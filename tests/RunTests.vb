@@ -1,6 +1,7 @@
 Imports atcUtility
 Imports belraRen
 Imports MapWinUtility
+Imports System.Windows.Forms
 Imports Xunit
 
 ''' <summary>The jobs of the run window, through the calls its buttons make, on the sample model.</summary>
@@ -35,4 +36,70 @@ Public Class RunTests
         Assert.Equal(3 + 240, lLand.Length) 'hourly over the ten days of the model
         Assert.True(IO.File.Exists(IO.Path.Combine(lRunFolder, "12", "Input", "CLIMATE.txt")))
     End Sub
+    <Fact>
+    Public Sub RunSustainOptReportsTheCheapestSolutionMeetingTheTarget()
+        Dim lSpec As clsSpecificationFile = Nothing
+        Dim lRunFolder As String = WriteSampleInputs(lSpec)
+        Dim lReport As String = RunSustainOpt(lRunFolder, lSpec)
+        Assert.Contains("Subbasin 12:", lReport)
+        Assert.Matches("SED_AAL_%_1: Target=40% Actual=[0-9.]+%\s+Target Met", lReport)
+        Assert.Matches("Number of units=[0-9]+;  Area = [0-9.]+ac", lReport)
+        Assert.Contains("Total Cost $", lReport)
+        Dim lBest() As String = IO.File.ReadAllLines(IO.Path.Combine(lRunFolder, "12", "Output", "BestSolutions.out.optimal"))
+        Assert.Equal(3, lBest.Length) 'counts, headings and the one chosen solution
+        Assert.True(IO.Directory.GetFiles(IO.Path.Combine(lRunFolder, "12", "Output"), "CECurve_*SED*.png").Length > 0)
+    End Sub
+
+    ''' <summary>Runs SUSTAINOPT for subbasin 12 as Run SUSTAINOPT does; returns the saved report.</summary>
+    Private Shared Function RunSustainOpt(ByVal aRunFolder As String, ByVal aSpec As clsSpecificationFile) As String
+        Dim lRun As New clsRun
+        lRun.txtReport = New RichTextBox
+        Dim lSubbasins As New atcCollection
+        lSubbasins.Add("12")
+        Dim lReportFile As String = IO.Path.Combine(aRunFolder, "SustainOpt_Report.txt")
+        Assert.Equal(1, lRun.RunSustainOpt(aRunFolder, lReportFile, lSubbasins, ProgramFile("SUSTAINOPT.exe"), aSpec, 20))
+        Return IO.File.ReadAllText(lReportFile)
+    End Function
+
+    <Fact>
+    Public Sub RunHspfReportsConcentrationsOfTheOptimizedLoads()
+        Dim lSpec As clsSpecificationFile = Nothing
+        Dim lRunFolder As String = WriteSampleInputs(lSpec)
+        RunSustainOpt(lRunFolder, lSpec)
+        Dim lRun As New clsRun
+        lRun.txtReport = New RichTextBox
+        Dim lSubbasins As New atcCollection
+        lSubbasins.Add("12")
+        Environment.CurrentDirectory = IO.Path.GetDirectoryName(ProgramFile("WinHSPFlt.exe"))
+        Assert.True(lRun.RunHSPF(lRunFolder, lSubbasins, lSpec, Nothing))
+        Assert.Contains("END OF JOB", IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "sample.ech")))
+        Assert.Contains("sample.SEBT.wdm", IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "sample.SEBT.uci")))
+        lRun.PostProcessHSPF(lRunFolder, lSubbasins, lSpec)
+        Dim lBMP As Double = CDbl(Text.RegularExpressions.Regex.Match(lRun.txtReport.Text, "Enhanced BMP Tool: SED = ([0-9.]+)").Groups(1).Value)
+        Dim lOriginal As Double = CDbl(Text.RegularExpressions.Regex.Match(lRun.txtReport.Text, "Load Reduction Tool: SED = ([0-9.]+)").Groups(1).Value)
+        Assert.InRange(lBMP, 0.01, lOriginal * 0.6) 'at least the 40% reduction the specification targets
+    End Sub
+
+    <Fact>
+    Public Sub RunRefusesInputsOlderThanTheSpecification()
+        Dim lSpec As clsSpecificationFile = Nothing
+        Dim lRunFolder As String = WriteSampleInputs(lSpec)
+        IO.File.SetLastWriteTime(lSpec.Filename, Now.AddMinutes(1))
+        Environment.CurrentDirectory = IO.Path.GetDirectoryName(ProgramFile("SUSTAINOPT.exe"))
+        Using lForm As New BMPTool.frmRun
+            lForm.Text = "Run SUSTAINOPT"
+            lForm.SpecificationFile = lSpec
+            Assert.Equal(1, lForm.SelectedSubbasins.Count)
+            Logger.Answers.Enqueue("OK")
+            GetType(BMPTool.frmRun).GetMethod("btnRunSustainopt_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lForm, {lForm, EventArgs.Empty})
+            Assert.Equal(DialogResult.Cancel, lForm.DialogResult)
+        End Using
+        Assert.Empty(Logger.Answers)
+        Assert.Empty(IO.Directory.GetFiles(IO.Path.Combine(lRunFolder, "12", "Output")))
+    End Sub
+
+    ''' <summary>A stand-in program built beside the tests.</summary>
+    Private Shared Function ProgramFile(ByVal aName As String) As String
+        Return IO.Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), aName)
+    End Function
 End Class
