@@ -98,6 +98,59 @@ Public Class RunTests
         Assert.Empty(IO.Directory.GetFiles(IO.Path.Combine(lRunFolder, "12", "Output")))
     End Sub
 
+    <Fact>
+    Public Sub CompileWritesTablesThatThePostProcessorReads()
+        Dim lFolder As String = CopyToNewFolder()
+        NewMainForm.Dispose() 'registers the data plugins
+        Environment.CurrentDirectory = IO.Path.GetDirectoryName(ProgramFile("SUSTAINOPT.exe"))
+        Using lForm As New BMPTool.frmNewProject
+            lForm.txtBMPDatabase.Text = IO.Path.Combine(lFolder, "BMPDatabase.xlsx")
+            lForm.txtUCI.Text = IO.Path.Combine(lFolder, "sample.uci")
+            lForm.txtSpecFile.Text = IO.Path.Combine(lFolder, "sample.bmpspec.xlsx")
+            GetType(BMPTool.frmNewProject).GetField("CompileMode", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(lForm, True)
+            For lStep As Integer = 0 To 4 'as Next does; the optimize step is skipped when compiling
+                lForm.SetStep(lStep)
+            Next
+            BMPTool.CheckAll(lForm.lstSubbasins, True)
+            BMPTool.CheckAll(lForm.lstSelectBMPs, True)
+            Logger.Answers.Enqueue("Ok")
+            GetType(BMPTool.frmNewProject).GetMethod("btnCompile_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lForm, {lForm, EventArgs.Empty})
+        End Using
+        Assert.Empty(Logger.Answers)
+
+        Dim lScenario As New PostProcessorData.clsPostProcessorScenario
+        lScenario.Open(IO.Path.Combine(lFolder, "sample", "Compiled"))
+        lScenario.SetupWatershed()
+        Dim lSubbasin As PostProcessorData.clsSubbasin = lScenario.Watershed.GetSubbasin("12")
+        Assert.Equal({"I_101", "P_101"}, lSubbasin.Landuses.Select(Function(aLanduse) aLanduse.sID).ToArray)
+        Assert.Equal(100, lSubbasin.GetLanduse("P_101").Area)
+        Assert.True(lSubbasin.GetLanduse("I_101").GetConstituent("SED").LoadOriginalUnitArea > 0)
+        Assert.True(lSubbasin.GetConstituent("SED").LoadTarget < lSubbasin.GetConstituent("SED").LoadCurrent)
+        Assert.Null(lSubbasin.GetLanduse("I_101").GetBMPByName("GrassSwale")) 'not suited to urban land
+        Dim lSwale As PostProcessorData.clsBMPSpec = lSubbasin.GetLanduse("P_101").GetBMPByName("GrassSwale")
+        Assert.Equal(3000, lSwale.OperationMaint)
+        Assert.True(lSwale.GetConstituent("SED").UnitBMPLoadReduction > 0)
+        Assert.Equal(IO.Path.Combine(lFolder, "sample.uci"), lScenario.Metadata.ItemByKey("UCI"))
+    End Sub
+
+    <Fact>
+    Public Sub BatchCommandLineRunsEveryStepAndSavesReportsAndTable()
+        Dim lFolder As String = SpecificationTests.UseSampleModel()
+        Dim lSpecFile As String = SpecificationTests.WriteSampleSpecification(IO.Path.Combine(lFolder, "sample.bmpspec.txt"))
+        Environment.CurrentDirectory = IO.Path.GetDirectoryName(ProgramFile("SUSTAINOPT.exe"))
+        Dim lSpec As clsSpecificationFile = Nothing
+        Using NewMainForm()
+            BMPTool.RunBatchMode({lSpecFile, "None", "", "Sample", "Existing", "None", "BioRetention", "2.5"}, lSpec)
+        End Using
+        Assert.Equal(lSpecFile, lSpec.Filename)
+        Dim lRunFolder As String = IO.Path.Combine(lFolder, "sample_Run")
+        Assert.Contains("Target Met", IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "SustainOpt_Report.txt")))
+        Assert.Contains("Enhanced BMP Tool: SED = ", IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "HSPF_Report.txt")))
+        Dim lTable() As String = IO.File.ReadAllLines(IO.Path.Combine(lRunFolder, "HSPF_Table.txt"))
+        Assert.StartsWith("Watershed" & vbTab, lTable(0))
+        Assert.Contains(lTable, Function(aLine) aLine.StartsWith("Sample" & vbTab & "12" & vbTab) AndAlso aLine.Contains("SED"))
+    End Sub
+
     ''' <summary>A stand-in program built beside the tests.</summary>
     Private Shared Function ProgramFile(ByVal aName As String) As String
         Return IO.Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), aName)
