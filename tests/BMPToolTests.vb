@@ -62,4 +62,21 @@ Public Class BMPToolTests
         Assert.Equal({"SED", "SED_1", "NO3N_1"}, lConstituents.ToArray)
         Assert.Equal(0.45F, lX)
     End Sub
+    <Fact>
+    Public Sub HelpShowsTheHelpFileTheUserLocates()
+        Dim lHelpFile As String = IO.Path.Combine(CopyToNewFolder, "EnhancedBMPTool.chm")
+        IO.File.WriteAllText(lHelpFile, "help")
+        BMPTool.gHelpOpened = False
+        Try 'forget where an earlier run located it
+            DeleteSetting("atcUtility", "FindFile", "enhancedbmptool.chm")
+        Catch
+        End Try
+        Using lForm As frmMain = NewMainForm()
+            Logger.Answers.Enqueue("") 'not found where the program looks: cancelled
+            Logger.Answers.Enqueue(lHelpFile) 'asked again: located
+            GetType(frmMain).GetMethod("btnHelp_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lForm, {lForm, EventArgs.Empty})
+        End Using
+        Logger.Answers.Clear()
+        Assert.True(BMPTool.gHelpOpened)
+    End Sub
 End Class

@@ -301,11 +301,12 @@ Public Class frmMain
     Private Sub btnHelp_Click(sender As System.Object, e As System.EventArgs) Handles btnHelp.Click
         If Not gHelpOpened Then 'check if sources are opened
             Dim helpfile As String = FindFile("Please locate help file", "EnhancedBMPTool.chm", "", "", False, False, 1)
+            If Not helpfile.ToLower.EndsWith(".chm") OrElse Not IO.File.Exists(helpfile) Then
+                helpfile = FindFile("Please locate help file", "EnhancedBMPTool.chm", "", "", True, False, 1)
+            End If
             If helpfile.ToLower.EndsWith(".chm") AndAlso IO.File.Exists(helpfile) Then
                 ShowHelp(helpfile)
                 gHelpOpened = True
-            Else
-                helpfile = FindFile("Please locate help file", "EnhancedBMPTool.chm", "", "", True, False, 1)
             End If
         End If
         If gHelpOpened Then ShowHelp("Main Form") 'show the help
