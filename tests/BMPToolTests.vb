@@ -1,5 +1,6 @@
 Imports BMPTool
 Imports MapWinUtility
+Imports System.Windows.Forms
 Imports Xunit
 
 Public Class BMPToolTests
@@ -78,5 +79,27 @@ Public Class BMPToolTests
         End Using
         Logger.Answers.Clear()
         Assert.True(BMPTool.gHelpOpened)
+    End Sub
+    <Fact>
+    Public Sub DroppedSolutionFileIsGraphedForTheTickedConstituent()
+        Dim lFolder As String = CopyToNewFolder()
+        Dim lFile As String = IO.Path.Combine(lFolder, "CECurve_Solutions.all.out")
+        IO.File.WriteAllLines(lFile, {"Solutions", "ID" & vbTab & "Solution#" & vbTab & "Cost" & vbTab & "SED_1" & vbTab & "NO3N_1" & vbTab & "1_NUMUNIT", _
+                                      "1" & vbTab & "1" & vbTab & "100" & vbTab & "80" & vbTab & "90" & vbTab & "1", _
+                                      "2" & vbTab & "2" & vbTab & "300" & vbTab & "40" & vbTab & "70" & vbTab & "3"})
+        Using lForm As frmMain = NewMainForm(), lTimer As New Timer With {.Interval = 200}
+            AddHandler lTimer.Tick, Sub() 'on the dialog the drop opens, tick only the first constituent and press Graph
+                                        For Each lDialog As frmSpecifyGraph In Application.OpenForms.OfType(Of frmSpecifyGraph).ToList
+                                            lDialog.lstConstituents.SetItemChecked(1, False)
+                                            lDialog.AcceptButton.PerformClick()
+                                        Next
+                                    End Sub
+            lTimer.Start()
+            Logger.Answers.Enqueue("Yes") 'keep this version
+            Dim lDrop As New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {lFile}), 0, 0, 0, DragDropEffects.All, DragDropEffects.All)
+            GetType(frmMain).GetMethod("btnGraph_DragDrop", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lForm, {lForm, lDrop})
+        End Using
+        Assert.Empty(Logger.Answers)
+        Assert.Single(IO.Directory.GetFiles(lFolder, "Graph*.png"))
     End Sub
 End Class

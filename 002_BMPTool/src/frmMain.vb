@@ -416,10 +416,8 @@ Public Class frmMain
                                 ' The constituent passed to the graph is whatever the last
                                 ' processed file set, which is empty for a multi-constituent file.
                                 lConstituentName = ""
-                                ' The loop starts at 2, so the first constituent column is never
-                                ' graphed for multi-constituent files; index n reads header
-                                ' FirstPercentRemainingField + n - 1.
-                                For lConstituentIndex As Integer = 2 To lAllSolutions.NumConstituents
+                                ' Index n reads header FirstPercentRemainingField + n - 1.
+                                For lConstituentIndex As Integer = 1 To lAllSolutions.NumConstituents
                                     Dim lConstituent As String = lAllSolutions.Headers(lAllSolutions.FirstPercentRemainingField + lConstituentIndex - 1)
                                     If lAllConstituents.Contains(lConstituent) Then
                                         Dim lLoadSolutions As New clsSolutions(lSolutionsOutFile, lConstituent)
