@@ -102,4 +102,14 @@ Public Class BMPToolTests
         Assert.Empty(Logger.Answers)
         Assert.Single(IO.Directory.GetFiles(lFolder, "Graph*.png"))
     End Sub
+    <Fact>
+    Public Sub FileNameBoxesOfTheWizardAcceptDroppedFiles()
+        Using lForm As New frmNewProject
+            For Each lBox As TextBox In {lForm.txtBMPDatabase, lForm.txtUCI, lForm.txtSpecFile, lForm.txtCEVFile}
+                Dim lDrag As New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {"/data/cev.txt"}), 0, 0, 0, DragDropEffects.All, DragDropEffects.None)
+                GetType(Control).GetMethod("OnDragEnter", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lBox, {lDrag})
+                Assert.Equal(DragDropEffects.All, lDrag.Effect)
+            Next
+        End Using
+    End Sub
 End Class

@@ -574,7 +574,7 @@ Public Class frmNewProject
         e.Effect = DragDropEffects.None 'Just to be sure the declared drop events below are working.
     End Sub
 
-    Private Sub txtFilename_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles txtBMPDatabase.DragEnter, txtUCI.DragEnter, txtSpecFile.DragEnter
+    Private Sub txtFilename_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles txtBMPDatabase.DragEnter, txtUCI.DragEnter, txtSpecFile.DragEnter, txtCEVFile.DragEnter
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then e.Effect = DragDropEffects.All
     End Sub
 
