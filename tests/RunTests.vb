@@ -99,7 +99,7 @@ Public Class RunTests
     End Sub
 
     <Fact>
-    Public Sub CompileWritesTablesThatThePostProcessorReads()
+    Public Sub CompileWritesTablesThatThePostProcessorReadsEachTime()
         Dim lFolder As String = CopyToNewFolder()
         NewMainForm.Dispose() 'registers the data plugins
         Environment.CurrentDirectory = IO.Path.GetDirectoryName(ProgramFile("SUSTAINOPT.exe"))
@@ -113,6 +113,9 @@ Public Class RunTests
             Next
             BMPTool.CheckAll(lForm.lstSubbasins, True)
             BMPTool.CheckAll(lForm.lstSelectBMPs, True)
+            Logger.Answers.Enqueue("Ok")
+            GetType(BMPTool.frmNewProject).GetMethod("btnCompile_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lForm, {lForm, EventArgs.Empty})
+            Logger.Answers.Enqueue("Yes") 'compiled again: replace the folder
             Logger.Answers.Enqueue("Ok")
             GetType(BMPTool.frmNewProject).GetMethod("btnCompile_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lForm, {lForm, EventArgs.Empty})
         End Using

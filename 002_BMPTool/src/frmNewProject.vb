@@ -671,6 +671,7 @@ Public Class frmNewProject
         Refresh()
 
         lOutFolder = IO.Path.Combine(lOutFolder, "Compiled")
+        BMPUnitCost.Clear()
 
 
         atcUtility.modFile.SaveFileString(IO.Path.Combine(lOutFolder, "Metadata.txt"), "CompileDate" & vbTab & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & _
@@ -886,8 +887,8 @@ Public Class frmNewProject
             Dim lBMP_index As String = aBMPIDs(CInt(lParse(0)) - 1)
             Dim lBMPFromCostTable As String = lBMP_index.Substring(0, lBMP_index.IndexOf("_"))
 
-            ' BMPUnitCost limits each cost key to one specs-table line for the life of this form,
-            ' across all subbasins and BMPs compiled.
+            ' BMPUnitCost limits each cost key to one specs-table line per compile, across all
+            ' subbasins and BMPs compiled.
             If Not BMPUnitCost.Contains(lBMPFromCostTable) Then
                 ModuleUtility.PPScenario.BMPSpecsTable.FullPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.IO.Path.GetDirectoryName(System.IO.Path.GetDirectoryName(aOutputFolder))), "Compiled", ModuleUtility.PPScenario.BMPSpecsTable.BaseFileName)
 
