@@ -22,6 +22,13 @@ Public Class RunTests
     Public Sub WriteInputsWritesCardsAndLandTimeseries()
         Dim lSpec As clsSpecificationFile = Nothing
         Dim lRunFolder As String = WriteSampleInputs(lSpec)
+        lSpec.Close() 'Edit: a row inserted near the top; Finished Editing; written again
+        Dim lRows As List(Of String) = IO.File.ReadAllLines(lSpec.Filename).ToList
+        lRows.Insert(1, "")
+        IO.File.WriteAllLines(lSpec.Filename, lRows)
+        lSpec.Open(lSpec.Filename)
+        IO.Directory.Delete(lRunFolder, True)
+        Assert.True(lSpec.WriteInputTextFiles(lSpec.ReadSubbasins, True, lRunFolder))
         Dim lInp() As String = IO.File.ReadAllLines(IO.Path.Combine(lRunFolder, "12", "12.inp"))
         Dim lCards As List(Of String) = lInp.Where(Function(aLine) aLine Like "c[78]## *").Select(Function(aLine) aLine.Substring(1, 3)).ToList
         Assert.Equal({"700", "705", "710", "715", "725", "735", "765", "790", "795", "800", "805", "810", "815"}, lCards.ToArray)
@@ -40,6 +47,8 @@ Public Class RunTests
     Public Sub RunSustainOptReportsTheCheapestSolutionMeetingTheTarget()
         Dim lSpec As clsSpecificationFile = Nothing
         Dim lRunFolder As String = WriteSampleInputs(lSpec)
+        lSpec.Close() 'Edit, Finished Editing with no change
+        lSpec.Open(lSpec.Filename)
         Dim lReport As String = RunSustainOpt(lRunFolder, lSpec)
         Assert.Contains("Subbasin 12:", lReport)
         Assert.Matches("SED_AAL_%_1: Target=40% Actual=[0-9.]+%\s+Target Met", lReport)
@@ -62,22 +71,35 @@ Public Class RunTests
     End Function
 
     <Fact>
-    Public Sub RunHspfReportsConcentrationsOfTheOptimizedLoads()
+    Public Sub RunHspfReportsConcentrationsOfTheOptimizedLoadsEachRound()
         Dim lSpec As clsSpecificationFile = Nothing
         Dim lRunFolder As String = WriteSampleInputs(lSpec)
-        RunSustainOpt(lRunFolder, lSpec)
-        Dim lRun As New clsRun
-        lRun.txtReport = New RichTextBox
-        Dim lSubbasins As New atcCollection
-        lSubbasins.Add("12")
         Environment.CurrentDirectory = IO.Path.GetDirectoryName(ProgramFile("WinHSPFlt.exe"))
-        Assert.True(lRun.RunHSPF(lRunFolder, lSubbasins, lSpec, Nothing))
-        Assert.Contains("END OF JOB", IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "sample.ech")))
-        Assert.Contains("sample.SEBT.wdm", IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "sample.SEBT.uci")))
-        lRun.PostProcessHSPF(lRunFolder, lSubbasins, lSpec)
-        Dim lBMP As Double = CDbl(Text.RegularExpressions.Regex.Match(lRun.txtReport.Text, "Enhanced BMP Tool: SED = ([0-9.]+)").Groups(1).Value)
-        Dim lOriginal As Double = CDbl(Text.RegularExpressions.Regex.Match(lRun.txtReport.Text, "Load Reduction Tool: SED = ([0-9.]+)").Groups(1).Value)
-        Assert.InRange(lBMP, 0.01, lOriginal * 0.6) 'at least the 40% reduction the specification targets
+        For lRound As Integer = 1 To 2 'the run window closed and opened again
+            IO.File.Delete(IO.Path.Combine(lRunFolder, "HSPF_Report.txt"))
+            Using lForm As New BMPTool.frmRun
+                lForm.Text = "Run SUSTAINOPT"
+                lForm.SpecificationFile = lSpec
+                Logger.Answers.Enqueue("Ok") 'Finished running SUSTAINOPT
+                Click(lForm, "btnRunSustainopt_Click")
+                Logger.Answers.Enqueue("Ok") 'HSPF report saved
+                Click(lForm, "btnRunHSPF_Click")
+            End Using
+            Assert.Empty(Logger.Answers)
+            Assert.Contains("END OF JOB", IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "sample.ech")))
+            Dim lUci As String = IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "sample.SEBT.uci"))
+            Assert.Contains("sample.SEBT.wdm", lUci)
+            Assert.Equal(1, Text.RegularExpressions.Regex.Matches(lUci, "ENGL .*INFLOW NUIF1").Count) 'the optimized load added once
+            Dim lReport As String = IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "HSPF_Report.txt"))
+            Dim lBMP As Double = CDbl(Text.RegularExpressions.Regex.Match(lReport, "Enhanced BMP Tool: SED = ([0-9.]+)").Groups(1).Value)
+            Dim lOriginal As Double = CDbl(Text.RegularExpressions.Regex.Match(lReport, "Load Reduction Tool: SED = ([0-9.]+)").Groups(1).Value)
+            Assert.InRange(lBMP, 0.01, lOriginal * 0.6) 'at least the 40% reduction the specification targets
+        Next
+    End Sub
+
+    ''' <summary>Calls a button's Click handler as a click does.</summary>
+    Private Shared Sub Click(ByVal aForm As Form, ByVal aHandler As String)
+        aForm.GetType.GetMethod(aHandler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(aForm, {aForm, EventArgs.Empty})
     End Sub
 
     <Fact>

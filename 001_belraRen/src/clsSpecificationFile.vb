@@ -134,6 +134,8 @@ Public Class clsSpecificationFile : Inherits atcWorkbook
         MyBase.Close()
         Me.SpecificationWorksheet = Nothing
         ReDim pSubbasinStartPos(0)
+        pSubbasinStartPosMax = 0
+        pSectionStartRow = Nothing
     End Sub
 
     Public Sub New(ByVal aFileName As String)

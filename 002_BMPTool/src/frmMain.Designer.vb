@@ -232,6 +232,7 @@ Partial Class frmMain
         Me.Controls.Add(Me.btnWriteInputs)
         Me.Controls.Add(Me.btnRun)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.KeyPreview = True
         Me.Name = "frmMain"
         Me.Text = "JALRIBEX Enhanced BMP Tool"
         CType(Me.pictureLogo, System.ComponentModel.ISupportInitialize).EndInit()

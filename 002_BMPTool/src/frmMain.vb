@@ -140,6 +140,7 @@ Public Class frmMain
         If Not String.IsNullOrEmpty(lSpecFilename) Then
             If IO.File.Exists(lSpecFilename) Then
                 Me.txtSpecFile.Text = lSpecFilename
+                pSpecFile = Nothing
                 If SetButtonsEnabledFromSpecFilename() Then
                     Dim msg As String = "Wrote " & IO.Path.GetFileName(txtSpecFile.Text) & vbCrLf & _
                         "in " & IO.Path.GetDirectoryName(txtSpecFile.Text)
@@ -160,6 +161,7 @@ Public Class frmMain
         Dim lSpecFilename As String = frmNewProject.Compile(Me)
         If Not String.IsNullOrEmpty(lSpecFilename) AndAlso IO.File.Exists(lSpecFilename) Then
             Me.txtSpecFile.Text = lSpecFilename
+            pSpecFile = Nothing
             If SetButtonsEnabledFromSpecFilename() Then
                 Dim msg As String = "Wrote " & IO.Path.GetFileName(txtSpecFile.Text) & vbCrLf & _
                     "in " & IO.Path.GetDirectoryName(txtSpecFile.Text)

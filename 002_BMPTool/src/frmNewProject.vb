@@ -453,7 +453,7 @@ Public Class frmNewProject
             retv.Add(lArray)
 
             'constituent selection
-            SaveSetting("BMP_SUSTAIN", "SelectedConstituent", "Last", lSelConstituents)
+            SaveSetting("BMP_SUSTAIN", "SelectedConstituent", "Last", ":" & lSelConstituents & ":")
         End If
         Return retv
     End Function
@@ -794,6 +794,7 @@ Public Class frmNewProject
         Next
         Logger.Progress(SelectedBMPs().Count, SelectedBMPs().Count)
         Logger.MsgCustom("Compiling of Results Complete - see directory" & vbCrLf & lOutFolder, "Results Compilation Complete", New String() {"Ok"})
+        Me.DialogResult = DialogResult.OK
     End Sub
 
 

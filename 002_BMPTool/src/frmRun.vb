@@ -175,8 +175,9 @@ Public Class frmRun
     End Sub
 
     Private Sub btnRunHSPF_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRunHSPF.Click
-        ' The global UCI file name is saved here and restored in Finally, so whatever the run
-        ' leaves there does not outlast this click.
+        ' The global UCI file name is saved here and restored in Finally, and the model the run
+        ' edited is renamed there so the next UCIFile() reads it afresh: what the run leaves does
+        ' not outlast this click.
         Dim lOriginalUCIFilename As String = belraRen.modUCI.UCIFilename
         Try
             Dim lPathHspf As String = txtFolder.Text
@@ -211,6 +212,7 @@ Public Class frmRun
             Logger.Msg(ex.ToString, vbCritical, "HSPF run unsuccessful")
         Finally
             belraRen.modUCI.UCIFilename = lOriginalUCIFilename
+            belraRen.modUCI.UCIFile.Name = ""
         End Try
         Logger.Status("")
     End Sub
