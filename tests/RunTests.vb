@@ -151,6 +151,10 @@ Public Class RunTests
         Assert.Equal(100, lSubbasin.GetLanduse("P_101").Area)
         Assert.True(lSubbasin.GetLanduse("I_101").GetConstituent("SED").LoadOriginalUnitArea > 0)
         Assert.True(lSubbasin.GetConstituent("SED").LoadTarget < lSubbasin.GetConstituent("SED").LoadCurrent)
+        Assert.Equal({"SURO", "AGWI", "NO3N", "SED"}, lScenario.Constituents(12).ToArray) 'flow from pervious land is SURO too
+        Dim lFlow As PostProcessorData.clsConstituent = lSubbasin.GetConstituent("SURO")
+        Assert.Equal("in/yr", lFlow.Unit)
+        Assert.Equal(lSubbasin.Landuses.Sum(Function(aLanduse) aLanduse.Area * aLanduse.GetConstituent("SURO").LoadOriginalUnitArea), lFlow.LoadCurrent, 0)
         Assert.Null(lSubbasin.GetLanduse("I_101").GetBMPByName("GrassSwale")) 'not suited to urban land
         Dim lSwale As PostProcessorData.clsBMPSpec = lSubbasin.GetLanduse("P_101").GetBMPByName("GrassSwale")
         Assert.Equal(3000, lSwale.OperationMaint)
@@ -161,19 +165,57 @@ Public Class RunTests
     <Fact>
     Public Sub BatchCommandLineRunsEveryStepAndSavesReportsAndTable()
         Dim lFolder As String = SpecificationTests.UseSampleModel()
+        'the reach takes its rain, on 2 January only, from a met WDM
+        IO.File.WriteAllText(modUCI.UCIFilename, IO.File.ReadAllText(modUCI.UCIFilename).Replace("BINO     92", "WDM2     26     met.wdm" & vbLf & "BINO     92") _
+                             .Replace("END EXT SOURCES", "WDM2    11 PREC     ENGL              SAME RCHRES  12     EXTNL  PREC" & vbLf & "END EXT SOURCES"))
+        Dim lMetWdm As String = IO.Path.Combine(lFolder, "met.wdm")
+        IO.File.WriteAllText(lMetWdm, "DSN 11 2000/01/01 00:00 3 1" & vbLf & "CONS=PREC" & vbLf & String.Join(" ", Enumerable.Range(0, 240).Select(Function(aHour) If(aHour \ 24 = 1, "0.1", "0"))) & vbLf)
+        Dim lOptions As String = IO.Path.Combine(lFolder, "report options.txt")
+        IO.File.WriteAllLines(lOptions, {"flow 0.05 1", "scre SED 20", "wett 0.5", "wetd 1", "stat Count FlowWeightedMean"})
         Dim lSpecFile As String = SpecificationTests.WriteSampleSpecification(IO.Path.Combine(lFolder, "sample.bmpspec.txt"))
         Environment.CurrentDirectory = IO.Path.GetDirectoryName(ProgramFile("SUSTAINOPT.exe"))
         Dim lSpec As clsSpecificationFile = Nothing
         Using NewMainForm()
-            BMPTool.RunBatchMode({lSpecFile, "None", "", "Sample", "Existing", "None", "BioRetention", "2.5"}, lSpec)
+            Logger.Answers.Enqueue("Ok") 'would close an error message; none may come
+            BMPTool.RunBatchMode({lSpecFile, lOptions, lMetWdm, "Sample", "Existing", "None", "BioRetention", "2.5"}, lSpec)
         End Using
+        Assert.Equal(1, Logger.Answers.Count)
+        Logger.Answers.Clear()
         Assert.Equal(lSpecFile, lSpec.Filename)
         Dim lRunFolder As String = IO.Path.Combine(lFolder, "sample_Run")
         Assert.Contains("Target Met", IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "SustainOpt_Report.txt")))
         Assert.Contains("Enhanced BMP Tool: SED = ", IO.File.ReadAllText(IO.Path.Combine(lRunFolder, "HSPF_Report.txt")))
         Dim lTable() As String = IO.File.ReadAllLines(IO.Path.Combine(lRunFolder, "HSPF_Table.txt"))
         Assert.StartsWith("Watershed" & vbTab, lTable(0))
-        Assert.Contains(lTable, Function(aLine) aLine.StartsWith("Sample" & vbTab & "12" & vbTab) AndAlso aLine.Contains("SED"))
+        Dim lRows As List(Of String()) = lTable.Skip(1).Select(Function(aLine) aLine.Split(vbTab)).ToList
+        Assert.Equal({"All", "Q <= 0.05", "0.05 < Q <= 1", "1 < Q"}, lRows.Take(4).Select(Function(aRow) aRow(10)).ToArray)
+        Assert.Contains(lRows, Function(aRow) aRow(7) = "Screen  20 < Value")
+        'B, the model's own output in sample.wdm, flow-weighted over the 24 wet hours of 2 January
+        Dim lWet() As String = lRows.First(Function(aRow) aRow(2) = "B" AndAlso aRow(6) = "SED" AndAlso aRow(9) = "Wet" AndAlso aRow(10) = "All")
+        Assert.Equal({"24", "6.786"}, lWet.Skip(11).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub ReportsOnTheModelOutputScreenEachLevelAndNeedNoOptions()
+        Dim lFolder As String = SpecificationTests.UseSampleModel()
+        NewMainForm.Dispose() 'registers the data plugins
+        Dim lSpec As New clsSpecificationFile(SpecificationTests.WriteSampleSpecification(IO.Path.Combine(lFolder, "sample.bmpspec.txt")))
+        Dim lOptions As String = IO.Path.Combine(lFolder, "report options.txt")
+        IO.File.WriteAllLines(lOptions, {"scre SED 20", "stat Count %Screen"})
+        Dim lRun As New clsRun
+        lRun.txtReport = New RichTextBox
+        Logger.Answers.Enqueue("Ok") 'would close an error message; none may come
+        lRun.PostProcessHSPFIntermediateVersion(lFolder, New SortedSet(Of Integer)({12}), lSpec, New clsReportOptions(lOptions))
+        Dim lTable As atcTableDelimited = Nothing
+        Dim lSubbasins As New atcCollection
+        lSubbasins.Add("12")
+        lRun.PostProcessHSPFTable(lTable, "Sample", "Existing", "None", "BioRetention", "2.5", lFolder, lSubbasins, lSpec, Nothing, "")
+        Assert.Equal(1, Logger.Answers.Count)
+        Logger.Answers.Clear()
+        'SED of sample.wdm is at most 20 mg/L in 211 of its 240 hours
+        Assert.Contains("SED" & vbTab & "Screen  Value <= 20" & vbTab & "All Flow" & vbTab & "Count" & vbTab & "211", lRun.txtReport.Text)
+        Assert.Contains("SED" & vbTab & "Screen  20 < Value" & vbTab & "All Flow" & vbTab & "% of Screen" & vbTab & "100", lRun.txtReport.Text)
+        Assert.True(lTable.NumRecords > 0)
     End Sub
 
     ''' <summary>A stand-in program built beside the tests.</summary>

@@ -1370,9 +1370,10 @@ ErrHand:
                         lHspfTimeseriesWriter.WatershedAcres = 1
                         For Each lHspfConstituentName As String In lAllConstituentNames.Keys 'key for each constituent
                             Dim lConstituentName As String = lAllConstituentNames.ItemByKey(lHspfConstituentName)
-                            ' The key variable itself is rebound. The lookup, multiplier, log text
-                            ' and lLanduseLoads key for pervious land all use PERO, while
-                            ' lConstituentName still holds the SURO entry's value.
+                            Dim lConstituentKey As String = lHspfConstituentName
+                            ' The key variable itself is rebound. The lookup, multiplier and log
+                            ' text for pervious land all use PERO, while lConstituentName and the
+                            ' lLanduseLoads key lConstituentKey still hold the SURO entry.
                             If lHspfConstituentName = "SURO" AndAlso Not lVar = 1 Then
                                 'pervious surface flow
                                 lHspfConstituentName = "PERO"
@@ -1459,10 +1460,10 @@ ErrHand:
 
                                 If lSubBasinNumber > 0 Then
                                     PPScenario.LanduseLoadsTable.AppendLine(lSubBasinNumber, lLandsegment, lLanduse, lConstituentName, DoubleToString(lAnnualVal, 10, Nothing, Nothing), ConstituentLoadingUnits(lConstituentName) & "/ac/yr")
-                                    lLanduseLoads.Increment(lHspfConstituentName, lAnnualVal * PPScenario.LandUseArea(lSubBasinNumber, lLandsegment))
+                                    lLanduseLoads.Increment(lConstituentKey, lAnnualVal * PPScenario.LandUseArea(lSubBasinNumber, lLandsegment))
                                 Else
                                     PPScenario.LanduseLoadsTable.AppendLine(lReachNumber, lLandsegment, lLanduse, lConstituentName, DoubleToString(lAnnualVal, 10, Nothing, Nothing), ConstituentLoadingUnits(lConstituentName) & "/ac/yr")
-                                    lLanduseLoads.Increment(lHspfConstituentName, lAnnualVal * PPScenario.LandUseArea(lReachNumber, lLandsegment))
+                                    lLanduseLoads.Increment(lConstituentKey, lAnnualVal * PPScenario.LandUseArea(lReachNumber, lLandsegment))
                                 End If
                             End If
                         Next
@@ -1499,7 +1500,7 @@ ErrHand:
                 Dim lSpecCode As String = lLanduseLoads.Keys(lLoadingIndex) 'key for each constituent
                 Dim lHspfConstituentName As String = lSpecCode
                 ' Keys found in the constituent list are written under their mapped name; others
-                ' such as PERO are written under the key.
+                ' are written under the key.
                 If lAllConstituentNames.Keys.Contains(lSpecCode) Then lHspfConstituentName = lAllConstituentNames.ItemByKey(lSpecCode)
                 Dim lSandRatio As Double = 0.0
                 For Each lRecord As List(Of String) In SpecificationFile.ReadSection("Constituents", ReachID)

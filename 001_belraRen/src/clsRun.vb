@@ -1447,7 +1447,7 @@ SkipPostProcess:
                                                 lCodeExecutionStep = "Dim lFWConc As Double = FlowWeightedConc(lWQts, lFlowts, lLogTransform)"
                                                 Dim lFWConc As Double = FlowWeightedConc(lScreenedTsThisConstituent, lFlowts, lLogTransform)
 
-                                                AddStats(lWQts, lScreenedTsThisConstituent, lWQts, lOpt & lConName & vbTab & lScreeningDescription & vbTab & "All Flow", lFWConc, aReportOptions.Stats)
+                                                AddStats(lWQts, lScreenedTsThisConstituent, lScreenedTsThisConstituent, lOpt & lConName & vbTab & lScreeningDescription & vbTab & "All Flow", lFWConc, aReportOptions.Stats)
 
                                                 lCodeExecutionStep = "If aFlowRangeLimits IsNot Nothing"
                                                 If aReportOptions.FlowRangeLimits.Count > 0 Then
@@ -1469,7 +1469,7 @@ SkipPostProcess:
 
                                                         AddStats(lWQts, lScreenedTsThisConstituent, lFlowRangeTs, lOpt & lConName & vbTab & lScreeningDescription & vbTab & lFlowRange, lFWConc, aReportOptions.Stats)
                                                         lFlowPriorValue = lFlowValue
-                                                        lFlowRange = "Q <="
+                                                        lFlowRange = DoubleToString(lFlowPriorValue) & " < "
                                                         lFlowRangeTs.Clear()
                                                     Next
                                                 End If
@@ -1558,10 +1558,10 @@ SkipPostProcess:
                                     Optional ByVal aConsList As List(Of String) = Nothing)
 
         Dim lCodeExecutionStep As String = "Start"
+        If aReportOptions Is Nothing Then aReportOptions = New clsReportOptions("None")
         Dim lHspfReportTable As New HspfReportTable(aTable, aReportOptions, aWatershed, aCondition, aBacLevel, aBmpTrain, aMaxRainfall)
         Try
             Dim lScreeningValuesThroughoutWatershed As New List(Of Double)
-            If aReportOptions Is Nothing Then aReportOptions = New clsReportOptions("None")
             Dim lNewWdmFullPath As String = IO.Path.Combine(aRunFolder, IO.Path.GetFileName(GetExtTargetsWDM))
             'Look for original files in archive (full output WDM), next look in Model directory
             lCodeExecutionStep = "Dim lOrigWDMfilename As String = IO.Path.Combine(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(lNewWdmFullPath)), IO.Path.GetFileName(lNewWdmFullPath))"
@@ -1969,7 +1969,7 @@ SkipPostProcess:
                                                             AddStatsTable(lHspfReportTable, aTable, lWQts, lScreenedTsThisConstituent, lFlowRangeTs, lFlowts, lTmpTs, aReportOptions.Stats)
 
                                                             lFlowPriorValue = lFlowValue
-                                                            lFlowRange = "Q <="
+                                                            lFlowRange = DoubleToString(lFlowPriorValue) & " < "
                                                             lFlowRangeTs.Clear()
                                                         Next
                                                     End If
@@ -2051,11 +2051,11 @@ SkipPostProcess:
                     If lCount > 0 Then
                         Select Case lStat.ToLowerInvariant
                             Case "flowweightedmean"
-                                lValue = DoubleToString(FlowWeightedConc(lPrecipDependentComponent, aFlowTs, False), , , , , 5)
+                                lValue = DoubleToString(FlowWeightedConc(lPrecipDependent, aFlowTs, False), , , , , 5)
                             Case "flowweightedgeomean"
-                                lValue = DoubleToString(FlowWeightedConc(lPrecipDependentComponent, aFlowTs, True), , , , , 5)
+                                lValue = DoubleToString(FlowWeightedConc(lPrecipDependent, aFlowTs, True), , , , , 5)
                             Case "geomean"
-                                lValue = DoubleToString(GeometricMeanSkippingZeroes(lPrecipDependentComponent), , "#.#", "#.###e#", "#", 5)
+                                lValue = DoubleToString(GeometricMeanSkippingZeroes(lPrecipDependent), , "#.#", "#.###e#", "#", 5)
                             Case "%all" 'Percent of all values over all flow
                                 lValue = FormatPercent(lCount, aWQts.Attributes.GetValue("Count"))
                             Case "%screen" 'Percent of all values that meet the screening criteria

@@ -21,7 +21,10 @@ Namespace atcUtility
             End If
             For Each lFormat As String In {aFormat, aExpFormat}
                 For lDigits As Integer = Math.Max(aSignificantDigits, 1) To 1 Step -1
-                    Dim lRounded As Double = Double.Parse(aValue.ToString("E" & (lDigits - 1), CultureInfo.InvariantCulture), CultureInfo.InvariantCulture)
+                    Dim lRounded As Double
+                    If Not Double.TryParse(aValue.ToString("E" & (lDigits - 1), CultureInfo.InvariantCulture), NumberStyles.Float, CultureInfo.InvariantCulture, lRounded) Then
+                        lRounded = aValue 'rounded past Double.MaxValue
+                    End If
                     Dim lText As String = lRounded.ToString(lFormat, CultureInfo.InvariantCulture)
                     If lText.Length = 0 OrElse lText = "-" Then lText = "0"
                     If lText.Length <= aMaxWidth Then Return lText
