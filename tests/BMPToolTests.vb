@@ -36,7 +36,7 @@ Public Class BMPToolTests
         Using NewMainForm()
             GenLP3({"LP3", lFile, "FLOW"})
         End Using
-        Dim lLines() As String = IO.File.ReadAllLines(IO.Path.ChangeExtension(lFile, ".LP3.txt"))
+        Dim lLines() As String = IO.File.ReadAllLines(lFile & ".LP3.txt")
         Assert.Equal(2, lLines.Length) 'heading and the FLOW series only
         Assert.Equal("2-year", lLines(0).Split(vbTab)(6))
         Dim lFields() As String = lLines(1).Split(vbTab)

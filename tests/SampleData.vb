@@ -9,9 +9,8 @@ Module SampleData
         Return lFolder
     End Function
 
-    ''' <summary>The main form as the application makes it; no status monitor is found, the search is cancelled.</summary>
+    ''' <summary>The main form as the application makes it; the first starts the status monitor built beside the tests.</summary>
     Function NewMainForm() As BMPTool.frmMain
-        MapWinUtility.Logger.Answers.Enqueue("")
         Return New BMPTool.frmMain
     End Function
 End Module

@@ -96,7 +96,7 @@ Module modCommandLine
             Next
             lTable.AppendLine()
         Next
-        IO.File.WriteAllText(IO.Path.ChangeExtension(lFileName, ".LP3.txt"), lTable.ToString)
+        IO.File.WriteAllText(lFileName & ".LP3.txt", lTable.ToString)
     End Sub
 
     ''' <summary>

@@ -1,7 +1,7 @@
 ' Stand-in for MapWinUtility.MonitorProgressStatus, an outside library that can't be had here.
 ' Written from this project's calls only: passes status and progress to a separate status window program.
-' Protocol (no monitor program comes with this project): the monitor is started in the program folder with
-' the calling process id as its argument. Each status text is written as one line to its standard input
+' Protocol (spoken by the stand-in monitor of stubs/StatusMonitor): the monitor is started in the program
+' folder with the calling process id as its argument. Each status text is written as one line to its standard input
 ' (texts such as "LABEL TITLE x", "PROGRESS TIME ON" or "HIDE" are commands to it), progress as the line
 ' "PROGRESS <current> <last>". A line "CANCEL" from its standard output asks to stop: the next progress
 ' report then raises ProgressCancelException. Everything is also passed on to InnerProgressStatus.

@@ -133,19 +133,18 @@ Namespace atcUtility
         End Sub
 
         ''' <summary>
-        ''' Given an existing file: remembers it as the help file and opens it. Given a topic: opens the
-        ''' help file given before; with none known yet, only logs.
+        ''' Given an existing file: remembers it as the help file. Given a topic: opens the help file
+        ''' given before; with none known yet, only logs.
         ''' </summary>
         Public Sub ShowHelp(ByVal aFileOrTopic As String)
             If IO.File.Exists(aFileOrTopic) Then
                 pHelpFile = aFileOrTopic
             ElseIf pHelpFile.Length = 0 Then
                 Logger.Dbg("No help file known to show help topic '" & aFileOrTopic & "'")
-                Return
             Else
                 Logger.Dbg("Help topic '" & aFileOrTopic & "' in " & pHelpFile)
+                OpenFile(pHelpFile)
             End If
-            OpenFile(pHelpFile)
         End Sub
     End Module
 End Namespace
