@@ -113,7 +113,7 @@ Public Class RunTests
             lForm.SpecificationFile = lSpec
             Assert.Equal(1, lForm.SelectedSubbasins.Count)
             Logger.Answers.Enqueue("OK")
-            GetType(BMPTool.frmRun).GetMethod("btnRunSustainopt_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lForm, {lForm, EventArgs.Empty})
+            Click(lForm, "btnRunSustainopt_Click")
             Assert.Equal(DialogResult.Cancel, lForm.DialogResult)
         End Using
         Assert.Empty(Logger.Answers)
@@ -136,10 +136,10 @@ Public Class RunTests
             BMPTool.CheckAll(lForm.lstSubbasins, True)
             BMPTool.CheckAll(lForm.lstSelectBMPs, True)
             Logger.Answers.Enqueue("Ok")
-            GetType(BMPTool.frmNewProject).GetMethod("btnCompile_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lForm, {lForm, EventArgs.Empty})
+            Click(lForm, "btnCompile_Click")
             Logger.Answers.Enqueue("Yes") 'compiled again: replace the folder
             Logger.Answers.Enqueue("Ok")
-            GetType(BMPTool.frmNewProject).GetMethod("btnCompile_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lForm, {lForm, EventArgs.Empty})
+            Click(lForm, "btnCompile_Click")
         End Using
         Assert.Empty(Logger.Answers)
 
