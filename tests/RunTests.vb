@@ -165,7 +165,7 @@ Public Class RunTests
     <Fact>
     Public Sub BatchCommandLineRunsEveryStepAndSavesReportsAndTable()
         Dim lFolder As String = SpecificationTests.UseSampleModel()
-        'the reach takes its rain, on 2 January only, from a met WDM
+        'the reach takes its rain, on 2 January only, from a met WDM that the model names and the command line leaves out
         IO.File.WriteAllText(modUCI.UCIFilename, IO.File.ReadAllText(modUCI.UCIFilename).Replace("BINO     92", "WDM2     26     met.wdm" & vbLf & "BINO     92") _
                              .Replace("END EXT SOURCES", "WDM2    11 PREC     ENGL              SAME RCHRES  12     EXTNL  PREC" & vbLf & "END EXT SOURCES"))
         Dim lMetWdm As String = IO.Path.Combine(lFolder, "met.wdm")
@@ -177,7 +177,7 @@ Public Class RunTests
         Dim lSpec As clsSpecificationFile = Nothing
         Using NewMainForm()
             Logger.Answers.Enqueue("Ok") 'would close an error message; none may come
-            BMPTool.RunBatchMode({lSpecFile, lOptions, lMetWdm, "Sample", "Existing", "None", "BioRetention", "2.5"}, lSpec)
+            BMPTool.RunBatchMode({lSpecFile, lOptions, "", "Sample", "Existing", "None", "BioRetention", "2.5"}, lSpec)
         End Using
         Assert.Equal(1, Logger.Answers.Count)
         Logger.Answers.Clear()
@@ -193,6 +193,7 @@ Public Class RunTests
         'B, the model's own output in sample.wdm, flow-weighted over the 24 wet hours of 2 January
         Dim lWet() As String = lRows.First(Function(aRow) aRow(2) = "B" AndAlso aRow(6) = "SED" AndAlso aRow(9) = "Wet" AndAlso aRow(10) = "All")
         Assert.Equal({"24", "6.786"}, lWet.Skip(11).ToArray)
+        Assert.Contains(lRows, Function(aRow) aRow(11) = "0" AndAlso aRow(12) = "N/A") 'a statistic of no values
     End Sub
 
     <Fact>

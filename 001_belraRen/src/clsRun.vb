@@ -2031,7 +2031,6 @@ SkipPostProcess:
         aFields.AddRecord()
         Dim lOptFieldNumber As Integer = aFields.FlowRangeField + 1
         Dim lPrecipDependent As atcTimeseries
-        Dim lValue As String = "N/A"
         Dim lPrecipDependentComponent As atcTimeseries
         If aPrecipFilter Is Nothing Then
             lPrecipDependentComponent = aFlowRangeTs
@@ -2042,6 +2041,7 @@ SkipPostProcess:
         End If
         Dim lCount As Integer = lPrecipDependent.Attributes.GetValue("Count", 0)
         For Each lStat As String In aStats
+            Dim lValue As String = "N/A"
             Try
                 If lStat.ToLowerInvariant = "count" Then
                     lValue = lCount

@@ -36,6 +36,10 @@ Public Class frmNewProject
     Private BMPUnitCost As New atcCollection
     Private CompileMode As Boolean = False
     ''' <summary>
+    ''' The model and database the subbasin list was last filled for.
+    ''' </summary>
+    Private pSubbasinsListedFor As String = ""
+    ''' <summary>
     ''' The choice that drops a constituent; entries with it are removed before spec files are
     ''' written.
     ''' </summary>
@@ -110,6 +114,7 @@ Public Class frmNewProject
         'This is assumed to be a new spec file (not a results compile)
 
         CompileMode = False
+        Me.Text = "Create New Enhanced BMP Tool Specifications"
 
         SetStep(0)
         If aParentForm Is Nothing Then
@@ -228,8 +233,9 @@ Public Class frmNewProject
                     SaveSetting("BMP_SUSTAIN", "Filenames", "UCI", txtUCI.Text)
                     SaveSetting("BMP_SUSTAIN", "Filenames", "Specifications", txtSpecFile.Text)
 
-                    If loadUCI Then
+                    If loadUCI OrElse pSubbasinsListedFor <> UCIFilename & vbTab & txtBMPDatabase.Text Then
                         PopulateSubbasinsList()
+                        pSubbasinsListedFor = UCIFilename & vbTab & txtBMPDatabase.Text
                     End If
                 ElseIf s.Equals(grpConstituentOptimize) Then
                     ' The constituent step is skipped in the direction of travel by a recursive

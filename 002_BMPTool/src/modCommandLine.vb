@@ -49,6 +49,8 @@ Module modCommandLine
             Dim lReportOptions As String = lArgs(1)
             If lReportOptions.Length = 0 Then lReportOptions = "None"
             Dim lTable As atcTableDelimited = Nothing
+            ' Without a met WDM argument, the model's own: RunHSPF left its name relative to the run folder.
+            If lArgs(2).Length = 0 Then lArgs(2) = AbsolutePath(modUCI.GetMetWDM, lRunFolder)
             lRun.PostProcessHSPFTable(lTable, lArgs(3), lArgs(4), lArgs(5), lArgs(6), lArgs(7), lRunFolder, lSubbasins, _
                                       aSpecFile, New clsReportOptions(lReportOptions), lArgs(2))
             If lTable IsNot Nothing Then lTable.WriteFile(IO.Path.Combine(lRunFolder, "HSPF_Table.txt"))

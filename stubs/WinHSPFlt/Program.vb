@@ -1,7 +1,7 @@
 ' Stand-in for WinHSPFlt.exe, the HSPF simulator, an outside program that can't be had here.
 ' Called as "WinHSPFlt <model>.uci"; files named in the .uci are taken relative to its folder. It does
 ' not simulate: it reads the model through the atcUCI stand-in and routes the land output already in the
-' FILES BINO .hbn files (looked for beside the .uci, then in the folder above) to the EXT TARGETS:
+' FILES BINO .hbn files (looked for beside the .uci, then in each folder above) to the EXT TARGETS:
 ' * inflow of an operation = sum of its SCHEMATIC sources (source output x area x MASS-LINK factor),
 '   NETWORK sources (source output x factor) and EXT SOURCES (.wdm dataset x factor, DIV spreads a
 '   coarser series over the steps); land output = the .hbn series Location "P:<id>"/"I:<id>", CONS =
@@ -57,7 +57,11 @@ Module Program
             lEcho.Add(pSteps & " steps of " & pUci.OpnSeqBlock.Delt & " minutes from " & Date.FromOADate(pStart).ToString("yyyy/MM/dd HH:mm", pInv))
             For Each lFile As HspfFile In Enumerable.Range(1, pUci.FilesBlock.Count).Select(Function(i) pUci.FilesBlock.Value(i)).Where(Function(f) f.Typ = "BINO")
                 Dim lHbn As New atcHspfBinOut.atcTimeseriesFileHspfBinOut
-                If Not lHbn.Open(Path.Combine(pFolder, lFile.Name)) AndAlso Not lHbn.Open(Path.Combine(pFolder, "..", lFile.Name)) Then Throw New FileNotFoundException("Land output not found: " & lFile.Name)
+                Dim lFolder As String = pFolder
+                Do Until lHbn.Open(Path.Combine(lFolder, lFile.Name))
+                    lFolder = Path.GetDirectoryName(lFolder)
+                    If lFolder Is Nothing Then Throw New FileNotFoundException("Land output not found: " & lFile.Name)
+                Loop
                 pHbn.AddRange(lHbn.DataSets)
             Next
             ' All targets are computed before any file is rewritten: EXT SOURCES may come from the same .wdm.
