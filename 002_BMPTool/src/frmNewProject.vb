@@ -117,6 +117,7 @@ Public Class frmNewProject
         Me.Text = "Create New Enhanced BMP Tool Specifications"
 
         SetStep(0)
+        Me.DialogResult = DialogResult.None
         If aParentForm Is Nothing Then
             Me.ShowDialog()
         Else

@@ -9,6 +9,14 @@ Imports MapWinUtility
 Module modCommandLine
 
     ''' <summary>
+    ''' Stands in for the run-time library's Command() under Mono, which quotes each argument holding
+    ''' a space: the arguments after the program's name joined by a space, as given.
+    ''' </summary>
+    Friend Function Command() As String
+        Return String.Join(" ", My.Application.CommandLineArgs)
+    End Function
+
+    ''' <summary>
     ''' Batch run for the command line
     ''' specfile[TAB report options file[TAB met WDM[TAB watershed TAB condition TAB bacteria level TAB BMP train TAB max rainfall]]]:
     ''' for every subbasin of the specification, writes the SUSTAINOPT inputs, runs SUSTAINOPT and
