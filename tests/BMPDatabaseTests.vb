@@ -30,6 +30,14 @@ Public Class BMPDatabaseTests
             End Using
             Assert.Equal({"c765 POLLUTANT REMOVAL FRACTION" & vbTab, "cBMPSITE" & vbTab & "NO3N", "2" & vbTab & "0.3", "3" & vbTab & "0.3", "1" & vbTab & "0.1", _
                           "c--------------------------------------------------------------------------------------------"}, IO.File.ReadAllLines(lCardFile))
+            Dim lLabels As New atcCollection 'each ID labelled by its own name
+            For Each lID As String In lBMPIDs
+                lLabels.Add(lID, "Site" & lID)
+            Next
+            Using lWriter As New IO.StreamWriter(lCardFile)
+                .WriteCard(765, lWriter, lBMPIDs, lConstituents, lLabels)
+            End Using
+            Assert.Equal({"SiteBR_P_101" & vbTab & "0.3", "SiteBR_I_101" & vbTab & "0.3", "SiteSW_P_101" & vbTab & "0.1"}, IO.File.ReadAllLines(lCardFile).Skip(2).Take(3).ToArray)
         End With
     End Sub
 
@@ -48,5 +56,11 @@ Public Class BMPDatabaseTests
         Assert.Equal("", lDatabase.GetColumnValue(999, "cBMPSITE", "BR", "DDAREA")) 'no such card
         Assert.Equal("", lDatabase.GetColumnValue(715, "cBMPSITE", "BR", "NoSuchColumn"))
         Assert.Equal("", lDatabase.GetColumnValue(715, "cBMPSITE", "XX", "DDAREA"))
+
+        Using lBook As New ClosedXML.Excel.XLWorkbook(lDatabase.Filename)
+            lBook.Worksheet("715").Cell(4, 3).Clear() 'GrassSwale has no BMP type
+            lBook.Save()
+        End Using
+        Assert.Equal({"BioRetention", "GrassSwale"}, New clsBMPSpreadsheet(lDatabase.Filename).GetBMPNames.ToArray)
     End Sub
 End Class

@@ -14,6 +14,7 @@ Public Class PostProcessorDataTests
             .LanduseAreasTable.AppendLine(12, "I_101" & vbTab & "Urban", "20", "20")
             .LanduseAreasTable.AppendLine(12, "P_101" & vbTab & "Forest", "999", "999")
             .LanduseAreasTable.AppendLine(13, "P_101" & vbTab & "Forest", "50", "5")
+            .LanduseAreasTable.AppendLine("#14", "P_101" & vbTab & "Forest", "50", "5") 'commented out
             .LanduseLoadsTable.AppendLine(12, "P_101", "Forest", "SED", 0.25, "t/ac/yr")
             .LanduseLoadsTable.AppendLine("#12", "I_101", "Urban", "SED", 1.5, "t/ac/yr")
             .SubbasinLoadsTable.AppendLine(12, "SED", 55, 30, "t/yr")
@@ -22,6 +23,7 @@ Public Class PostProcessorDataTests
             .BMPEffectivenessTable.AppendLine(12, "P_101", "BioRetention", "NO3N", 0.1)
             .BMPEffectivenessTable.AppendLine(12, "I_101", "Swale", "SED", 0)
             .BMPEffectivenessTable.AppendLine(12, "I_101", "BioRetention", "SED", 0.7)
+            .BMPEffectivenessTable.AppendLine(12, "P_101", "Pond", "SED", 0.2) 'no spec row
             .BMPSpecsTable.AppendLine("BioRetention", 0.5, 0.02, 1000, 50)
             .BMPSpecsTable.AppendLine("BioRetention", 9, 9, 9, 9)
             .BMPSpecsTable.AppendLine("Swale", 1, 0.1, 200, 10)
@@ -58,6 +60,7 @@ Public Class PostProcessorDataTests
         Assert.NotSame(lBMP, lUrbanBMP) 'each land use has its own copy
         Assert.Equal(0.7, lUrbanBMP.GetConstituent("SED").UnitBMPLoadReduction)
         Assert.Null(lSubbasin.GetLanduse("I_101").GetBMPByName("Swale")) 'zero reduction is skipped
+        Assert.Null(lForest.GetBMPByName("Pond"))
 
         Assert.Equal(3, CInt(lScenario.OptimalResults.OptimalNumber.ItemByKey("12" & vbTab & "BioRetention_P_101-BioRetention-P_101")))
         Assert.Equal("C:\model\sample.uci", lScenario.Metadata.ItemByKey("UCI"))

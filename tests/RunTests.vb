@@ -22,11 +22,14 @@ Public Class RunTests
     Public Sub WriteInputsWritesCardsAndLandTimeseries()
         Dim lSpec As clsSpecificationFile = Nothing
         Dim lRunFolder As String = WriteSampleInputs(lSpec)
-        lSpec.Close() 'Edit: a row inserted near the top; Finished Editing; written again
+        lSpec.Close() 'Edit: a row inserted near the top and no NO3N reduction; Finished Editing; written again to minimize cost
         Dim lRows As List(Of String) = IO.File.ReadAllLines(lSpec.Filename).ToList
+        Dim lNO3N As Integer = lRows.FindIndex(Function(aRow) aRow.StartsWith("12" & vbTab & "NO3N" & vbTab))
+        lRows(lNO3N) = lRows(lNO3N).Replace(vbTab & "0.3" & vbTab, vbTab & "0" & vbTab)
         lRows.Insert(1, "")
         IO.File.WriteAllLines(lSpec.Filename, lRows)
         lSpec.Open(lSpec.Filename)
+        lSpec.OptimizationMode = 1
         IO.Directory.Delete(lRunFolder, True)
         Assert.True(lSpec.WriteInputTextFiles(lSpec.ReadSubbasins, True, lRunFolder))
         Dim lInp() As String = IO.File.ReadAllLines(IO.Path.Combine(lRunFolder, "12", "12.inp"))
@@ -36,12 +39,18 @@ Public Class RunTests
         Assert.Contains("2" & vbTab & "SED" & vbTab & "2000" & vbTab & "0" & vbTab & "0" & vbTab & "0.0" & vbTab & "0.0" & vbTab & "0.0", lInp)
         Assert.Contains("2" & vbTab & "BioRetention_P_101" & vbTab & "BIORETENTION" & vbTab & "50" & vbTab & "0" & vbTab & "0.5" & vbTab & "1" & vbTab & "0", lInp)
         Assert.Contains("1" & vbTab & "NUMUNIT" & vbTab & "0" & vbTab & "40" & vbTab & "4", lInp)
-        Assert.Contains("1000" & vbTab & "2" & vbTab & "1" & vbTab & "-99" & vbTab & "-99" & vbTab & "1" & vbTab & "0" & vbTab & "100" & vbTab & "SED_AAL_%", lInp)
+        Assert.Contains("1000" & vbTab & "2" & vbTab & "1" & vbTab & "-99" & vbTab & "-99" & vbTab & "1" & vbTab & "60" & vbTab & "-99" & vbTab & "SED_AAL_%", lInp) 'SED is pollutant 2 of card 705
 
         Dim lLand() As String = IO.File.ReadAllLines(IO.Path.Combine(lRunFolder, "12", "Input", "Timeseries_P_101.txt"))
         Assert.Equal("Year" & vbTab & "Month" & vbTab & "Day" & vbTab & "Hour" & vbTab & "Minute" & vbTab & "PERO" & vbTab & "AGWI" & vbTab & "POQUAL-NO3" & vbTab & "SOSED", lLand(2))
         Assert.Equal(3 + 240, lLand.Length) 'hourly over the ten days of the model
-        Assert.True(IO.File.Exists(IO.Path.Combine(lRunFolder, "12", "Input", "CLIMATE.txt")))
+        Dim lClimate() As String = IO.File.ReadAllLines(IO.Path.Combine(lRunFolder, "12", "Input", "CLIMATE.txt"))
+        Assert.All(lClimate.Skip(3), Sub(aRow) Assert.True(CDbl(aRow.Split(vbTab)(3)) < CDbl(aRow.Split(vbTab)(4)))) 'daily minimum, then maximum temperature
+
+        Dim lInternal As New InputFile(ModuleUtility.BMPSpreadsheet, "12") With {.pLanduseSimulationOption = 1} 'land simulated by SUSTAINOPT
+        Logger.Answers.Enqueue("Ok") 'would close an error message
+        Assert.True(lInternal.WriteInputTextFile(IO.Path.Combine(lRunFolder, "internal.inp"), lSpec, lRunFolder, lRunFolder, "0"))
+        Logger.Answers.Clear()
     End Sub
     <Fact>
     Public Sub RunSustainOptReportsTheCheapestSolutionMeetingTheTarget()
@@ -217,6 +226,7 @@ Public Class RunTests
         Assert.Contains("SED" & vbTab & "Screen  Value <= 20" & vbTab & "All Flow" & vbTab & "Count" & vbTab & "211", lRun.txtReport.Text)
         Assert.Contains("SED" & vbTab & "Screen  20 < Value" & vbTab & "All Flow" & vbTab & "% of Screen" & vbTab & "100", lRun.txtReport.Text)
         Assert.True(lTable.NumRecords > 0)
+        Assert.Matches("Tool: SED = [0-9]", lRun.txtReport.Text) 'the table's flow-weighted concentration of all values
     End Sub
 
     ''' <summary>A stand-in program built beside the tests.</summary>

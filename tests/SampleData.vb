@@ -1,7 +1,7 @@
 ''' <summary>The sample model and BMP database of tests/data, copied to a new folder for each test.</summary>
 Module SampleData
     Function CopyToNewFolder() As String
-        Dim lFolder As String = IO.Path.Combine(IO.Path.GetTempPath, "BMPToolTest" & Guid.NewGuid.ToString("N"))
+        Dim lFolder As String = IO.Path.Combine(IO.Path.GetTempPath, "BMPTool Test" & Guid.NewGuid.ToString("N")) 'a path with a space
         IO.Directory.CreateDirectory(lFolder)
         For Each lFile As String In IO.Directory.GetFiles(IO.Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), "data"))
             IO.File.Copy(lFile, IO.Path.Combine(lFolder, IO.Path.GetFileName(lFile)))

@@ -3,10 +3,10 @@ Imports Xunit
 
 ''' <summary>Reading SUSTAINOPT solutions, picking among them and graphing them.</summary>
 Public Class SolutionsTests
-    ''' <summary>Four solutions: cost, then percent of SED and of NO3N remaining, then units.</summary>
+    ''' <summary>Four solutions after the counts of constituents and categories: cost, then percent of SED and of NO3N remaining, then units.</summary>
     Private Shared Function FourSolutions() As String
         Dim lFile As String = IO.Path.Combine(CopyToNewFolder, "CECurve_Solutions.out")
-        IO.File.WriteAllLines(lFile, {"Solutions", "ID" & vbTab & "Solution#" & vbTab & "Cost" & vbTab & "1000_SED_AAL_%_1" & vbTab & "1000_NO3N_AAL_%_1" & vbTab & "1_NUMUNIT", _
+        IO.File.WriteAllLines(lFile, {"2" & vbTab & "1", "ID" & vbTab & "Solution#" & vbTab & "Cost" & vbTab & "1000_SED_AAL_%_1" & vbTab & "1000_NO3N_AAL_%_1" & vbTab & "1_NUMUNIT", _
                                       "1" & vbTab & "1" & vbTab & "100" & vbTab & "80" & vbTab & "90" & vbTab & "1", _
                                       "2" & vbTab & "2" & vbTab & "300" & vbTab & "40" & vbTab & "70" & vbTab & "3", _
                                       "3" & vbTab & "3" & vbTab & "200" & vbTab & "60" & vbTab & "60" & vbTab & "2", _
@@ -22,6 +22,7 @@ Public Class SolutionsTests
     Public Sub PicksFollowCostAndPercentRemaining()
         Dim lSolutions As New clsSolutions(FourSolutions, "SED")
         Assert.Equal(2, lSolutions.NumConstituents)
+        Assert.Equal(5, lSolutions.FirstNumUnitsField)
         Assert.Equal("3", lSolutions.MinCostUnderPercent(65).Fields(0)) 'cheapest at or under 65% of SED
         Assert.Equal("4", lSolutions.MinCostUnderPercent(5).Fields(0)) 'none that low: the closest
         Assert.Equal({"4", "2", "1"}, Ids(lSolutions.PickSolutionsEvenlySpacedByPercent(3, 10, 80)))
@@ -39,6 +40,7 @@ Public Class SolutionsTests
         lAttributes.Add("Subbasin", "Custom")
         lAttributes.Add("Filename", "CECurve")
         Dim lPicture As String = clsCECurve.GenerateCEGraph(IO.Path.GetDirectoryName(lFile), "SED", lAttributes, 0.45, 0.55)
+        Assert.Equal("", clsCECurve.GenerateCEGraph(lPicture & ".gone", "SED", lAttributes)) 'no such folder: no picture
         Assert.Equal(IO.Path.GetDirectoryName(lFile), IO.Path.GetDirectoryName(lPicture))
         Using lImage As Drawing.Image = Drawing.Image.FromFile(lPicture)
             Assert.Equal(Drawing.Imaging.ImageFormat.Png, lImage.RawFormat)

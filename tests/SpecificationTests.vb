@@ -42,18 +42,42 @@ Public Class SpecificationTests
     End Sub
 
     <Fact>
-    Public Sub NoBMPLandUseAsksWhetherThisIsABaseRun()
+    Public Sub AvailableLandsLimitUnitsToWholeUnitsThatFit()
+        Dim lFolder As String = UseSampleModel()
+        'the urban land drains 0.3 ac, too little for one BioRetention unit of 0.5 ac
+        IO.File.WriteAllText(modUCI.UCIFilename, IO.File.ReadAllText(modUCI.UCIFilename).Replace("IMPLND 101                        20.0", "IMPLND 101                         0.3"))
+        Dim lAvailableLands As New atcTableDelimited 'subbasin, land, its name, available acres, BMPs
+        For Each lRow As String() In {New String() {"12", "P_101", "Forest", "0.09", "*"}, New String() {"12", "I_101", "Urban", "0.05", "BioRetention"}}
+            lAvailableLands.CurrentRecord += 1
+            For lField As Integer = 1 To 5
+                lAvailableLands.Value(lField) = lRow(lField - 1)
+            Next
+        Next
+        lAvailableLands.CurrentRecord = 1
+        Dim lSubbasins As New atcCollection
+        lSubbasins.Add("12")
+        Dim lSpec As New clsSpecificationFile(clsSpecificationFile.WriteNew(IO.Path.Combine(lFolder, "lands.bmpspec.txt"), lSubbasins, Nothing, New List(Of String) From {"SED"}, _
+                                              New List(Of String) From {"SED"}, New List(Of String) From {"BioRetention", "GrassSwale"}, 20, False, lAvailableLands))
+        Dim lRows As List(Of String) = lSpec.ReadSection("BMPs", "12").Select(Function(aRow) String.Join("|", aRow.Skip(2).Take(6))).ToList
+        Assert.Contains("GrassSwale|P_101:Forest|50|0.045|0|1", lRows) '0.045 ac holds 1.96 swales of 0.023 ac
+        Assert.Contains("BioRetention|I_101:Urban|0.3|0|0|0", lRows)
+    End Sub
+
+    <Theory>
+    <InlineData(".txt")>
+    <InlineData(".xlsx")>
+    Public Sub NoBMPLandUseAsksWhetherThisIsABaseRun(ByVal aExtension As String)
         Dim lFolder As String = UseSampleModel()
         modUCI.UCIFilename = IO.Path.Combine(lFolder, "nobmp.uci") 'no land drains to a BMPRAC
         Dim lSubbasins As New atcUtility.atcCollection
         lSubbasins.Add("12")
         Logger.Answers.Enqueue("No")
-        Dim lAnswer As String = clsSpecificationFile.WriteNew(IO.Path.Combine(lFolder, "base.bmpspec.txt"), lSubbasins, Nothing, _
+        Dim lAnswer As String = clsSpecificationFile.WriteNew(IO.Path.Combine(lFolder, "base.bmpspec" & aExtension), lSubbasins, Nothing, _
                                   New List(Of String) From {"SED"}, New List(Of String) From {"SED"}, New List(Of String) From {"BioRetention"}, 20, False)
         Assert.StartsWith("Could not save Specification File", lAnswer)
 
         Logger.Answers.Enqueue("Yes")
-        lAnswer = clsSpecificationFile.WriteNew(IO.Path.Combine(lFolder, "base.bmpspec.txt"), lSubbasins, Nothing, _
+        lAnswer = clsSpecificationFile.WriteNew(IO.Path.Combine(lFolder, "base.bmpspec" & aExtension), lSubbasins, Nothing, _
                                   New List(Of String) From {"SED"}, New List(Of String) From {"SED"}, New List(Of String) From {"BioRetention"}, 20, False)
         Dim lSpec As New clsSpecificationFile(lAnswer)
         Assert.Empty(lSpec.ReadBMPIDs("12"))

@@ -33,9 +33,9 @@ Public Class InputFile
     Private SpecificationFile As clsSpecificationFile = Nothing
     ''' <summary>
     ''' Maps each full "segment:landuse" description to its LANDTYPE number. It is filled only while
-    ''' card 710 is written, that is, only for the external land option.
+    ''' card 710 is written, that is, only for the external land option; otherwise it stays empty.
     ''' </summary>
-    Private gLandUseIDs As atcCollection
+    Private gLandUseIDs As New atcCollection
     Private pFile As StreamWriter
 
     'BMP cards detail
@@ -542,6 +542,7 @@ Public Class InputFile
             ' Raised through Logger.Progress when the user cancels; the partial file is not
             ' finished.
             Logger.Msg("Cancelled writing SUSTAINOPT input", MsgBoxStyle.Exclamation, "WriteInputTextFile")
+            If pFile IsNot Nothing Then pFile.Close()
             Return False
         Catch ex As Exception
             ' In CompileResults mode 1 the error goes only to the debug log, so no dialog stops
@@ -551,6 +552,7 @@ Public Class InputFile
             Else
                 Logger.Msg(ex.ToString, MsgBoxStyle.Exclamation, "Exception in WriteInputTextFile")
             End If
+            If pFile IsNot Nothing Then pFile.Close()
             Return False
         End Try
     End Function
@@ -672,16 +674,16 @@ ErrHand:
             ' segment's hourly values need not stay loaded.
             lHourlyTemp.ValuesNeedToBeRead = True
 
-            Dim lTMNS_day As atcTimeseries = atcData.modTimeseriesMath.Aggregate(lHourlyTemp, atcUtility.atcTimeUnit.TUDay, 1, atcUtility.atcTran.TranMax)
-            Dim lTMXS_day As atcTimeseries = atcData.modTimeseriesMath.Aggregate(lHourlyTemp, atcUtility.atcTimeUnit.TUDay, 1, atcUtility.atcTran.TranMin)
+            Dim lTMNS_day As atcTimeseries = atcData.modTimeseriesMath.Aggregate(lHourlyTemp, atcUtility.atcTimeUnit.TUDay, 1, atcUtility.atcTran.TranMin)
+            Dim lTMXS_day As atcTimeseries = atcData.modTimeseriesMath.Aggregate(lHourlyTemp, atcUtility.atcTimeUnit.TUDay, 1, atcUtility.atcTran.TranMax)
 
             lTMNS.Add(lTMNS_day)
             lTMXS.Add(lTMXS_day)
             lHourlyTemp.ValuesNeedToBeRead = True
         Next
 
-        Dim lFinalTMNS As atcTimeseries = atcData.modTimeseriesMath.MergeTimeseries(lTMNS, False, atcUtility.atcTran.TranMax)
-        Dim lFinalTMXS As atcTimeseries = atcData.modTimeseriesMath.MergeTimeseries(lTMXS, False, atcUtility.atcTran.TranMin)
+        Dim lFinalTMNS As atcTimeseries = atcData.modTimeseriesMath.MergeTimeseries(lTMNS, False, atcUtility.atcTran.TranMin)
+        Dim lFinalTMXS As atcTimeseries = atcData.modTimeseriesMath.MergeTimeseries(lTMXS, False, atcUtility.atcTran.TranMax)
 
         Logger.Status("Computing Daily PET")
         Dim lPETGroup As atcTimeseriesGroup = GetAllTimeseriesFromHBN(ReachID, "PET")
@@ -780,7 +782,7 @@ ErrHand:
     Private Sub WriteCard710()
 
         ' Card 710 is also where the land timeseries files, load tables and gLandUseIDs are
-        ' produced, so all three exist only for the external land option.
+        ' filled, so all three hold rows only for the external land option.
         If pLanduseSimulationOption = 0 Then
             pFile.WriteLine("c710 LANDUSE DEFINITION (required if land simulation control is external)")
             pFile.WriteLine("c")
@@ -1054,7 +1056,7 @@ ErrHand:
                 lPrevBmpName = lBmpName
                 lDestination = lRecord(3)
                 For lLoc As Integer = 1 To BMPIDs.Count
-                    If BMPIDs.Keys(lLoc - 1).Contains(lPrevBmpName) Then
+                    If BMPIDs.Keys(lLoc - 1).StartsWith(lPrevBmpName & "-") Then
                         Dim lSite As Integer = 1000
                         ' A site whose group names OUTLET as its destination keeps the default of
                         ' 1000, the outlet junction.
@@ -1073,7 +1075,7 @@ ErrHand:
                                 ' The destination entry for the same land use is used only if it
                                 ' exists and its recorded area is at least this site's. Otherwise
                                 ' the fallback below runs.
-                                If lLandUseIndex >= 0 AndAlso BMPAreas.ItemByKey(lkey) >= BMPAreas.Item(lLoc - 1) Then
+                                If lLandUseIndex >= 0 AndAlso BMPAreas.ItemByKey(lkey) >= BMPAreas.ItemByKey(BMPIDs.Keys(lLoc - 1)) Then
                                     lSite = BMPIDs.IndexFromKey(lkey) + 1
                                 Else
                                     ' Fallback: choose the BMPAreas entry with the largest area
@@ -1224,6 +1226,8 @@ ErrHand:
         ' TargetVal1 is the percent of existing to keep: (1 - field 7) * 100. Example: a reduction
         ' of 0.3 gives 70. Mode 0 writes -99. Mode 2 writes a 0 to 100 range for the curve.
         For Each lRecord As List(Of String) In SpecificationFile.ReadSection("Constituents", ReachID)
+            ' Each row's FactorGroup is its pollutant ID in card 705, which numbers every row.
+            lConstituentCounter += 1
             'assume all constituents have a reduction (or 100% reduction, 1- 0.99 = 0.01
             Dim lPercentOfExisting As Single = (1.0 - CDbl(lRecord(7))) * 100
             Dim lChangeInPercentOfExisting As Single = -99
@@ -1251,9 +1255,6 @@ ErrHand:
                         Next
                     End If
                 Else
-                    ' The FactorGroup counter skips flow and only advances for constituents that
-                    ' get a row.
-                    lConstituentCounter += 1
                     If SpecificationFile.CompileResults = 0 Then
                         'FactorGroup always 1 for pollutant
                         pFile.WriteLine(OutletID & vbTab & lConstituentCounter & vbTab & "1" & vbTab & "-99" & vbTab & "-99" & vbTab & "1" & vbTab & lPercentOfExisting & vbTab & lChangeInPercentOfExisting & vbTab & lLoadName & "_AAL_%")
@@ -1340,7 +1341,7 @@ ErrHand:
                 Dim lSpecCode As String = clsSpecificationFile.TrimLandUseDescription(lLuseDesc).Replace("_", ":")
                 ' Each land type produces one row and one file, even when it appears under several
                 ' BMPs.
-                If Not lreturn.Contains(lSpecCode) Then
+                If Not lreturn.Contains(vbTab & lSpecCode & vbTab) Then
                     Dim lVar As Integer = 0 'perv
                     ' A description starting with "I" marks impervious land. This flag picks the
                     ' BARI/BARM/BARL fractions instead of the RCOEF ones and is passed to

@@ -97,6 +97,7 @@ Public Class clsSolutions
                             ' contains the constituent name.
                             OptimizeConstituentPercentColumn = FirstPercentRemainingField
                             Dim column As Integer = FirstPercentRemainingField
+                            NumConstituents = 0 'counted from the headers, not added to the count of line 1
                             Do While column < Headers.Length
                                 ' Percent-remaining headers end in _1 and unit-count headers
                                 ' end in _NUMUNIT. Other columns are only stepped over.

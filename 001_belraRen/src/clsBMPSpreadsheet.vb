@@ -193,7 +193,7 @@ Public Class clsBMPSpreadsheet
                     If Not lRowName.StartsWith("c") Then 'This is a BMP
                         Dim lBMPName As String = lWorksheet.Value(lRow, 2)
                         If Not String.IsNullOrEmpty(lBMPName) Then
-                            Dim lType As String = lWorksheet.Value(lRow, 3)
+                            Dim lType As String = lWorksheet.Value(lRow, 3) & "" 'an empty cell reads as Nothing
                             Select Case lType.ToUpperInvariant
                                 Case "CONDUIT", "JUNCTION", "BUFFERSTRIP"
                                     'There is a specific row in "other optional globals" section for these, not in card 715, so don't add it here.
@@ -338,9 +338,9 @@ Public Class clsBMPSpreadsheet
                             ' BMP named X_Y.
                             If lBMPIDOut.StartsWith(lRowName & "_") Then
                                 If aBMPIDLookup IsNot Nothing Then
-                                    ' The lookup is keyed by row name, so every matching ID
-                                    ' gets the same label.
-                                    lBMPsForThisRowName.Add(aBMPIDLookup.ItemByKey(lRowName))
+                                    ' The lookup is keyed by the ID, so each matching ID
+                                    ' gets its own label.
+                                    lBMPsForThisRowName.Add(aBMPIDLookup.ItemByKey(lBMPIDOut))
                                 Else
                                     lBMPsForThisRowName.Add(lBMPIndex)
                                 End If

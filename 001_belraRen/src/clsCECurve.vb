@@ -15,7 +15,7 @@ Public Class clsCECurve
                                            Optional ByVal aLegendX As Single = 0.45, _
                                            Optional ByVal aLegendY As Single = 0.55) As String
         If Not Directory.Exists(aOutputDir) Then
-            Return False
+            Return ""
         End If
 
         Dim lSubId As String = ""
@@ -58,7 +58,7 @@ Public Class clsCECurve
         ' Without args nothing is loaded, so this check ends the call.
         If lCeSolutionOut.AllSolutions Is Nothing AndAlso lCeSolutionOut.BestSolutionsList.Count = 0 Then
             Logger.Dbg("Cannot find solutions to graph")
-            Return False
+            Return ""
         End If
 
         If Not String.IsNullOrWhiteSpace(lSubId) Then
@@ -81,7 +81,7 @@ Public Class clsCECurve
                                        Optional ByVal aLegendX As Single = 0.45, _
                                        Optional ByVal aLegendY As Single = 0.55) As String
         If aSolutionOut Is Nothing Then
-            Return False
+            Return ""
         End If
 
         Dim lCostDiv As Double = 1
@@ -281,6 +281,7 @@ Public Class clsCECurve
         ' The target file must be deletable before saving; otherwise an empty string is returned
         ' instead of a path.
         If Not TryDelete(lOutFilename) Then
+            lZgc.Dispose()
             Return ""
         End If
 
@@ -308,9 +309,9 @@ Public Class clsCECurve
         Dim lMaxDashCount As Integer = 0
         For Each lDirectoryPart As String In IO.Path.GetDirectoryName(aPath).Split(g_PathChar)
             Dim lDashCount As Integer = lDirectoryPart.Length - lDirectoryPart.Replace("-", "").Length
-            ' Both branches need a strictly larger dash count, so on a tie the first segment wins.
-            ' "None" is returned when no directory segment contains a dash.
-            If lDashCount > lMaxDashCount OrElse lDashCount > lMaxDashCount AndAlso lDirectoryPart.Length > ScenarioFromPath.Length Then
+            ' The most dashes win, and on a tie the longer segment. "None" is returned when no
+            ' directory segment contains a dash.
+            If lDashCount > lMaxDashCount OrElse lDashCount = lMaxDashCount AndAlso lDashCount > 0 AndAlso lDirectoryPart.Length > ScenarioFromPath.Length Then
                 ScenarioFromPath = lDirectoryPart
                 lMaxDashCount = lDashCount
             End If

@@ -120,7 +120,7 @@ Public Class clsRun
                         lInpFile1ExistingOptimizeWriteResult = WriteInpFile1(lInpFilename, lInpFilename1, lOptimize)
 
                         'Launch SustainOpt.exe
-                        lExitCode = LaunchProgram(aSustainOptExe, lSubFolder, "1 " & lInpFilename1, True, False, False)
+                        lExitCode = LaunchProgram(aSustainOptExe, lSubFolder, "1 """ & lInpFilename1 & """", True, False, False)
                         Logger.Dbg("SUSTAINOPT returned " & lExitCode)
                         ' Without AllSolutions.out the rest of this line is skipped. If this is
                         ' the last Optimize request, that includes the final selection, so the
@@ -166,9 +166,9 @@ Public Class clsRun
                             ' The command line is the exe path, a space and the arguments. A batch
                             ' is flushed once that total passes 8100 characters.
                             Dim lSolutionsToStart As Integer = aSustainOptExe.Length + 1
-                            ' Option 3 takes the base .inp and one quoted, space-separated list of
-                            ' solution IDs, e.g. 3 x.inp "12 15 40".
-                            Dim lOptionLine As String = "3 " & lInpFilename & " """
+                            ' Option 3 takes the quoted base .inp and one quoted, space-separated
+                            ' list of solution IDs, e.g. 3 "x.inp" "12 15 40".
+                            Dim lOptionLine As String = "3 """ & lInpFilename & """ """
                             Dim OptionLineQuotePlaced As Boolean = True
 
                             Dim lMinPercent As Double = 100
@@ -200,7 +200,7 @@ Public Class clsRun
                                         lOptionLine = lOptionLine.Substring(0, lOptionLine.Length - 1) & """"
                                         RunOption3(aSustainOptExe, lSubFolder, lOptionLine, lOutputFolder, _
                                                    lCESolutionsFileName, lAllCESolutionsFileName, lCESolutionsFileNameThisLine)
-                                        lOptionLine = "3 " & lInpFilename & " """
+                                        lOptionLine = "3 """ & lInpFilename & """ """
                                     End If
                                 Next
                                 ' After a flush the line ends with the open quote rather than a
@@ -357,6 +357,7 @@ Public Class clsRun
                                     Next
                                     If lCheapestSolution Is Nothing Then
                                         Logger.Msg("Failed to find cheapest solution in best solutions: " & vbCrLf & String.Join(", ", lCheapestCESolution.Fields))
+                                        GoTo SkipPostProcess 'no solution to run for this subbasin
                                     End If
                                     Logger.Dbg("Found solution: " & String.Join(vbTab, lCheapestSolution.Fields))
                                 End Using
@@ -407,7 +408,7 @@ Public Class clsRun
                             ' BestPop*_Junction_1000.out this single-solution run writes is not
                             ' deleted. RunHSPF later opens BestPop1_Junction_1000.out from this
                             ' Output folder.
-                            Dim lCExitCode As Integer = LaunchProgram(aSustainOptExe, lSubFolder, "3 " & lInpFilename & " ""1""", True, False, False, "SUSTAINOPT")
+                            Dim lCExitCode As Integer = LaunchProgram(aSustainOptExe, lSubFolder, "3 """ & lInpFilename & """ ""1""", True, False, False, "SUSTAINOPT")
                             Logger.Dbg("SUSTAINOPT returned " & lCExitCode)
                             ' Without the single-solution results there is nothing to report, so
                             ' this stops the whole run.
@@ -758,8 +759,9 @@ SkipPostProcess:
                         lReport &= lBMPs(iBMP) & " " & lBMPs.Keys(iBMP).ToString.Substring(aCheapestSolutions.Headers(lFieldIndex).Length + 1) & ";  "
                     End If
                 Next
-                ' Drops the trailing "; " separator before closing the bracket.
-                lReport = lReport.Substring(0, lReport.Length - 3) & ")" & vbCrLf
+                ' Drops the trailing ";  " separator, if a BMP was listed, before closing the bracket.
+                If lReport.EndsWith(";  ") Then lReport = lReport.Substring(0, lReport.Length - 3)
+                lReport &= ")" & vbCrLf
             Next
             ' The total shown is the CE file's total cost. The category sum is added only when the
             ' two differ after formatting, so differences below the display precision are not
@@ -847,7 +849,7 @@ SkipPostProcess:
             Try
                 lOK = lOptimizedTs.Open(lBestPop1timeseries, Nothing)
             Catch ex As Exception
-                If aSelectedSubbasins.Count > 0 Then
+                If aSelectedSubbasins.Count > 1 Then
                     If Logger.Msg("Could not open " & lBestPop1timeseries & vbCrLf & ex.ToString & vbCrLf & "Run HSPF for other subbasins?", MsgBoxStyle.YesNo, "Could not open Sustain output") = MsgBoxResult.Yes Then Continue For
                 Else
                     Logger.Msg("Could not open " & lBestPop1timeseries & vbCrLf & ex.ToString, MsgBoxStyle.Critical, "Could not open Sustain output")
@@ -1928,7 +1930,7 @@ SkipPostProcess:
 
                                                     AddStatsTable(lHspfReportTable, aTable, lWQts, lScreenedTsThisConstituent, lScreenedTsThisConstituent, lFlowts, lTmpTs, aReportOptions.Stats)
 
-                                                    If lHspfReportTable.WetDry = "All" AndAlso lScreeningDescription = "All Values" Then
+                                                    If lHspfReportTable.WetDry = "All" AndAlso lScreeningDescription = "Screen All Values" Then
                                                         lCodeExecutionStep = "Dim lLogTransform As Boolean = lConName = BACT"
                                                         Dim lLogTransform As Boolean = lConName = "BACT"
                                                         lCodeExecutionStep = "Dim lFWConc As Double = FlowWeightedConc(lWQts, lFlowts, lLogTransform)"

@@ -732,17 +732,19 @@ lSaveAs:
 
                                     Dim lAvailableArea As Double = lDrainAreaForBMP
                                     ' With a table, the available footprint is the land use's
-                                    ' available area divided among the BMPs that fit there.
-                                    ' The unit limit is lowered to what that footprint holds.
+                                    ' available area divided among the BMPs that fit there,
+                                    ' none when no BMP fits a unit there.
+                                    ' The unit limit is lowered to the whole units that footprint holds.
                                     ' A zero footprint makes the quotient infinite or NaN, and
                                     ' the limit is then left as it was.
                                     If aAvailableLands IsNot Nothing And lDrainAreaForBMP > 0.0 Then
                                         lAvailableArea = 0.0
-                                        If lLandUseDesignations.Keys.Contains(lLanduseKey) AndAlso lLandUseDesignations.ItemByKey(lLanduseKey).ToString.Contains(BmpName) Then
+                                        If lLandUseDesignations.Keys.Contains(lLanduseKey) AndAlso lLandUseDesignations.ItemByKey(lLanduseKey).ToString.Contains(BmpName) _
+                                           AndAlso lMaxBMPsAvailableByLandUse.Keys.Contains(lLanduseKey) Then
                                             lAvailableArea = lLandUseAreas.ItemByKey(lLanduseKey) / lMaxBMPsAvailableByLandUse.ItemByKey(lLanduseKey)
                                         End If
                                         Dim nUnits As Double = lAvailableArea / lFootprint
-                                        If nUnits < lMaxBMPsOnLU Then lMaxBMPsOnLU = nUnits
+                                        If nUnits < lMaxBMPsOnLU Then lMaxBMPsOnLU = Math.Floor(nUnits)
                                         ' This is caught below, so the build stops and the
                                         ' message is returned.
                                         If lAvailableArea > lDrainAreaForBMP Then Throw New ApplicationException("Invalid Available Area value (" & lAvailableArea & ") exceeds model area (" & lDrainAreaForBMP & ")")
@@ -1102,14 +1104,15 @@ lSaveAs:
                 End If
 
                 If lLaunchExcel Then
-                    ' Widths are set in characters from the longest names written.
-                    .Columns(LandUseColumns.BMPName).ColumnWidth = lLongestBmpName
-                    .Columns(LandUseColumns.LandUseName).ColumnWidth = lLongestLandUseName
+                    ' Widths are set in characters from the longest names written, where any were.
+                    If lLongestBmpName > 0 Then .Columns(LandUseColumns.BMPName).ColumnWidth = lLongestBmpName
+                    If lLongestLandUseName > 0 Then .Columns(LandUseColumns.LandUseName).ColumnWidth = lLongestLandUseName
                     .Columns("D:H").AutoFit()
                 End If
             End With
         Catch ex As Exception
-            ' On a build failure the COM references are released and no save is attempted.
+            ' On a build failure the new workbook is closed unsaved, the COM references are
+            ' released and no save is attempted.
             If lLaunchExcel Then
                 If lSpecWorksheet IsNot Nothing Then
                     Try
@@ -1122,6 +1125,7 @@ lSaveAs:
 
                 If lExcelUserSpecFile IsNot Nothing Then
                     Try
+                        lExcelUserSpecFile.Close(False)
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(lExcelUserSpecFile)
                     Catch
 
@@ -1153,7 +1157,7 @@ lSaveAs:
             End If
         Catch ex As Exception
             ' Retry disposes and reopens the BMP spreadsheet, then rebuilds everything from
-            ' lSaveAs. Cancel falls through, and the intended name is still returned.
+            ' lSaveAs. Cancel returns the failure message instead of the intended name.
             Dim lResponse As MsgBoxResult = Logger.Msg(aSaveAs & vbCrLf & ex.Message & vbCrLf & vbCrLf & "Exit Excel if open, then use Task Manager to end Excel processes", _
                                                         MsgBoxStyle.RetryCancel, "Could not save specification file")
             If lResponse = MsgBoxResult.Retry Then
@@ -1163,6 +1167,7 @@ lSaveAs:
                 End If
                 GoTo lSaveAs
             End If
+            lAnsSavedName = "Could not save Specification File:  " & aSaveAs & vbCrLf & ex.Message
         Finally
             ' This runs after a successful save, after a cancelled one, and before a retry
             ' jumps back.

@@ -1174,7 +1174,9 @@ Public Module modUCI
                         lStringWithId = "," & asSplits(0).Replace(" ", ",") & ","
                         Dim lFoundThis As Boolean = lStringWithId.Contains("," & aRchId & ",")
                         If lFoundThis OrElse lStringWithId.ToLower.Contains("all") Then 'allow a wildcard in the multiplier file
-                            If Double.TryParse(asSplits(1), lRetMult) Then
+                            Dim lMult As Double
+                            If Double.TryParse(asSplits(1), lMult) Then
+                                lRetMult = lMult
                                 ' An exact id stops the scan. A wildcard line does not, so a later
                                 ' exact id or wildcard line still overrides it.
                                 If lFoundThis Then Exit For 'allow the matching id number to trump the wildcard 
@@ -2567,13 +2569,13 @@ Public Module modUCI
                     If lcon = aConName Then
                         Dim lTsFromMasslink As atcData.atcTimeseries = Nothing
                         Dim lTsToMasslink As atcData.atcTimeseries = Nothing
-                        Dim lAreas As atcUtility.atcCollection = GetBmpAreas(lTargetRchId)
+                        Dim lAreas As atcUtility.atcCollection = GetBmpAreas(lBMPID)
                         For Each lTs As atcData.atcTimeseries In GetLoadingTimeseries(lBMPID, aConName, Nothing)
                             ' A series location such as "P:101" becomes the prefix "P_101:". This
                             ' matches the key format built by GetBmpAreas, where the operation
                             ' description follows the colon.
                             Dim lLocation As String = lTs.Attributes.GetValue("Location").Replace(":", "_") & ":"
-                            Dim lFrac As Double
+                            Dim lFrac As Double = 0 'a location with no area sends nothing
                             ' Each loading is scaled by the area its land operation sends into the
                             ' BMP. Loadings whose constituent starts with "SOQS" are summed into
                             ' one series, and all others into the other series.

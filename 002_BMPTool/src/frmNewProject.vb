@@ -779,17 +779,21 @@ Public Class frmNewProject
                         Dim lInpFname As String = IO.Path.Combine(lSustainDir, filePrefix & ".inp")
                         If System.IO.File.Exists(lInpFname) Then
                             Logger.Status("Running SUSTAINOPT for subbasin " & sub1 & " using " & lInpFname)
-                            Dim runReturnCode As Integer = LaunchProgram(lExecutablePath, lSustainDir, "2 " & lInpFname, True, False, True, Nothing)
+                            Dim runReturnCode As Integer = LaunchProgram(lExecutablePath, lSustainDir, "2 """ & lInpFname & """", True, False, True, Nothing)
                             Logger.Dbg("SUSTAINOPT returned " & runReturnCode)
 
                             'SUSTAINOPT puts results in a subfolder of the folder containing the inp file
                             Dim lSustainOutDir As String = IO.Path.Combine(lSustainDir, "Output")
                             Dim lBMPIDs As atcCollection = lSpecFile.ReadBMPIDs(sub1)
-                            If lReachId > 0 Then
-                                CompileUnitRemovals(lSustainOutDir, lReachId, lBMPname, lBMPIDs)
-                            Else
-                                CompileUnitRemovals(lSustainOutDir, lReachNumber, lBMPname, lBMPIDs)
-                            End If
+                            Try 'a failed run is shown, and the spec is still closed below
+                                If lReachId > 0 Then
+                                    CompileUnitRemovals(lSustainOutDir, lReachId, lBMPname, lBMPIDs)
+                                Else
+                                    CompileUnitRemovals(lSustainOutDir, lReachNumber, lBMPname, lBMPIDs)
+                                End If
+                            Catch ex As Exception
+                                Logger.Msg(ex.Message, MsgBoxStyle.Exclamation, "Compile " & lBMPname & " for subbasin " & sub1)
+                            End Try
                         End If
 
                         lSpecFile.Close()

@@ -58,7 +58,11 @@ Public Class frmRun
             Refresh()
 
             Dim lPathSO As String = FindSustainOpt()
-            If Not IO.File.Exists(lPathSO) Then 'we didn't find a working sustainopt
+            If Not IO.File.Exists(lPathSO) Then 'we didn't find a working sustainopt; the buttons and list come back
+                btnRunSustainopt.Visible = True
+                btnRunHSPF.Visible = True
+                grpSubbasins.Visible = True
+                txtReport.Visible = False
                 Exit Sub
             End If
 
@@ -97,7 +101,7 @@ Public Class frmRun
             lRunSus.txtReport = txtReport
             Dim lSustainoptReport As String = System.IO.Path.Combine(lPath, "SustainOpt_Report.txt")
             Dim lSCE As Integer = 20
-            Integer.TryParse(txtSolutionsPerExceedance.Text, lSCE)
+            If Not Integer.TryParse(txtSolutionsPerExceedance.Text, lSCE) Then lSCE = 20
             Dim lSoRunCount As Integer = lRunSus.RunSustainOpt(lPath, lSustainoptReport, lCurSubbasins, lPathSO, SpecificationFile, lSCE)
             lRunSus = Nothing
             ' Each loaded source is cleared and then the shared list is emptied, so later runs
@@ -193,7 +197,7 @@ Public Class frmRun
             lRunSus.txtReport = txtReport
             Dim lSubbasins As atcCollection = SelectedSubbasins()
             Dim lHspfRunCompleted As Boolean = lRunSus.RunHSPF(lPathHspf, lSubbasins, SpecificationFile, Nothing)
-            ' Failures in post-processing or in saving the report are swallowed here. A
+            ' Failures in post-processing or in saving the report are shown here. A
             ' post-processing failure also skips saving the report.
             Try 'to save hspf report
                 If lHspfRunCompleted Then 'postaggregate
@@ -206,7 +210,8 @@ Public Class frmRun
                                          "Enhanced BMP Tool", Me, New String() {"Ok", "Open File"}) = "Open File" Then
                     OpenFile(lHspfReport, False)
                 End If
-            Catch 'ignore failure
+            Catch ex As Exception
+                Logger.Msg(ex.Message, MsgBoxStyle.Exclamation, "HSPF report not saved")
             End Try
         Catch ex As Exception
             Logger.Msg(ex.ToString, vbCritical, "HSPF run unsuccessful")

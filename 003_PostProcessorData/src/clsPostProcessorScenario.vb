@@ -67,7 +67,7 @@ Public Class clsPostProcessorScenario
     ''' <summary>
     ''' Tables must be read in this order. BMP specs come first because effectiveness rows copy them
     ''' by name. Subbasins and land uses are created only from the areas table, and the load and
-    ''' effectiveness passes silently skip rows whose subbasin or land use is not already known.
+    ''' effectiveness passes silently skip rows whose subbasin, land use or BMP spec is not already known.
     ''' </summary>
     Public Sub SetupWatershed()
         If BMPs Is Nothing Then BMPs = New Generic.Dictionary(Of String, clsBMPSpec)
@@ -184,7 +184,7 @@ Public Class clsPostProcessorScenario
                         Dim lSubbasin As clsSubbasin = Watershed.GetSubbasin(.Value(1))
                         If Not lSubbasin Is Nothing Then
                             Dim lLanduse As clsLanduse = lSubbasin.GetLanduse(.Value(2))
-                            If Not lLanduse Is Nothing Then
+                            If Not lLanduse Is Nothing AndAlso GetBMPByName(.Value(3)) IsNot Nothing Then
                                 Dim lBMP As clsBMPSpec = lLanduse.GetBMPByName(.Value(3))
                                 If lBMP Is Nothing Then
                                     lBMP = GetBMPByName(.Value(3))
@@ -235,8 +235,10 @@ Public Class clsPostProcessorScenario
         With LanduseAreasTable
             .CurrentRecord = 1
             While Not .EOF
-                Dim lID As Integer = CInt(.Value(1))
-                If Not lSubBasins.Contains(lID) Then lSubBasins.Add(lID)
+                If Not .Value(1).StartsWith("#") Then 'a comment row, as in SetupWatershed
+                    Dim lID As Integer = CInt(.Value(1))
+                    If Not lSubBasins.Contains(lID) Then lSubBasins.Add(lID)
+                End If
                 .CurrentRecord += 1
             End While
         End With

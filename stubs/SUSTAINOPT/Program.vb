@@ -52,8 +52,7 @@ Module Program
 
     Function Main(ByVal aArgs() As String) As Integer
         Try
-            Dim lIds As Integer = If(aArgs(0) = "3", 1, 0)
-            pInp = String.Join(" ", aArgs, 1, aArgs.Length - 1 - lIds)
+            pInp = aArgs(1)
             ReadInp()
             Select Case aArgs(0)
                 Case "1" : Optimize()

@@ -257,9 +257,10 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        ''' <summary>Width, in characters, of every column the range spans.</summary>
+        ''' <summary>Width, in characters, of every column the range spans: 0 to 255, as in Excel.</summary>
         Public WriteOnly Property ColumnWidth As Object
             Set(ByVal aValue As Object)
+                If CDbl(aValue) < 0 OrElse CDbl(aValue) > 255 Then Throw New ArgumentOutOfRangeException("ColumnWidth", aValue, "Unable to set the ColumnWidth property")
                 SheetColumns.Width = CDbl(aValue)
             End Set
         End Property
