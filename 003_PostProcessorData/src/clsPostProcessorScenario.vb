@@ -184,7 +184,7 @@ Public Class clsPostProcessorScenario
                         Dim lSubbasin As clsSubbasin = Watershed.GetSubbasin(.Value(1))
                         If Not lSubbasin Is Nothing Then
                             Dim lLanduse As clsLanduse = lSubbasin.GetLanduse(.Value(2))
-                            If Not lLanduse Is Nothing AndAlso GetBMPByName(.Value(3)) IsNot Nothing Then
+                            If Not lLanduse Is Nothing AndAlso BMPs.ContainsKey(.Value(3)) Then
                                 Dim lBMP As clsBMPSpec = lLanduse.GetBMPByName(.Value(3))
                                 If lBMP Is Nothing Then
                                     lBMP = GetBMPByName(.Value(3))
