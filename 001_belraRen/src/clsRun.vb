@@ -60,9 +60,9 @@ Public Class clsRun
                 ' names this subbasin, with "_" and " " treated alike. Field 2 is the percent
                 ' label used in file names, and field 3 is the constituent.
                 For Each lOptimize As List(Of String) In .ReadSection("Optimize", Nothing) 'Use all Optimize sections
-                    Dim lBMPName As String = lOptimize(1)
-                    If lBMPName = "all" _
-                        OrElse lBMPName.Replace("_", " ") = lSubbasin.ToString.Replace("_", " ") _
+                    Dim lOptimizeSubbasin As String = lOptimize(clsSpecificationFile.OptimizeColumns.Rchres)
+                    If lOptimizeSubbasin = "all" _
+                        OrElse lOptimizeSubbasin.Replace("_", " ") = lSubbasin.Replace("_", " ") _
                         Then
                         lOptimizeRequests.Add(lOptimize)
                     End If
@@ -80,28 +80,28 @@ Public Class clsRun
 
                 Dim lOptimizeIndex As Integer = 1
                 For Each lOptimize As List(Of String) In lOptimizeRequests
-                    Dim lPercentModel As String = lOptimize(2)
+                    Dim lPercentModel As String = lOptimize(clsSpecificationFile.OptimizeColumns.Exceedance)
                     If lOptimizeRequests.Count > 1 Then
                         Logger.Progress("Running optimization for percentile " & lPercentModel, lOptimizeIndex - 1, lOptimizeRequests.Count)
                     End If
                     Dim lCESolutionsFileNameThisLine As String = IO.Path.Combine(lOutputFolder, "CECurve_Solutions." & lPercentModel & ".out")
-                    Dim lOptimizeConstituent As String = lOptimize(3)
-                    Dim lPercentRemoval As Double = -1
+                    Dim lOptimizeConstituent As String = lOptimize(clsSpecificationFile.OptimizeColumns.NameInBmpDatabase)
+                    Dim lMaxPercentRemaining As Double = -1
                     ' Any failure, including no matching record or a non-numeric field, leaves -1
                     ' and is reported below.
                     Try 'Set percent removal based on SUSTAIN output
                         Dim lConsValsFields As List(Of String) = GetConstituentRecord(lOptimizeConstituent, lSpecConstituentSection)
                         ' Field 7 is a fraction; this gives 100 minus it as a percent, so 0.6
                         ' gives 40. That value is the limit later passed to MinCostUnderPercent.
-                        lPercentRemoval = (1 - CDbl(lConsValsFields(7))) * 100
-                    Catch 'Leave lPercentRemoval = -1
+                        lMaxPercentRemaining = (1 - CDbl(lConsValsFields(clsSpecificationFile.ConstituentColumns.TargetRemovalFraction))) * 100
+                    Catch 'Leave lMaxPercentRemaining = -1
                     End Try
                     ' A missing constituent also makes the lookup above fail. This check runs
                     ' first so the more specific cause is reported.
                     If lOptimizeConstituent Is Nothing Then
                         Throw New ApplicationException("No constituent found to optimize for subbasin " & lSubbasin)
                     End If
-                    If lPercentRemoval = -1 Then
+                    If lMaxPercentRemaining = -1 Then
                         Throw New ApplicationException("No removal factor found for constituent " & lOptimizeConstituent)
                     End If
 
@@ -165,7 +165,7 @@ Public Class clsRun
                             lSolutions.MinCostUnderPercent(100, 0)
                             ' The command line is the exe path, a space and the arguments. A batch
                             ' is flushed once that total passes 8100 characters.
-                            Dim lSolutionsToStart As Integer = aSustainOptExe.Length + 1
+                            Dim lExeAndSpaceLength As Integer = aSustainOptExe.Length + 1
                             ' Option 3 takes the quoted base .inp and one quoted, space-separated
                             ' list of solution IDs, e.g. 3 "x.inp" "12 15 40".
                             Dim lOptionLine As String = "3 """ & lInpFilename & """ """
@@ -196,7 +196,7 @@ Public Class clsRun
                                     ' The check follows the append, so the ID that crosses the
                                     ' limit goes into the batch being flushed. A batch can
                                     ' therefore pass 8100 by the length of that ID.
-                                    If (lOptionLine.Length + lSolutionsToStart) > 8100 Then
+                                    If (lOptionLine.Length + lExeAndSpaceLength) > 8100 Then
                                         lOptionLine = lOptionLine.Substring(0, lOptionLine.Length - 1) & """"
                                         RunOption3(aSustainOptExe, lSubFolder, lOptionLine, lOutputFolder, _
                                                    lCESolutionsFileName, lAllCESolutionsFileName, lCESolutionsFileNameThisLine)
@@ -220,7 +220,7 @@ Public Class clsRun
                                 If FileExists(lCESolutionsFileNameThisLine, False, True) Then
                                     Dim lGraphAttributes As New atcDataAttributes
                                     With lGraphAttributes
-                                        .Add("Subbasin", lSubbasin.ToString)
+                                        .Add("Subbasin", lSubbasin)
                                         .Add("BestSolutionsFile", lCESolutionsFileNameThisLine)
                                         .Add("AllSolutionsFile", "")
                                         .Add("Filename", "CECurve_Exceedance" & lPercentModel)
@@ -268,7 +268,7 @@ Public Class clsRun
                                     Dim lCheapestCESolution As clsSolution = Nothing
                                     Dim lAllCEGraphAttributes As New atcDataAttributes
                                     With lAllCEGraphAttributes
-                                        .Add("Subbasin", lSubbasin.ToString)
+                                        .Add("Subbasin", lSubbasin)
                                         .Add("AllSolutionsFile", "")
                                         .Add("Filename", "CECurve_AllConstituents")
                                     End With
@@ -282,7 +282,7 @@ Public Class clsRun
                                         Try 'write cost-effectiveness curve for this constituent
                                             Dim lGraphAttributes As New atcDataAttributes
                                             With lGraphAttributes
-                                                .Add("Subbasin", lSubbasin.ToString)
+                                                .Add("Subbasin", lSubbasin)
                                                 .Add("BestSolutionsObject", lCESolutions)
                                                 .Add("AllSolutionsFile", "")
                                                 .Add("Filename", "CECurve_All")
@@ -303,8 +303,8 @@ Public Class clsRun
                                         'Now write graph for all constituents in this percent file
                                         Logger.Status("Plotting All Constituents CE Graph")
 
-                                        Dim lall As String = clsCECurve.GenerateCEGraph(lOutputFolder, "", lAllCEGraphAttributes, 0.45, 0.55)
-                                        If FileExists(lall, False, True) Then AddRTF("Cost-effectiveness graph created: " & lall)
+                                        Dim lAllConstituentsGraphFilename As String = clsCECurve.GenerateCEGraph(lOutputFolder, "", lAllCEGraphAttributes, 0.45, 0.55)
+                                        If FileExists(lAllConstituentsGraphFilename, False, True) Then AddRTF("Cost-effectiveness graph created: " & lAllConstituentsGraphFilename)
                                     End If
 
                                     Dim lExceedancePercentsForCheapestSelection As New List(Of Double)
@@ -313,21 +313,21 @@ Public Class clsRun
                                     ' gets 100 minus its field 7 as a percent. Any other column,
                                     ' or a failed lookup, gets 100. For example, fields 0.6 and
                                     ' 0.3 on two matched columns give limits 40 and 70.
-                                    For lUnitIndex As Integer = lCESolutions.FirstPercentRemainingField To lCESolutions.FirstPercentRemainingField + lCESolutions.NumConstituents - 1
-                                        Dim lPercentAtThisUnitIndex As Double = 100
+                                    For lPercentField As Integer = lCESolutions.FirstPercentRemainingField To lCESolutions.FirstPercentRemainingField + lCESolutions.NumConstituents - 1
+                                        Dim lPercentLimit As Double = 100
                                         For Each lConstituent As String In lConstituentsToInclude
                                             ' This is a substring match on the header, and the
                                             ' first listed constituent found decides.
-                                            If lCESolutions.Headers(lUnitIndex).Contains(lConstituent) Then
+                                            If lCESolutions.Headers(lPercentField).Contains(lConstituent) Then
                                                 Try
                                                     Dim lConsValsFields As List(Of String) = GetConstituentRecord(lConstituent, lSpecConstituentSection)
-                                                    lPercentAtThisUnitIndex = (1 - CDbl(lConsValsFields(7))) * 100
-                                                Catch 'Leave lPercentAtThisUnitIndex = 100
+                                                    lPercentLimit = (1 - CDbl(lConsValsFields(clsSpecificationFile.ConstituentColumns.TargetRemovalFraction))) * 100
+                                                Catch 'Leave lPercentLimit = 100
                                                 End Try
                                                 Exit For
                                             End If
                                         Next
-                                        lExceedancePercentsForCheapestSelection.Add(lPercentAtThisUnitIndex)
+                                        lExceedancePercentsForCheapestSelection.Add(lPercentLimit)
                                     Next
 
                                     ' Among the solutions meeting the most limits, the one with
@@ -367,7 +367,7 @@ Public Class clsRun
                                 Try 'write cost-effectiveness curve for optimized constituent
                                     Dim lGraphAttributes As New atcDataAttributes
                                     With lGraphAttributes
-                                        .Add("Subbasin", lSubbasin.ToString)
+                                        .Add("Subbasin", lSubbasin)
                                         .Add("BestSolutionsObject", lSolutions)
                                         .Add("AllSolutionsFile", lAllSolutionsFileName & ".orig." & lPercentModel)
                                         .Add("Filename", "CECurve_All")
@@ -382,7 +382,7 @@ Public Class clsRun
                                 End Try
                                 ' Picks the cheapest solution whose percent for the optimized
                                 ' constituent is under the limit derived from field 7.
-                                lCheapestSolution = lSolutions.MinCostUnderPercent(lPercentRemoval, 0)
+                                lCheapestSolution = lSolutions.MinCostUnderPercent(lMaxPercentRemaining, 0)
                                 Logger.Dbg("Found solution: " & String.Join(vbTab, lCheapestSolution.Fields))
                             End If
 
@@ -475,24 +475,24 @@ SkipPostProcess:
     ''' appends, so the caller must delete the per-line and aggregate files first when starting
     ''' fresh.
     ''' </summary>
-    Private Sub RunOption3(ByVal aSustainOptExe As String, ByVal lSubFolder As String, ByVal lArgs As String, _
-                           ByVal lOutputFolder As String, ByVal lCESolutionsFileName As String, _
-                           ByVal lAllCESolutionsFileName As String, ByVal lExceedanceSolutionsFileName As String)
-        Dim lCExitCode As Integer = LaunchProgram(aSustainOptExe, lSubFolder, lArgs, True, False, False, "SUSTAINOPT")
+    Private Sub RunOption3(ByVal aSustainOptExe As String, ByVal aSubFolder As String, ByVal aArgs As String, _
+                           ByVal aOutputFolder As String, ByVal aCESolutionsFileName As String, _
+                           ByVal aAllCESolutionsFileName As String, ByVal aExceedanceSolutionsFileName As String)
+        Dim lCExitCode As Integer = LaunchProgram(aSustainOptExe, aSubFolder, aArgs, True, False, False, "SUSTAINOPT")
         Logger.Dbg("SUSTAINOPT returned " & lCExitCode)
 
         'Clean up extra output files
-        For Each lFilename As String In IO.Directory.GetFiles(lOutputFolder, "BestPop*_Junction_1000.out")
+        For Each lFilename As String In IO.Directory.GetFiles(aOutputFolder, "BestPop*_Junction_1000.out")
             TryDelete(lFilename)
         Next
 
         ' ReadAllText throws if the optimizer did not write CECurve_Solutions.out. Each batch's
         ' rows go to both the aggregate file and the file for this percent line. The source is
         ' then deleted so the next batch cannot append the same rows again.
-        Dim lAppendText As String = File.ReadAllText(lCESolutionsFileName) & vbCrLf
-        File.AppendAllText(lAllCESolutionsFileName, lAppendText)
-        File.AppendAllText(lExceedanceSolutionsFileName, lAppendText)
-        TryDelete(lCESolutionsFileName)
+        Dim lAppendText As String = File.ReadAllText(aCESolutionsFileName) & vbCrLf
+        File.AppendAllText(aAllCESolutionsFileName, lAppendText)
+        File.AppendAllText(aExceedanceSolutionsFileName, lAppendText)
+        TryDelete(aCESolutionsFileName)
     End Sub
 
     ''' <summary>
@@ -509,9 +509,9 @@ SkipPostProcess:
         Dim InCard700Section1 As Boolean = False
         Dim InCard815 As Boolean = False
         Dim OptimizeConsPid As String = Nothing
-        Dim lDateTemp As DateTime
+        Dim lEndDate As DateTime
         Dim lStartDate As DateTime
-        InputFile.GetStartEndDates(lStartDate, lDateTemp, aOptimize)
+        InputFile.GetStartEndDates(lStartDate, lEndDate, aOptimize)
 
         For Each lLine As String In LinesInFile(aInpFilename)
             ' Card 700 runs from its c700 line to the c705 line. Once the end date is rewritten
@@ -523,8 +523,8 @@ SkipPostProcess:
                 Dim lFields As String() = lLine.Split(vbTab)
                 If lFields.Length = 3 AndAlso IsNumeric(lFields(0)) AndAlso IsNumeric(lFields(1)) AndAlso IsNumeric(lFields(2)) Then
                     If InCard700Section1 Then
-                        lOptimizeDaysAreEnough = Not (lOptimizeDaysAreEnough = False AndAlso Integer.Parse(lFields(0)) = lDateTemp.Year AndAlso Integer.Parse(lFields(1)) = lDateTemp.Month AndAlso Integer.Parse(lFields(2)) = lDateTemp.Day)
-                        lLine = lDateTemp.Year & vbTab & lDateTemp.Month & vbTab & lDateTemp.Day
+                        lOptimizeDaysAreEnough = Not (lOptimizeDaysAreEnough = False AndAlso Integer.Parse(lFields(0)) = lEndDate.Year AndAlso Integer.Parse(lFields(1)) = lEndDate.Month AndAlso Integer.Parse(lFields(2)) = lEndDate.Day)
+                        lLine = lEndDate.Year & vbTab & lEndDate.Month & vbTab & lEndDate.Day
                         InCard700 = False
                     Else
                         lOptimizeDaysAreEnough = Not (lOptimizeDaysAreEnough = False AndAlso Integer.Parse(lFields(0)) = lStartDate.Year AndAlso Integer.Parse(lFields(1)) = lStartDate.Month AndAlso Integer.Parse(lFields(2)) = lStartDate.Day)
@@ -539,7 +539,7 @@ SkipPostProcess:
             ElseIf InCard815 AndAlso Not lLine.StartsWith("c") Then
                 ' The line only has to contain the constituent name plus "_" somewhere. The second
                 ' tab field of a matching line is kept, and the last match wins.
-                If lLine.Contains(aOptimize(3) & "_") Then 'Find the optimization constituent
+                If lLine.Contains(aOptimize(clsSpecificationFile.OptimizeColumns.NameInBmpDatabase) & "_") Then 'Find the optimization constituent
                     Dim lFields As String() = lLine.Split(vbTab)
                     OptimizeConsPid = lFields(1) 'This is the constituent to be optimized
                 Else
@@ -660,10 +660,8 @@ SkipPostProcess:
                                       ByVal aCESolutions As clsSolutions, _
                                       ByVal aCheapestSolutions As clsSolutions, _
                                       ByVal aBMPIDs As atcCollection, _
-                                      ByVal aSpecificationConstituentSectonThisSubbasin As List(Of List(Of String))) _
+                                      ByVal aSpecificationConstituentSectionThisSubbasin As List(Of List(Of String))) _
                                       As String
-
-        Dim s As String
 
         Dim lQualSuccess As Boolean = True
         Dim lReport As String = "Subbasin " & aSubbasin & ":" & vbCrLf & vbCrLf & _
@@ -679,8 +677,8 @@ SkipPostProcess:
                 ' percent. For example, 35 remaining gives 65 against 0.6 giving 60: met. Equal
                 ' values count as not met.
                 lConstituentActual = 100 - CDbl(lCEBest.Fields(lCEField))
-                Dim lConsValsFields As List(Of String) = GetConstituentRecord(lConstituent, aSpecificationConstituentSectonThisSubbasin)
-                lConstituentTarget = CDbl(lConsValsFields(7)) * 100
+                Dim lConsValsFields As List(Of String) = GetConstituentRecord(lConstituent, aSpecificationConstituentSectionThisSubbasin)
+                lConstituentTarget = CDbl(lConsValsFields(clsSpecificationFile.ConstituentColumns.TargetRemovalFraction)) * 100
                 Dim lQualPhrase As String = "Target Not Met"
                 Dim lQualOutcome As Boolean = (lConstituentActual > lConstituentTarget)
                 ' One unmet target switches the closing recommendation.
@@ -695,8 +693,8 @@ SkipPostProcess:
             Dim lFields() As String = lCEBest.Fields
             Dim lBMPs As New atcCollection()
             Dim lBMPCount As Integer = 0
+            Dim lLastBmpKey As String = ""
             Dim lLastBmpName As String = ""
-            Dim lLastBmpNum As String = ""
             Dim lThisBmpName As String
             Dim lThisBmpNum As String
 
@@ -714,20 +712,20 @@ SkipPostProcess:
                         ' the name changes. A name seen again later is merged into its existing
                         ' total.
                         lThisBmpName = lUnitId.Substring(0, lUnitId.LastIndexOf("-"))
-                        If lThisBmpName <> lLastBmpNum Then
-                            If lLastBmpNum.Length > 0 Then
-                                lLastBmpName = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", lLastBmpNum, "BMPTYPE") & ":" & lLastBmpNum
-                                If lBMPs.Keys.Contains(lLastBmpName) Then
-                                    lBMPCount += lBMPs.ItemByKey(lLastBmpName)
-                                    lBMPs.RemoveByKey(lLastBmpName)
+                        If lThisBmpName <> lLastBmpName Then
+                            If lLastBmpName.Length > 0 Then
+                                lLastBmpKey = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", lLastBmpName, "BMPTYPE") & ":" & lLastBmpName
+                                If lBMPs.Keys.Contains(lLastBmpKey) Then
+                                    lBMPCount += lBMPs.ItemByKey(lLastBmpKey)
+                                    lBMPs.RemoveByKey(lLastBmpKey)
                                 End If
-                                lBMPs.Add(lLastBmpName, lBMPCount)
+                                lBMPs.Add(lLastBmpKey, lBMPCount)
                                 lBMPCount = 0
                             End If
-                            lLastBmpNum = lThisBmpName
+                            lLastBmpName = lThisBmpName
                         End If
                         lBMPCount += lUnitCount
-                        Dim lBmpArea As Double = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", lThisBmpName, "DDAREA") * lUnitCount
+                        Dim lBmpArea As Double = BMPSpreadsheet.GetColumnValue(clsBMPSpreadsheet.eColumn.DDAreaImpervious, "BMPNAME", lThisBmpName, "DDAREA") * lUnitCount
                         lReport &= aBMPIDs(lUnitIndex) & "-" & lUnitId & ": " & _
                                         " Number of units=" & lUnitCount & _
                                         ";  Area = " & DoubleToString(lBmpArea, 10, , , "#", 5) & "ac" & vbCrLf
@@ -736,12 +734,12 @@ SkipPostProcess:
                 End If
             Next
             ' Stores the last group, which the loop only stores when the name changes.
-            lLastBmpName = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", lLastBmpNum, "BMPTYPE") & ":" & lLastBmpNum
-            If lBMPs.Keys.Contains(lLastBmpName) Then
-                lBMPCount += lBMPs.ItemByKey(lLastBmpName)
-                lBMPs.RemoveByKey(lLastBmpName)
+            lLastBmpKey = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", lLastBmpName, "BMPTYPE") & ":" & lLastBmpName
+            If lBMPs.Keys.Contains(lLastBmpKey) Then
+                lBMPCount += lBMPs.ItemByKey(lLastBmpKey)
+                lBMPs.RemoveByKey(lLastBmpKey)
             End If
-            lBMPs.Add(lLastBmpName, lBMPCount)
+            lBMPs.Add(lLastBmpKey, lBMPCount)
 
             'Add costs to report after finding the cheapest (if multiple) solution meeting criteria
             lReport &= vbCrLf & "Costs" & vbCrLf
@@ -786,9 +784,7 @@ SkipPostProcess:
             lReport &= "Error processing SUSTAINOPT output: " & ex.Message
         End Try
 
-        s = lReport.Replace(vbCrLf, "\line ") & "\line \line "
-
-        Return s
+        Return lReport.Replace(vbCrLf, "\line ") & "\line \line "
     End Function
 
     ''' <summary>
@@ -842,17 +838,17 @@ SkipPostProcess:
         For Each lSubbasin As String In aSelectedSubbasins
             Dim lSubFolder As String = IO.Path.Combine(aRunFolder, lSubbasin)
             Dim lOutputFolder As String = IO.Path.Combine(lSubFolder, "Output")
-            Dim lBestPop1timeseries As String = IO.Path.Combine(lOutputFolder, "BestPop1_Junction_1000.out")
+            Dim lBestPop1FileName As String = IO.Path.Combine(lOutputFolder, "BestPop1_Junction_1000.out")
 
             Dim lOptimizedTs As New atcTimeseriesSUSTAIN.atcTimeseriesSUSTAIN
             Dim lOK As Boolean = False
             Try
-                lOK = lOptimizedTs.Open(lBestPop1timeseries, Nothing)
+                lOK = lOptimizedTs.Open(lBestPop1FileName, Nothing)
             Catch ex As Exception
                 If aSelectedSubbasins.Count > 1 Then
-                    If Logger.Msg("Could not open " & lBestPop1timeseries & vbCrLf & ex.ToString & vbCrLf & "Run HSPF for other subbasins?", MsgBoxStyle.YesNo, "Could not open Sustain output") = MsgBoxResult.Yes Then Continue For
+                    If Logger.Msg("Could not open " & lBestPop1FileName & vbCrLf & ex.ToString & vbCrLf & "Run HSPF for other subbasins?", MsgBoxStyle.YesNo, "Could not open Sustain output") = MsgBoxResult.Yes Then Continue For
                 Else
-                    Logger.Msg("Could not open " & lBestPop1timeseries & vbCrLf & ex.ToString, MsgBoxStyle.Critical, "Could not open Sustain output")
+                    Logger.Msg("Could not open " & lBestPop1FileName & vbCrLf & ex.ToString, MsgBoxStyle.Critical, "Could not open Sustain output")
                 End If
                 Return False
             End Try
@@ -862,7 +858,7 @@ SkipPostProcess:
                 If lOptimizedTs.DataSets.Count > 0 AndAlso CType(lOptimizedTs.DataSets(0), atcTimeseries).numValues > 1 Then
                     With aSpecificationFile
                         Dim lConstituentsToOptimize As atcCollection = .ReadConstituents(lSubbasin)
-                        Dim lConstituentsInOneRunFile As Integer = 1
+                        Dim lMassOutIndex As Integer = 1
                         Dim lSedimentAssoc As atcTimeseries = Nothing
                         Logger.Status("Reading results from SUSTAINOPT for " & lSubbasin & " and adding to HSPF input")
                         Using pl As New ProgressLevel(False)
@@ -871,28 +867,28 @@ SkipPostProcess:
                             ' starts with "sed": 1 plus the number of constituents before it.
                             For Each lConstituent As String In lConstituentsToOptimize.Keys
                                 If lConstituent.ToLower.StartsWith("sed") Then
-                                    lSedimentAssoc = lOptimizedTs.DataSets.FindData("Constituent", "Mass_out_" & lConstituentsInOneRunFile)(0)
+                                    lSedimentAssoc = lOptimizedTs.DataSets.FindData("Constituent", "Mass_out_" & lMassOutIndex)(0)
                                     Exit For
                                 Else
-                                    lConstituentsInOneRunFile += 1
+                                    lMassOutIndex += 1
                                 End If
                             Next
 
-                            lConstituentsInOneRunFile = 1 'This is the index of the Sustainopt-BestOptimi Timeseries
+                            lMassOutIndex = 1 'This is the index of the Sustainopt-BestOptimi Timeseries
                             For Each lConstituent As String In lConstituentsToOptimize.Keys
-                                Logger.Progress("Reading " & lConstituent, lConstituentsInOneRunFile - 1, lOptimizedTs.DataSets.Count)
+                                Logger.Progress("Reading " & lConstituent, lMassOutIndex - 1, lOptimizedTs.DataSets.Count)
 
-                                Dim lOptimizedConstituent As atcTimeseries = lOptimizedTs.DataSets.FindData("Constituent", "Mass_out_" & lConstituentsInOneRunFile)(0)
-                                Dim lNClayForest As Double = 0.0
-                                Dim lNClayCrop As Double = 0.0
-                                Dim lNSiltForest As Double = 0.0
-                                Dim lNSiltCrop As Double = 0.0
-                                Dim lRFSilt As Double = 0.0
-                                Dim lRFClay As Double = 0.0
+                                Dim lOptimizedConstituent As atcTimeseries = lOptimizedTs.DataSets.FindData("Constituent", "Mass_out_" & lMassOutIndex)(0)
+                                Dim lPSand As Double = 0.0
+                                Dim lPSilt As Double = 0.0
+                                Dim lPClay As Double = 0.0
+                                Dim lISand As Double = 0.0
+                                Dim lISilt As Double = 0.0
+                                Dim lIClay As Double = 0.0
 
                                 'Read the sediment splits
                                 aSpecificationFile.ReadSandSiltClayPartitions(lSubbasin, lConstituent, _
-                                                   lNClayForest, lNClayCrop, lNSiltForest, lNSiltCrop, lRFSilt, lRFClay)
+                                                   lPSand, lPSilt, lPClay, lISand, lISilt, lIClay)
                                 If lConstituent.ToLower.StartsWith("sed") Then
                                     ' Asked only once; the answer is kept in InputFile and not
                                     ' asked again while AskedToEnableSustainoptSediment stays set.
@@ -915,18 +911,18 @@ SkipPostProcess:
                                     ' shifts by two. For example, keys A, SED, B map to
                                     ' Mass_out_1, Mass_out_2+3+4 and Mass_out_5.
                                     If InputFile.EnableSustainoptSediment Then
-                                        If (lNClayForest + lNClayCrop + lNSiltForest + lNSiltCrop + lRFSilt + lRFClay > 0.0) Then
-                                            lConstituentsInOneRunFile += 1
-                                            lOptimizedConstituent += lOptimizedTs.DataSets.FindData("Constituent", "Mass_out_" & lConstituentsInOneRunFile)(0)
-                                            lConstituentsInOneRunFile += 1
-                                            lOptimizedConstituent += lOptimizedTs.DataSets.FindData("Constituent", "Mass_out_" & lConstituentsInOneRunFile)(0)
+                                        If (lPSand + lPSilt + lPClay + lISand + lISilt + lIClay > 0.0) Then
+                                            lMassOutIndex += 1
+                                            lOptimizedConstituent += lOptimizedTs.DataSets.FindData("Constituent", "Mass_out_" & lMassOutIndex)(0)
+                                            lMassOutIndex += 1
+                                            lOptimizedConstituent += lOptimizedTs.DataSets.FindData("Constituent", "Mass_out_" & lMassOutIndex)(0)
                                         End If
                                     End If
                                 End If
                                 Logger.Dbg("Read SUSTAIN output for " & lConstituent & " mean = " & lOptimizedConstituent.Attributes.GetValue("Mean"))
                                 AfterSustainOpt(lSubbasin, lConstituent, lOptimizedConstituent, lSedimentAssoc, aRunFolder, _
-                                                lNewWDM, lNClayForest, lNClayCrop, lNSiltForest)
-                                lConstituentsInOneRunFile += 1
+                                                lNewWDM, lPSand, lPSilt, lPClay)
+                                lMassOutIndex += 1
                             Next
                         End Using
                         ' Only subbasins counted here lead to the UCI being saved and HSPF being
@@ -944,7 +940,7 @@ SkipPostProcess:
             Else
                 AddRTF("Unable to open SUSTAINOPT output for subbasin " & lSubbasin)
                 Logger.Msg("Unable to open SUSTAINOPT output file" & vbCrLf & _
-                           lBestPop1timeseries & vbCrLf & "so not modifying HSPF input for subbasin " & lSubbasin, _
+                           lBestPop1FileName & vbCrLf & "so not modifying HSPF input for subbasin " & lSubbasin, _
                            MsgBoxStyle.Exclamation, "Post-processing SUSTAINOPT")
             End If
         Next
@@ -1330,7 +1326,7 @@ SkipPostProcess:
                     ' The Integer subbasin numbers are converted to String here.
                     For Each lReachNumber As String In aSelectedSubbasins
                         lCodeExecutionStep = "Dim lRchName As String = lReachLocationPrefix & lReachNumber.PadLeft(3, 0)"
-                        Dim lRchName As String = lReachLocationPrefix & lReachNumber.ToString().PadLeft(3, "0"c)
+                        Dim lRchName As String = lReachLocationPrefix & lReachNumber.PadLeft(3, "0"c)
                         lCodeExecutionStep = "Dim lOutputConstituents As New Generic.List(Of String)"
                         Dim lOutputConstituents As New Generic.List(Of String)
                         lCodeExecutionStep = "Dim lFlowts As atcTimeseries = Nothing"
@@ -1389,7 +1385,7 @@ SkipPostProcess:
                                         If lWQts IsNot Nothing AndAlso lFlowts IsNot Nothing Then
 
                                             '----------------Added for reporting options---------------------------------------------------
-                                            Dim lValuesThroughoutWatershed As Integer = CInt(lWQts.numValues)
+                                            Dim lNumValues As Integer = lWQts.numValues
                                             Dim lScreenedTs As New atcTimeseriesGroup()
                                             lScreenedTs.Add(lWQts)
                                             lWQts.Attributes.SetValue("Screening Level", "All Values")
@@ -1421,7 +1417,7 @@ SkipPostProcess:
 
                                                     lCodeExecutionStep = "Screen " & lScreeningRange
                                                     lScreenedTsThisConstituent = lWQts.Clone
-                                                    For iVal As Integer = 1 To lValuesThroughoutWatershed
+                                                    For iVal As Integer = 1 To lNumValues
                                                         If lScreenedTsThisConstituent.Value(iVal) <= lPriorValue OrElse _
                                                             lScreenedTsThisConstituent.Value(iVal) > lScreeningValue Then
                                                             lScreenedTsThisConstituent.Value(iVal) = Double.NaN
@@ -1462,7 +1458,7 @@ SkipPostProcess:
                                                         lFlowRange &= "Q <= " & DoubleToString(lFlowValue)
                                                         lCodeExecutionStep = "Compute " & lConName & " for flows " & lFlowRange
                                                         Dim lFlowRangeTs As atcTimeseries = lScreenedTsThisConstituent.Clone
-                                                        For iVal As Integer = 1 To lValuesThroughoutWatershed
+                                                        For iVal As Integer = 1 To lNumValues
                                                             If lFlowts.Value(iVal) <= lFlowPriorValue OrElse lFlowts.Value(iVal) > lFlowValue Then
                                                                 lFlowRangeTs.Value(iVal) = Double.NaN
                                                             End If
@@ -1518,11 +1514,11 @@ SkipPostProcess:
         J2Date(lDailyPrecip.Dates.Value(0), lDateSave)
 
         For iTimeStep As Integer = 1 To lDailyPrecip.numValues
-            Dim lPrecip As Boolean = lDailyPrecip.Value(iTimeStep) >= aDailyThreshold
-            If Not lPrecip AndAlso aPlusDays > 0 Then
+            Dim lWetDay As Boolean = lDailyPrecip.Value(iTimeStep) >= aDailyThreshold
+            If Not lWetDay AndAlso aPlusDays > 0 Then
                 For i As Integer = Math.Max(iTimeStep - aPlusDays, 1) To iTimeStep - 1
                     If lDailyPrecip.Value(i) >= aDailyThreshold Then
-                        lPrecip = True
+                        lWetDay = True
                         Exit For
                     End If
                 Next
@@ -1532,7 +1528,7 @@ SkipPostProcess:
             ' dated after the last day are left unchanged.
             While lFilteredTs.Dates.Value(lValueIndex) <= lValueDate
                 'If any day has rain, then the whole day is "wet", otherwise it is "dry"
-                If (aWet AndAlso Not lPrecip) OrElse (Not aWet AndAlso lPrecip) Then
+                If (aWet AndAlso Not lWetDay) OrElse (Not aWet AndAlso lWetDay) Then
                     lFilteredTs.Value(lValueIndex) = Double.NaN
                 End If
                 lValueIndex += 1
@@ -1721,21 +1717,21 @@ SkipPostProcess:
                                         lAllTs.Attributes.SetValue("Wet/Dry", "All")
                                         lPrecipPermutations.Add(lAllTs)
 
-                                        Dim lTmpTs As atcTimeseries
-                                        lTmpTs = FilterForWetOrDry(True, aReportOptions.WetDailyThreshold, 0, lPrecipTs, lAllTs)
-                                        lTmpTs.Attributes.SetValue("Wet/Dry", "Wet")
-                                        lPrecipPermutations.Add(lTmpTs)
+                                        Dim lPrecipFilterTs As atcTimeseries
+                                        lPrecipFilterTs = FilterForWetOrDry(True, aReportOptions.WetDailyThreshold, 0, lPrecipTs, lAllTs)
+                                        lPrecipFilterTs.Attributes.SetValue("Wet/Dry", "Wet")
+                                        lPrecipPermutations.Add(lPrecipFilterTs)
                                         ' Wet+N also counts a step as wet when any of the N days
                                         ' before met the threshold, and Dry-N is its complement.
-                                        lTmpTs = FilterForWetOrDry(True, aReportOptions.WetDailyThreshold, aReportOptions.WetPlusDays, lPrecipTs, lAllTs)
-                                        lTmpTs.Attributes.SetValue("Wet/Dry", "Wet+" & aReportOptions.WetPlusDays)
-                                        lPrecipPermutations.Add(lTmpTs)
-                                        lTmpTs = FilterForWetOrDry(False, aReportOptions.WetDailyThreshold, 0, lPrecipTs, lAllTs)
-                                        lTmpTs.Attributes.SetValue("Wet/Dry", "Dry")
-                                        lPrecipPermutations.Add(lTmpTs)
-                                        lTmpTs = FilterForWetOrDry(False, aReportOptions.WetDailyThreshold, aReportOptions.WetPlusDays, lPrecipTs, lAllTs)
-                                        lTmpTs.Attributes.SetValue("Wet/Dry", "Dry-" & aReportOptions.WetPlusDays)
-                                        lPrecipPermutations.Add(lTmpTs)
+                                        lPrecipFilterTs = FilterForWetOrDry(True, aReportOptions.WetDailyThreshold, aReportOptions.WetPlusDays, lPrecipTs, lAllTs)
+                                        lPrecipFilterTs.Attributes.SetValue("Wet/Dry", "Wet+" & aReportOptions.WetPlusDays)
+                                        lPrecipPermutations.Add(lPrecipFilterTs)
+                                        lPrecipFilterTs = FilterForWetOrDry(False, aReportOptions.WetDailyThreshold, 0, lPrecipTs, lAllTs)
+                                        lPrecipFilterTs.Attributes.SetValue("Wet/Dry", "Dry")
+                                        lPrecipPermutations.Add(lPrecipFilterTs)
+                                        lPrecipFilterTs = FilterForWetOrDry(False, aReportOptions.WetDailyThreshold, aReportOptions.WetPlusDays, lPrecipTs, lAllTs)
+                                        lPrecipFilterTs.Attributes.SetValue("Wet/Dry", "Dry-" & aReportOptions.WetPlusDays)
+                                        lPrecipPermutations.Add(lPrecipFilterTs)
                                         ' QA output: a few header rows describing the
                                         ' precipitation series, then one row per step with Y where
                                         ' each filter keeps it. It is named from aMetWDMFileName,
@@ -1770,8 +1766,8 @@ SkipPostProcess:
                                                 .Value(1) = "Wet/Dry"
                                                 .Value(2) = "Value"
                                                 Dim lFieldNum As Integer = 3
-                                                For Each lTmpTs In lPrecipPermutations
-                                                    .Value(lFieldNum) = lTmpTs.Attributes.GetValue("Wet/Dry", "N/A")
+                                                For Each lPrecipFilterTs In lPrecipPermutations
+                                                    .Value(lFieldNum) = lPrecipFilterTs.Attributes.GetValue("Wet/Dry", "N/A")
                                                     .FieldName(lFieldNum) = .Value(lFieldNum)
                                                     lFieldNum += 1
                                                 Next
@@ -1782,8 +1778,8 @@ SkipPostProcess:
                                                     lFieldNum += 1
                                                     .Value(lFieldNum) = lPrecipTs.Value(iVal)
                                                     lFieldNum += 1
-                                                    For Each lTmpTs In lPrecipPermutations
-                                                        If Not Double.IsNaN(lTmpTs.Value(iVal)) Then
+                                                    For Each lPrecipFilterTs In lPrecipPermutations
+                                                        If Not Double.IsNaN(lPrecipFilterTs.Value(iVal)) Then
                                                             .Value(lFieldNum) = "Y"
                                                         Else
                                                             .Value(lFieldNum) = "-"
@@ -1804,11 +1800,11 @@ SkipPostProcess:
                         If lPrecipPermutations.Count = 0 Then lPrecipPermutations.Add("Nothing", Nothing)
 
                         lCodeExecutionStep = "For Each lPrecipPermutation As String In lPrecipPermutations"
-                        For Each lTmpTs As atcTimeseries In lPrecipPermutations
-                            If lTmpTs Is Nothing Then
+                        For Each lPrecipFilterTs As atcTimeseries In lPrecipPermutations
+                            If lPrecipFilterTs Is Nothing Then
                                 lHspfReportTable.WetDry = "All"
                             Else
-                                lHspfReportTable.WetDry = lTmpTs.Attributes.GetValue("Wet/Dry", "All")
+                                lHspfReportTable.WetDry = lPrecipFilterTs.Attributes.GetValue("Wet/Dry", "All")
                             End If
                             lCodeExecutionStep = "Dim lRchName As String = lReachLocationPrefix & lReachNumber.PadLeft(3, 0)"
                             Dim lRchName As String = lReachLocationPrefix & lReachNumber.PadLeft(3, "0"c)
@@ -1877,7 +1873,7 @@ SkipPostProcess:
                                             If lWQts IsNot Nothing AndAlso lFlowts IsNot Nothing Then
 
                                                 '----------------Added for reporting options---------------------------------------------------
-                                                Dim lValuesThroughoutWatershed As Integer = CInt(lWQts.numValues)
+                                                Dim lNumValues As Integer = lWQts.numValues
                                                 Dim lScreenedTs As New atcTimeseriesGroup()
                                                 lScreenedTs.Add(lWQts)
                                                 lWQts.Attributes.SetValue("Screening Level", "All Values")
@@ -1904,7 +1900,7 @@ SkipPostProcess:
 
                                                         lCodeExecutionStep = "Screen " & lScreeningRange
                                                         lScreenedTsThisConstituent = lWQts.Clone
-                                                        For iVal As Integer = 1 To lValuesThroughoutWatershed
+                                                        For iVal As Integer = 1 To lNumValues
                                                             If lScreenedTsThisConstituent.Value(iVal) <= lPriorValue OrElse _
                                                                 lScreenedTsThisConstituent.Value(iVal) > lScreeningValue Then
                                                                 lScreenedTsThisConstituent.Value(iVal) = Double.NaN
@@ -1928,7 +1924,7 @@ SkipPostProcess:
                                                     lHspfReportTable.ConstituentScreening = lScreeningDescription
                                                     lHspfReportTable.FlowRange = "All"
 
-                                                    AddStatsTable(lHspfReportTable, aTable, lWQts, lScreenedTsThisConstituent, lScreenedTsThisConstituent, lFlowts, lTmpTs, aReportOptions.Stats)
+                                                    AddStatsTable(lHspfReportTable, aTable, lWQts, lScreenedTsThisConstituent, lScreenedTsThisConstituent, lFlowts, lPrecipFilterTs, aReportOptions.Stats)
 
                                                     If lHspfReportTable.WetDry = "All" AndAlso lScreeningDescription = "Screen All Values" Then
                                                         lCodeExecutionStep = "Dim lLogTransform As Boolean = lConName = BACT"
@@ -1961,14 +1957,14 @@ SkipPostProcess:
                                                             lCodeExecutionStep = "Compute " & lConName & " for flows " & lFlowRange
                                                             'Make a copy of lScreenedTsThisConstituent for this particular flow segment (then set the values outside of that segment to missing)
                                                             Dim lFlowRangeTs As atcTimeseries = lScreenedTsThisConstituent.Clone
-                                                            For iVal As Integer = 1 To lValuesThroughoutWatershed
+                                                            For iVal As Integer = 1 To lNumValues
                                                                 If lFlowts.Value(iVal) <= lFlowPriorValue OrElse lFlowts.Value(iVal) > lFlowValue Then
                                                                     lFlowRangeTs.Value(iVal) = Double.NaN
                                                                 End If
                                                             Next
 
                                                             lHspfReportTable.FlowRange = lFlowRange
-                                                            AddStatsTable(lHspfReportTable, aTable, lWQts, lScreenedTsThisConstituent, lFlowRangeTs, lFlowts, lTmpTs, aReportOptions.Stats)
+                                                            AddStatsTable(lHspfReportTable, aTable, lWQts, lScreenedTsThisConstituent, lFlowRangeTs, lFlowts, lPrecipFilterTs, aReportOptions.Stats)
 
                                                             lFlowPriorValue = lFlowValue
                                                             lFlowRange = DoubleToString(lFlowPriorValue) & " < "
@@ -2007,17 +2003,17 @@ SkipPostProcess:
     ''' Writes each requested statistic as one tab-separated report line. Any other name is read as
     ''' an attribute of the flow-range series.
     ''' </summary>
-    Private Sub AddStats(ByVal lWQts As atcTimeseries, ByVal lScreenRangeTs As atcTimeseries, ByVal lFlowRangeTs As atcTimeseries, ByVal aLabel As String, ByVal lFWConc As Double, ByVal aStats As List(Of String))
+    Private Sub AddStats(ByVal aWQts As atcTimeseries, ByVal aScreenRangeTs As atcTimeseries, ByVal aFlowRangeTs As atcTimeseries, ByVal aLabel As String, ByVal aFWConc As Double, ByVal aStats As List(Of String))
         For Each lStat As String In aStats
             Select Case lStat
                 Case "FlowWeightedMean"
-                    AddRTF(aLabel & vbTab & "FlowWeightedMean" & vbTab & DoubleToString(lFWConc))
+                    AddRTF(aLabel & vbTab & "FlowWeightedMean" & vbTab & DoubleToString(aFWConc))
                 Case "%All" 'Percent of all values over all flow
-                    AddRTF(aLabel & vbTab & "% of All" & vbTab & FormatPercent(lFlowRangeTs.Attributes.GetValue("Count"), lWQts.Attributes.GetValue("Count")))
+                    AddRTF(aLabel & vbTab & "% of All" & vbTab & FormatPercent(aFlowRangeTs.Attributes.GetValue("Count"), aWQts.Attributes.GetValue("Count")))
                 Case "%Screen" 'Percent of all values that meet the screening criteria
-                    AddRTF(aLabel & vbTab & "% of Screen" & vbTab & FormatPercent(lFlowRangeTs.Attributes.GetValue("Count"), lScreenRangeTs.Attributes.GetValue("Count")))
+                    AddRTF(aLabel & vbTab & "% of Screen" & vbTab & FormatPercent(aFlowRangeTs.Attributes.GetValue("Count"), aScreenRangeTs.Attributes.GetValue("Count")))
                 Case Else
-                    AddRTF(aLabel & vbTab & lStat & vbTab & lFlowRangeTs.Attributes.GetFormattedValue(lStat))
+                    AddRTF(aLabel & vbTab & lStat & vbTab & aFlowRangeTs.Attributes.GetFormattedValue(lStat))
             End Select
         Next
     End Sub
@@ -2031,7 +2027,7 @@ SkipPostProcess:
     Private Sub AddStatsTable(ByRef aFields As HspfReportTable, ByVal aTable As atcTableDelimited, ByVal aWQts As atcTimeseries, ByVal aScreenRangeTs As atcTimeseries, ByVal aFlowRangeTs As atcTimeseries, ByVal aFlowTs As atcTimeseries, ByVal aPrecipFilter As atcTimeseries, ByVal aStats As List(Of String))
 
         aFields.AddRecord()
-        Dim lOptFieldNumber As Integer = aFields.FlowRangeField + 1
+        Dim lStatFieldNumber As Integer = aFields.FlowRangeField + 1
         Dim lPrecipDependent As atcTimeseries
         Dim lPrecipDependentComponent As atcTimeseries
         If aPrecipFilter Is Nothing Then
@@ -2082,8 +2078,8 @@ SkipPostProcess:
             End Try
             ' NaN results are written as N/A.
             If lValue = "NaN" Then lValue = "N/A"
-            aTable.Value(lOptFieldNumber) = lValue
-            lOptFieldNumber += 1
+            aTable.Value(lStatFieldNumber) = lValue
+            lStatFieldNumber += 1
         Next
     End Sub
 
