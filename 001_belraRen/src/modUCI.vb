@@ -144,7 +144,7 @@ Public Module modUCI
     ''' </summary>
     Public Function GetConstituents() As List(Of String)
         Dim lConstituentList As New List(Of String)
-        Dim lLoopOper As atcUCI.HspfOpnBlk = UCIFile.OpnBlks("BMPRAC")
+        Dim lBmpBlk As atcUCI.HspfOpnBlk = UCIFile.OpnBlks("BMPRAC")
 
         For Each lMassLink As atcUCI.HspfMassLink In UCIFile.MassLinks
             If lMassLink.Target.VolName = "BMPRAC" Then
@@ -164,9 +164,9 @@ Public Module modUCI
 
                             ' Only the first BMPRAC that has the table is read, so all BMPRACs are
                             ' taken to carry the same constituent ids.
-                            For Each lAReach As atcUCI.HspfOperation In lLoopOper.Ids
-                                If lAReach.TableExists(lCONS_FRAC_TableName) Then
-                                    Dim lTable As atcUCI.HspfTable = lAReach.Tables(lCONS_FRAC_TableName)
+                            For Each lBmpOper As atcUCI.HspfOperation In lBmpBlk.Ids
+                                If lBmpOper.TableExists(lCONS_FRAC_TableName) Then
+                                    Dim lTable As atcUCI.HspfTable = lBmpOper.Tables(lCONS_FRAC_TableName)
                                     AddUnique(lConstituentList, lTable.Parms("CONID").Value)
                                     Exit For ' only need one to get the constituent names 
                                 End If
@@ -180,9 +180,9 @@ Public Module modUCI
                             If lMemSub1 > 1 Then  'need to add a number
                                 lGQ_FRAC_TableName &= ":" & lMemSub1.ToString
                             End If
-                            For Each lAReach As atcUCI.HspfOperation In lLoopOper.Ids
-                                If lAReach.TableExists(lGQ_FRAC_TableName) Then
-                                    Dim lTable As atcUCI.HspfTable = lAReach.Tables(lGQ_FRAC_TableName)
+                            For Each lBmpOper As atcUCI.HspfOperation In lBmpBlk.Ids
+                                If lBmpOper.TableExists(lGQ_FRAC_TableName) Then
+                                    Dim lTable As atcUCI.HspfTable = lBmpOper.Tables(lGQ_FRAC_TableName)
                                     AddUnique(lConstituentList, lTable.Parms("GQID").Value)
                                     Exit For ' only need one to get the constituent names 
                                 End If
@@ -196,9 +196,9 @@ Public Module modUCI
                             If lMemSub2 > 1 Then  'need to add a number
                                 lGQ_FRAC_TableName &= ":" & lMemSub2.ToString
                             End If
-                            For Each lAReach As atcUCI.HspfOperation In lLoopOper.Ids
-                                If lAReach.TableExists(lGQ_FRAC_TableName) Then
-                                    Dim lTable As atcUCI.HspfTable = lAReach.Tables(lGQ_FRAC_TableName)
+                            For Each lBmpOper As atcUCI.HspfOperation In lBmpBlk.Ids
+                                If lBmpOper.TableExists(lGQ_FRAC_TableName) Then
+                                    Dim lTable As atcUCI.HspfTable = lBmpOper.Tables(lGQ_FRAC_TableName)
                                     AddUnique(lConstituentList, lTable.Parms("GQID").Value)
                                     Exit For ' only need one to get the constituent names 
                                 End If
@@ -273,8 +273,8 @@ Public Module modUCI
         ' at 40 plus IMPLND 10 at 5 gives 45.
         Dim lTotalArea As Double = 0
         Dim lImplndPerlndIdList As New atcUtility.atcCollection
-        Dim lRchresDownstreamOper As atcUCI.HspfOpnBlk = UCIFile.OpnBlks("RCHRES")
-        Dim lReachOper As atcUCI.HspfOperation = lRchresDownstreamOper.OperFromID(aRchId)
+        Dim lRchresBlk As atcUCI.HspfOpnBlk = UCIFile.OpnBlks("RCHRES")
+        Dim lReachOper As atcUCI.HspfOperation = lRchresBlk.OperFromID(aRchId)
         If lReachOper IsNot Nothing Then
             For Each lConnection As atcUCI.HspfConnection In UCIFile.Connections
                 If lConnection.Typ = 3 Then
@@ -319,9 +319,9 @@ Public Module modUCI
                 If lConnection.Typ = 3 Then
                     If lConnection.Target.Opn IsNot Nothing Then
                         If lConnection.Target.Opn.Id = lBmpOpr.Id And lConnection.Target.Opn.Name = lBmpOpr.Name Then
-                            Dim lsRchresID As String = lConnection.Source.VolName & ":" & lConnection.Source.VolId
-                            If Not lImplndPerlndIdList.Keys.Contains(lsRchresID) Then
-                                lImplndPerlndIdList.Add(lsRchresID, lConnection.MFact)
+                            Dim lSourceKey As String = lConnection.Source.VolName & ":" & lConnection.Source.VolId
+                            If Not lImplndPerlndIdList.Keys.Contains(lSourceKey) Then
+                                lImplndPerlndIdList.Add(lSourceKey, lConnection.MFact)
                                 lTotalArea += lConnection.MFact
                             End If
                         End If
@@ -352,9 +352,9 @@ Public Module modUCI
                         If lConnection.Target.Opn.Id = lBmpOpr.Id AndAlso _
                            lConnection.Target.Opn.Name = lBmpOpr.Name AndAlso _
                            lConnection.Source.Opn IsNot Nothing Then
-                            Dim lsRchresID As String = lConnection.Source.VolName.Substring(0, 1) & "_" & lConnection.Source.VolId & ":" & lConnection.Source.Opn.Description
-                            If Not lImplndPerlndIdList.Keys.Contains(lsRchresID) Then
-                                lImplndPerlndIdList.Add(lsRchresID, lConnection.MFact)
+                            Dim lSourceKey As String = lConnection.Source.VolName.Substring(0, 1) & "_" & lConnection.Source.VolId & ":" & lConnection.Source.Opn.Description
+                            If Not lImplndPerlndIdList.Keys.Contains(lSourceKey) Then
+                                lImplndPerlndIdList.Add(lSourceKey, lConnection.MFact)
                             End If
                         End If
                     End If
@@ -390,11 +390,11 @@ Public Module modUCI
             Dim lContributingOpersList As atcUtility.atcCollection = FindUpstreamOpns(lBMPOper, True)
 
             lMsg &= vbCrLf & "Find all HBN file names"
-            Dim lAllReachNamesList As New atcUtility.atcCollection
+            Dim lHBNFileNames As New atcUtility.atcCollection
             Dim lFBlock As atcUCI.HspfFilesBlk = UCIFile.FilesBlock
             For lFileIndex As Integer = 1 To lFBlock.Count
                 If lFBlock.Value(lFileIndex).Typ = "BINO" Then
-                    lAllReachNamesList.Add(lFBlock.Value(lFileIndex).Name.Trim)
+                    lHBNFileNames.Add(lFBlock.Value(lFileIndex).Name.Trim)
                 End If
             Next
 
@@ -409,7 +409,7 @@ Public Module modUCI
 
                 If aLandUse Is Nothing OrElse lLocName = aLandUse Then
                     'Open all HBN files
-                    For Each lHBNName As String In lAllReachNamesList
+                    For Each lHBNName As String In lHBNFileNames
                         lMsg &= vbCrLf & "lHBNName = " & lHBNName
                         Dim lHBNFullName As String = IO.Path.Combine(lUCIFolder, lHBNName)
                         Dim lOpenHBN As atcHspfBinOut.atcTimeseriesFileHspfBinOut
@@ -500,13 +500,13 @@ Public Module modUCI
     ''' <returns>Collection of all datasets for aConstituentName in each Hbn file.</returns>
     ''' <remarks>This sub removes and clears each HBN datasource it opens.</remarks>
     Public Function GetAllTimeseriesFromHBN(ByVal aReachId As String, ByVal aConstituentName As String) As atcData.atcTimeseriesGroup
-        ' A numeric aReachId is used only as a RCHRES id, and lReachId stays -1. Any other text is
+        ' A numeric aReachId is used only as a RCHRES id, and lBmpracId stays -1. Any other text is
         ' split by GetBmpracRchIds into a BMPRAC id and a RCHRES id.
-        Dim lReachId As Integer = -1
-        Dim lOpReachId As Integer = -1
-        If Not Integer.TryParse(aReachId, lOpReachId) Then
+        Dim lBmpracId As Integer = -1
+        Dim lRchresId As Integer = -1
+        If Not Integer.TryParse(aReachId, lRchresId) Then
             'Typecast failed and could not set the value above
-            clsSpecificationFile.GetBmpracRchIds(aReachId, " ", lReachId, lOpReachId)
+            clsSpecificationFile.GetBmpracRchIds(aReachId, " ", lBmpracId, lRchresId)
         End If
 
         Dim lMsg As String = "start"
@@ -514,16 +514,16 @@ Public Module modUCI
         Try
             Dim lUCIFolder As String = IO.Path.GetDirectoryName(UCIFilename)
             lMsg &= vbCrLf & "Find all HBN file names"
-            Dim lAllReachNamesList As New atcUtility.atcCollection
+            Dim lHBNFileNames As New atcUtility.atcCollection
             Dim lFBlock As atcUCI.HspfFilesBlk = UCIFile.FilesBlock
             For lFileIndex As Integer = 1 To lFBlock.Count
                 If lFBlock.Value(lFileIndex).Typ = "BINO" Then
-                    lAllReachNamesList.Add(lFBlock.Value(lFileIndex).Name.Trim)
+                    lHBNFileNames.Add(lFBlock.Value(lFileIndex).Name.Trim)
                 End If
             Next
 
             'Open, get data from all HBN files, then close them
-            For Each lHBNName As String In lAllReachNamesList
+            For Each lHBNName As String In lHBNFileNames
                 lMsg &= vbCrLf & "lHBNName = " & lHBNName
                 Dim lHBNFullName As String = IO.Path.Combine(lUCIFolder, lHBNName)
 
@@ -552,10 +552,10 @@ Public Module modUCI
                     Dim lLoadingDataFound As Boolean = False
                     ' The RCHRES is tried first. The BMPRAC is used only when no RCHRES has that
                     ' id.
-                    Dim lReachOper As atcUCI.HspfOperation = UCIFile.OpnBlks("RCHRES").OperFromID(lOpReachId)
+                    Dim lReachOper As atcUCI.HspfOperation = UCIFile.OpnBlks("RCHRES").OperFromID(lRchresId)
                     If lReachOper Is Nothing Then
                         'Check to see if is bmp operation
-                        lReachOper = UCIFile.OpnBlks("BMPRAC").OperFromID(lReachId)
+                        lReachOper = UCIFile.OpnBlks("BMPRAC").OperFromID(lBmpracId)
                     End If
                     Dim lContributingOpersList As atcUtility.atcCollection = FindUpstreamOpns(lReachOper, True)
                     For Each lContributingOper As atcUCI.HspfOperation In lContributingOpersList
@@ -640,7 +640,7 @@ Public Module modUCI
         Dim lLoadDen As Double = 0.0#
         Dim i As Integer
         If Not aLogTransform Then
-            For i = 1 To CInt(aWQts.numValues)
+            For i = 1 To aWQts.numValues
                 lLoadNum += aWQts.Values(i) * aFlowts.Values(i)
                 lLoadDen += aFlowts.Values(i)
             Next
@@ -648,7 +648,7 @@ Public Module modUCI
                 lConc = lLoadNum / lLoadDen
             End If
         Else
-            For i = 1 To CInt(aWQts.numValues)
+            For i = 1 To aWQts.numValues
                 lLoadNum += Math.Log(aWQts.Values(i)) * aFlowts.Values(i)
                 lLoadDen += aFlowts.Values(i)
             Next
@@ -708,17 +708,17 @@ Public Module modUCI
         If lUseRchId Then
             aUCI.AddOperation("BMPRAC", aBMPID)
             'search for the RCHRES with the same id
-            Dim llnRCHRES As Integer = aUCI.OpnSeqBlock.Opns.Count
+            Dim lRchresSeqIndex As Integer = aUCI.OpnSeqBlock.Opns.Count
             For lnIndex As Integer = 0 To aUCI.OpnSeqBlock.Opns.Count - 1
                 If (aUCI.OpnSeqBlock.Opn(lnIndex).Name = "RCHRES") And (aUCI.OpnSeqBlock.Opn(lnIndex).Id = aBMPID) Then
-                    llnRCHRES = lnIndex
+                    lRchresSeqIndex = lnIndex
                 End If
             Next
             Dim lOperBmpHspfOper As atcUCI.HspfOperation = lBmpBlk.OperFromID(aBMPID)
             lOperBmpHspfOper.Description = "BMP for RCH" & aBMPID.ToString
             lOperBmpHspfOper.Uci = aUCI
             lOperBmpHspfOper.OpnBlk = lBmpBlk
-            aUCI.OpnSeqBlock.AddBefore(lOperBmpHspfOper, llnRCHRES)
+            aUCI.OpnSeqBlock.AddBefore(lOperBmpHspfOper, lRchresSeqIndex)
 
             Dim lReachOper As atcUCI.HspfOperation = aUCI.OpnBlks("RCHRES").OperFromID(aBMPID)
 
@@ -859,7 +859,7 @@ Public Module modUCI
     ''' <summary>Adds PERLND or IMPLND connection to BMPRAC with new or existing masslink with 0 vol id.
     ''' Also adds connection from either of them to RCHRES.</summary>
     Private Sub PutSchematicRecord(ByVal aSName As String, ByVal aSId As Integer, ByVal aTName As String, ByVal aTId As Integer, ByVal aMultFact As Double)
-        Dim lFound As Boolean = True
+        Dim lNotFound As Boolean = True
         Dim lFoundZero As Boolean = False
         Dim lZeroIndex As Integer = 0
 
@@ -868,7 +868,7 @@ Public Module modUCI
         Else
             ' Reach-to-reach records always get factor 1, whatever the caller passes.
             If aSName = "RCHRES" And aTName = "RCHRES" Then aMultFact = 1    '' force mult fact to 1 for now 
-            lFound = True
+            lNotFound = True
             lFoundZero = False
             lZeroIndex = 0
 
@@ -879,10 +879,10 @@ Public Module modUCI
                        lCurrentConnection.Target.Opn.Name = aTName And _
                        lCurrentConnection.Source.Opn.Id = aSId And _
                        lCurrentConnection.Source.Opn.Name = aSName Then
-                        ' lFound stays True only when no record for this source and target pair
+                        ' lNotFound stays True only when no record for this source and target pair
                         ' was seen. When a record is seen, its factor is overwritten in place with
                         ' aMultFact.
-                        lFound = False
+                        lNotFound = False
                         lCurrentConnection.MFact = aMultFact
                         ' A factor whose absolute value is below 1e-8 counts as zero. Only the
                         ' index of the last such match is kept for removal.
@@ -895,7 +895,7 @@ Public Module modUCI
             Next
             ' A new record is made only when none exists and the factor is non-zero. A zero factor
             ' with no existing record leaves the schematic unchanged.
-            If lFound And System.Math.Abs(aMultFact) > 1.0E-08 Then
+            If lNotFound And System.Math.Abs(aMultFact) > 1.0E-08 Then
 
                 Dim lNewConnection As New atcUCI.HspfConnection
                 Dim lHspfOpnBlk As atcUCI.HspfOpnBlk
@@ -951,29 +951,29 @@ Public Module modUCI
                     UCIFile.Connections.RemoveAt(lZeroIndex)
                     Dim lHspfOpnBlk As atcUCI.HspfOpnBlk = UCIFile.OpnBlks(aSName)
                     Dim lHspfOper As atcUCI.HspfOperation = lHspfOpnBlk.OperFromID(aSId)
-                    Dim lDelConIndex As New atcUtility.atcCollection
+                    Dim lDelConnections As New atcUtility.atcCollection
                     ' Matching connections are gathered first and removed in a second loop,
                     ' because removing from Targets while enumerating it would break the
                     ' enumeration.
                     For Each lCon As atcUCI.HspfConnection In lHspfOper.Targets
                         If lCon.Target.VolName = aTName And lCon.Target.VolId = aTId Then
-                            lDelConIndex.Add(lCon)
+                            lDelConnections.Add(lCon)
                         End If
                     Next
 
-                    For Each lCon As atcUCI.HspfConnection In lDelConIndex
+                    For Each lCon As atcUCI.HspfConnection In lDelConnections
                         lHspfOper.Targets.Remove(lCon)
                     Next
                     lHspfOpnBlk = UCIFile.OpnBlks(aTName)
                     lHspfOper = lHspfOpnBlk.OperFromID(aTId)
-                    lDelConIndex.Clear()
+                    lDelConnections.Clear()
                     For Each lCon As atcUCI.HspfConnection In lHspfOper.Sources
                         If lCon.Source.VolName = aSName And lCon.Source.VolId = aSId Then
-                            lDelConIndex.Add(lCon)
+                            lDelConnections.Add(lCon)
                         End If
                     Next
 
-                    For Each lCon As atcUCI.HspfConnection In lDelConIndex
+                    For Each lCon As atcUCI.HspfConnection In lDelConnections
                         lHspfOper.Sources.Remove(lCon)
                     Next
                 End If
@@ -995,18 +995,18 @@ Public Module modUCI
 
     'Add a new masslink ID number to the list of Masslinks 
     Private Sub AddMassLink(ByVal aUCI As atcUCI.HspfUci, ByVal aSName As String, ByVal aTName As String, ByRef aMLId As Integer)
-        Dim lmlf As Boolean = True
+        Dim lIdInUse As Boolean = True
         aMLId = 1
-        Dim lmlc As Integer
+        Dim lMassLinkIndex As Integer
 
         ' The list is scanned again from the start after each hit, because numbers are not in
         ' order.
-        Do While lmlf
-            lmlf = False
+        Do While lIdInUse
+            lIdInUse = False
             For Each lMassLink As atcUCI.HspfMassLink In aUCI.MassLinks
                 If lMassLink.MassLinkId = aMLId Then
                     aMLId += 1
-                    lmlf = True
+                    lIdInUse = True
                     Exit For
                 End If
             Next
@@ -1021,8 +1021,8 @@ Public Module modUCI
         End If
         'now if the target name is BMPRAC, check the sname to define the masslink to that "input" name:
         If aMLId > 0 And lMassLinkId > 0 Then
-            For lmlc = 0 To aUCI.MassLinks.Count - 1
-                Dim lMassLink As atcUCI.HspfMassLink = aUCI.MassLinks.Item(lmlc)
+            For lMassLinkIndex = 0 To aUCI.MassLinks.Count - 1
+                Dim lMassLink As atcUCI.HspfMassLink = aUCI.MassLinks.Item(lMassLinkIndex)
                 If lMassLink.MassLinkId = lMassLinkId Then
                     Dim lNewML As New atcUCI.HspfMassLink
                     lNewML.Uci = aUCI
@@ -1128,8 +1128,8 @@ Public Module modUCI
 
     Private Function GetNonBmpAreas(ByVal aRchId As Integer) As atcUtility.atcCollection
         Dim lImplndPerlndIdList As New atcUtility.atcCollection
-        Dim lRchresDownstreamOper As atcUCI.HspfOpnBlk = UCIFile.OpnBlks("RCHRES")
-        Dim lReachOper As atcUCI.HspfOperation = lRchresDownstreamOper.OperFromID(aRchId)
+        Dim lRchresBlk As atcUCI.HspfOpnBlk = UCIFile.OpnBlks("RCHRES")
+        Dim lReachOper As atcUCI.HspfOperation = lRchresBlk.OperFromID(aRchId)
         If lReachOper IsNot Nothing Then
             For Each lConnection As atcUCI.HspfConnection In UCIFile.Connections
                 If lConnection.Typ = 3 Then
@@ -1199,8 +1199,7 @@ Public Module modUCI
     ''' </summary>
     Public Function GetConstituentMultiplierToPounds(ByVal aCons As String) As Double
         Dim lConMult As Double = 1.0
-        Dim lLowerCaseCons As String = aCons.ToLowerInvariant
-        Select Case lLowerCaseCons
+        Select Case aCons.ToLowerInvariant
             Case "sed", "sediment" : lConMult = 2000
             Case Else
                 Logger.Dbg("Unknown constituent multiplier, assuming already in pounds: " & aCons)
@@ -1225,8 +1224,8 @@ Public Module modUCI
     Public Sub GetSandSiltClayPartitions(ByVal aConstituent As String, _
                                          ByRef aPSand As Double, ByRef aPSilt As Double, ByRef aPClay As Double, _
                                          ByRef aISand As Double, ByRef aISilt As Double, ByRef aIClay As Double)
-        Dim lConsPart As String = ""
-        Dim lGQID As Integer = 0
+        Dim lTargetMember As String = ""
+        Dim lGQualIndex As Integer = 0
         aPSand = 0
         aPSilt = 0
         aPClay = 0
@@ -1235,11 +1234,11 @@ Public Module modUCI
         aIClay = 0
 
         If aConstituent = "SED" OrElse aConstituent.ToUpper = "SEDIMENT" Then
-            lConsPart = "ISED"
+            lTargetMember = "ISED"
         Else 'index aConstituent as a constituent option for GQ constituents
-            lConsPart = "ISQAL"
+            lTargetMember = "ISQAL"
         End If
-        If lConsPart = "ISQAL" Then
+        If lTargetMember = "ISQAL" Then
             If UCIFile.OpnBlks("RCHRES").Count > 0 Then
                 ' Only the first RCHRES is read, so all reaches are taken to number their
                 ' qualities the same way. An unknown name leaves the number at 0.
@@ -1253,12 +1252,12 @@ Public Module modUCI
                         If lNGQuals > 0 Then
                             lTable = lReachOper.Tables("GQ-QALDATA")
                             If lTable IsNot Nothing Then
-                                If aConstituent = lTable.Parms("GQID").Value Then lGQID = 1
+                                If aConstituent = lTable.Parms("GQID").Value Then lGQualIndex = 1
                             End If
                             For lgqual As Integer = 2 To lNGQuals
                                 lTable = lReachOper.Tables("GQ-QALDATA:" & lgqual.ToString)
                                 If lTable IsNot Nothing Then
-                                    If aConstituent = lTable.Parms("GQID").Value Then lGQID = lgqual
+                                    If aConstituent = lTable.Parms("GQID").Value Then lGQualIndex = lgqual
                                 End If
                             Next
                         End If
@@ -1268,8 +1267,8 @@ Public Module modUCI
         End If
 
         For Each lMassLink As atcUCI.HspfMassLink In UCIFile.MassLinks
-            If lMassLink.Target.Member = lConsPart Then
-                If lMassLink.Target.MemSub2 = lGQID Then
+            If lMassLink.Target.Member = lTargetMember Then
+                If lMassLink.Target.MemSub2 = lGQualIndex Then
                     If lMassLink.Source.VolName = "PERLND" And lMassLink.Target.MemSub1 = 1 Then
                         aPSand = lMassLink.MFact
                     ElseIf lMassLink.Source.VolName = "PERLND" And lMassLink.Target.MemSub1 = 2 Then
@@ -1526,11 +1525,9 @@ Public Module modUCI
 
     Private Function SetBmpRemovalX(ByVal aUCI As atcUCI.HspfUci, ByVal aBmpId As Integer, ByVal aCons As String, ByVal aFrac As Double) As Boolean
         'return true when success in set for given aBmpId, aCons
-        Dim lSuccess As Boolean = False
         Dim lBmpBlk As atcUCI.HspfOpnBlk = aUCI.OpnBlks("BMPRAC")
         Dim lOper As atcUCI.HspfOperation = lBmpBlk.OperFromID(aBmpId)
-        lSuccess = SetBmpRemoval(lOper, aCons, aFrac)
-        Return lSuccess
+        Return SetBmpRemoval(lOper, aCons, aFrac)
     End Function
 
     ''' <summary>Check for aCons as named constituent in sus_wq_opt. Check if gq-frac 
@@ -2018,14 +2015,14 @@ Public Module modUCI
 
     ''' <summary>Put schematic blocks and connect with PERLND and RCHRES</summary>
     Private Function SetAllBmpAreaPercent(ByVal aBMPOpId As Integer, ByVal aRchOpId As Integer, ByVal aPercent As Double) As Double
-        Dim lPerlndImplndIdList As New atcUtility.atcCollection
+        Dim lPerlndIdList As New atcUtility.atcCollection
         For Each lConnection As atcUCI.HspfConnection In UCIFile.Connections
             If lConnection.Typ = 3 Then
                 If (lConnection.Target.Opn.Id = aRchOpId And lConnection.Target.Opn.Name = "RCHRES" OrElse _
                     lConnection.Target.Opn.Id = aBMPOpId And lConnection.Target.Opn.Name = "BMPRAC") And _
                    lConnection.Source.Opn.Name = "PERLND" Then
-                    If Not lPerlndImplndIdList.Contains(lConnection.Source.Opn.Id) Then
-                        lPerlndImplndIdList.Add(lConnection.Source.Opn.Id)
+                    If Not lPerlndIdList.Contains(lConnection.Source.Opn.Id) Then
+                        lPerlndIdList.Add(lConnection.Source.Opn.Id)
                     End If
                 End If
             End If
@@ -2045,14 +2042,11 @@ Public Module modUCI
         Next
 
         Dim lRetSetBmpArea As Double = 0
-        Dim lSetBmpArea As Double = 0
-        For Each lOpId As Integer In lPerlndImplndIdList
-            lSetBmpArea = SetBmpAreaPercent("PERLND", lOpId, aBMPOpId, aRchOpId, aPercent)
-            lRetSetBmpArea += lSetBmpArea
+        For Each lOpId As Integer In lPerlndIdList
+            lRetSetBmpArea += SetBmpAreaPercent("PERLND", lOpId, aBMPOpId, aRchOpId, aPercent)
         Next
         For Each lOpId As Integer In lImplndIdList
-            lSetBmpArea = SetBmpAreaPercent("IMPLND", lOpId, aBMPOpId, aRchOpId, aPercent)
-            lRetSetBmpArea += lSetBmpArea
+            lRetSetBmpArea += SetBmpAreaPercent("IMPLND", lOpId, aBMPOpId, aRchOpId, aPercent)
         Next
 
         Return lRetSetBmpArea 'should match the number passed in 
@@ -2066,10 +2060,10 @@ Public Module modUCI
         ' When aUpstreamOper has several connections to this BMPRAC, the last one decides the
         ' masslink. If there is none the id stays 0, no masslink row matches, and the name lookup
         ' falls through to the later branches.
-        For Each lContributingReach As atcUCI.HspfConnection In aUpstreamOper.Targets
-            If lContributingReach.Target.VolName = "BMPRAC" And lContributingReach.Target.VolId = aBMPId Then
+        For Each lConnection As atcUCI.HspfConnection In aUpstreamOper.Targets
+            If lConnection.Target.VolName = "BMPRAC" And lConnection.Target.VolId = aBMPId Then
                 'get the right masslink 
-                lMassLinkId = lContributingReach.MassLink
+                lMassLinkId = lConnection.MassLink
             End If
         Next
         Dim lMemberName As String = ""
@@ -2306,8 +2300,7 @@ Public Module modUCI
         'if this uci file has more than 1 wdm this will not necessarily work
         Dim lTGTWDMFilename As String = GetExtTargetsWDM()
         Dim lUCIFolder As String = IO.Path.GetDirectoryName(UCIFilename)
-        Dim lFileCount As Integer = lFBlock.Count
-        For lFileIndex As Integer = 1 To lFileCount
+        For lFileIndex As Integer = 1 To lFBlock.Count
             Dim lFile As atcUCI.HspfFile = lFBlock.Value(lFileIndex)
             Dim lFileName As String = lFile.Name.Trim
             If lFileName.ToLower.EndsWith(".wdm") Then
@@ -2404,8 +2397,7 @@ Public Module modUCI
         ' TSTYPE is the first four characters of the name, for example "flow" or "sedi".
         ' AddSustainTimeseriesAsExtSource picks the SAME transform when this equals FLOW in any
         ' case.
-        Dim lConsPart As String = atcUtility.modString.SafeSubstring(aConName, 0, 4)
-        lNewTS.Attributes.SetValue("TSTYPE", lConsPart)
+        lNewTS.Attributes.SetValue("TSTYPE", atcUtility.modString.SafeSubstring(aConName, 0, 4))
         ' The series is saved before any connection is added. AddSustainTimeseriesAsExtSource
         ' takes the source dataset number and file from the series' ID and Data Source attributes.
         ' ExistRenumber is passed for a dataset number clash.
@@ -2609,9 +2601,9 @@ Public Module modUCI
                             lTargetSub1 = lgno
                             AddSustainTimeseriesAsExtSource(lNewTS, lMultFact, lTargetRchId, lTargetGroup, lTargetMember, lTargetSub1, lTargetSub2)
                         Else
-                            Dim lTsDissolvedAdsorbed As atcData.atcTimeseries = lTsFromMasslink.Clone
-                            Dim lTsTotalAdsorbed As atcData.atcTimeseries = lTsToMasslink.Clone
-                            For lIndexIntoTS As Integer = 1 To lTsDissolvedAdsorbed.numValues
+                            Dim lTsDissolved As atcData.atcTimeseries = lTsFromMasslink.Clone
+                            Dim lTsAdsorbed As atcData.atcTimeseries = lTsToMasslink.Clone
+                            For lIndexIntoTS As Integer = 1 To lTsDissolved.numValues
                                 Dim lFraction As Double = 1.0
                                 If aSedimentTS Is Nothing Then
                                     If Not AlreadyWarned.Contains(aConName) Then
@@ -2623,9 +2615,9 @@ Public Module modUCI
                                     ' 1e-7. Elsewhere the fraction stays 1 and the whole value
                                     ' goes to the dissolved input.
                                     If aSedimentTS.Value(lIndexIntoTS) / 2000 > 0.0000001 Then
-                                        Dim lDissolvedValue As Double = lTsDissolvedAdsorbed.Value(lIndexIntoTS)
+                                        Dim lDissolvedValue As Double = lTsDissolved.Value(lIndexIntoTS)
                                         If Math.Abs(lDissolvedValue) > 1.0E-30 Then
-                                            Dim lTotalValue As Double = lDissolvedValue + lTsTotalAdsorbed.Value(lIndexIntoTS)
+                                            Dim lTotalValue As Double = lDissolvedValue + lTsAdsorbed.Value(lIndexIntoTS)
                                             If Math.Abs(lTotalValue) > 1.0E-30 Then
                                                 ' Example: a summed dissolved value of 3 and another
                                                 ' value of 1 give a fraction of 0.75. An optimised
@@ -2638,14 +2630,14 @@ Public Module modUCI
                                 End If
                                 ' Steps are paired by index, so lNewTS has to cover the same steps
                                 ' as the summed loading series.
-                                lTsDissolvedAdsorbed.Value(lIndexIntoTS) = lFraction * lNewTS.Value(lIndexIntoTS)
-                                lTsTotalAdsorbed.Value(lIndexIntoTS) = (1.0 - lFraction) * lNewTS.Value(lIndexIntoTS)
+                                lTsDissolved.Value(lIndexIntoTS) = lFraction * lNewTS.Value(lIndexIntoTS)
+                                lTsAdsorbed.Value(lIndexIntoTS) = (1.0 - lFraction) * lNewTS.Value(lIndexIntoTS)
                             Next
-                            aWDMToSaveIn.AddDataSet(lTsDissolvedAdsorbed, atcData.atcDataSource.EnumExistAction.ExistRenumber)
-                            aWDMToSaveIn.AddDataSet(lTsTotalAdsorbed, atcData.atcDataSource.EnumExistAction.ExistRenumber)
+                            aWDMToSaveIn.AddDataSet(lTsDissolved, atcData.atcDataSource.EnumExistAction.ExistRenumber)
+                            aWDMToSaveIn.AddDataSet(lTsAdsorbed, atcData.atcDataSource.EnumExistAction.ExistRenumber)
                             lTargetMember = "IDQAL"
                             lTargetSub1 = lgno
-                            AddSustainTimeseriesAsExtSource(lTsDissolvedAdsorbed, lMultFact, lTargetRchId, lTargetGroup, lTargetMember, lTargetSub1, lTargetSub2)
+                            AddSustainTimeseriesAsExtSource(lTsDissolved, lMultFact, lTargetRchId, lTargetGroup, lTargetMember, lTargetSub1, lTargetSub2)
 
                             lTargetMember = "ISQAL"
                             lTargetSub1 = 1
@@ -2653,17 +2645,17 @@ Public Module modUCI
                             ' The attached part is sent three times, to sand, silt and clay, with
                             ' the partition fractions as multipliers.
                             lMultFact = aPSand
-                            AddSustainTimeseriesAsExtSource(lTsTotalAdsorbed, lMultFact, lTargetRchId, lTargetGroup, lTargetMember, lTargetSub1, lTargetSub2)
+                            AddSustainTimeseriesAsExtSource(lTsAdsorbed, lMultFact, lTargetRchId, lTargetGroup, lTargetMember, lTargetSub1, lTargetSub2)
                             lTargetMember = "ISQAL"
                             lTargetSub1 = 2
                             lTargetSub2 = lgno
                             lMultFact = aPSilt
-                            AddSustainTimeseriesAsExtSource(lTsTotalAdsorbed, lMultFact, lTargetRchId, lTargetGroup, lTargetMember, lTargetSub1, lTargetSub2)
+                            AddSustainTimeseriesAsExtSource(lTsAdsorbed, lMultFact, lTargetRchId, lTargetGroup, lTargetMember, lTargetSub1, lTargetSub2)
                             lTargetMember = "ISQAL"
                             lTargetSub1 = 3
                             lTargetSub2 = lgno
                             lMultFact = aPClay
-                            AddSustainTimeseriesAsExtSource(lTsTotalAdsorbed, lMultFact, lTargetRchId, lTargetGroup, lTargetMember, lTargetSub1, lTargetSub2)
+                            AddSustainTimeseriesAsExtSource(lTsAdsorbed, lMultFact, lTargetRchId, lTargetGroup, lTargetMember, lTargetSub1, lTargetSub2)
                         End If
                         ' "DQAL" or "DQAL:n" is mapped by SetBmpRemoval to the GQ-FRAC or
                         ' GQ-FRAC:n table of this BMPRAC.
@@ -2689,11 +2681,11 @@ Public Module modUCI
         Dim lDataFileName As String = ""
         ' With no series, the time-unit code defaults to 4 and the dataset id to 0.
         If aTs Is Nothing Then
-            lTscode = 4
+            lTscode = atcUtility.atcTimeUnit.TUDay
         Else
             lId = aTs.Attributes.GetValue("ID")
             lTstype = aTs.Attributes.GetValue("TSTYPE")
-            lTscode = aTs.Attributes.GetValue("tu", 4)
+            lTscode = aTs.Attributes.GetValue("tu", atcUtility.atcTimeUnit.TUDay)
             lDataFileName = aTs.Attributes.GetValue("Data Source")
 
         End If
@@ -2702,13 +2694,13 @@ Public Module modUCI
             lTran = "SAME"
         Else
             'set the transform code based on the DELT, and the tcode of the source
-            Dim ltdefcode As Integer = 3
+            Dim ltdefcode As Integer = atcUtility.atcTimeUnit.TUHour
             ' ltdefcode is the time-unit code the run step is taken to match: 3, or 4 when DELT is
             ' 1440 minutes (one day). A coarser series is divided (DIV), an equal one is passed
             ' unchanged (SAME) and a finer one is summed (SUM). For example, a series with code 4
             ' in a run with DELT 60 gets DIV.
             If UCIFile.OpnSeqBlock.Delt = 1440 Then
-                ltdefcode = 4
+                ltdefcode = atcUtility.atcTimeUnit.TUDay
             End If
             If lTscode > ltdefcode Then
                 lTran = "DIV"
@@ -2728,40 +2720,39 @@ Public Module modUCI
 
         Dim lSourceFromPath As String = ""
 
-        Dim lFBlock1 As atcUCI.HspfFilesBlk = UCIFile.FilesBlock
-        Dim lFileCount1 As Integer = lFBlock1.Count
-        For lFileIndex As Integer = 1 To lFileCount1
+        Dim lFBlock As atcUCI.HspfFilesBlk = UCIFile.FilesBlock
+        For lFileIndex As Integer = 1 To lFBlock.Count
             ' The source volume name is the FILES block type, for example WDM1, of the first entry
             ' whose bare file name matches. The comparison ignores case.
-            If atcUtility.modFile.FilenameNoPath(lFBlock1.Value(lFileIndex).Name.Trim).ToUpper = lDataFileName Then
-                lSourceFromPath = lFBlock1.Value(lFileIndex).Typ
+            If atcUtility.modFile.FilenameNoPath(lFBlock.Value(lFileIndex).Name.Trim).ToUpper = lDataFileName Then
+                lSourceFromPath = lFBlock.Value(lFileIndex).Typ
                 Exit For
             End If
         Next
 
-        Dim lStartOper As atcUCI.HspfOperation = UCIFile.OpnBlks("RCHRES").OperFromID(aTargetId)
+        Dim lTargetOper As atcUCI.HspfOperation = UCIFile.OpnBlks("RCHRES").OperFromID(aTargetId)
 
-        Dim lNewCon5 As New atcUCI.HspfConnection
-        lNewCon5.Uci = UCIFile
-        lNewCon5.Typ = 1
-        lNewCon5.Source.VolName = lSourceFromPath
-        lNewCon5.Source.VolId = lId
-        lNewCon5.Source.Member = lTstype
-        lNewCon5.Source.MemSub1 = 1
-        lNewCon5.Ssystem = "ENGL"
-        lNewCon5.Sgapstrg = ""
-        lNewCon5.MFact = aMfact
-        lNewCon5.Tran = lTran
-        lNewCon5.Target.VolName = "RCHRES"
-        lNewCon5.Target.VolId = aTargetId
-        lNewCon5.Target.Group = aTargetGroup
-        lNewCon5.Target.Member = aTargetMember
-        lNewCon5.Target.MemSub1 = aTargetSub1
-        lNewCon5.Target.MemSub2 = aTargetSub2
-        lNewCon5.Comment = ""
-        lNewCon5.Target.Opn = lStartOper
-        UCIFile.Connections.Add(lNewCon5)
-        lStartOper.Sources.Add(lNewCon5)
+        Dim lNewConnection As New atcUCI.HspfConnection
+        lNewConnection.Uci = UCIFile
+        lNewConnection.Typ = 1
+        lNewConnection.Source.VolName = lSourceFromPath
+        lNewConnection.Source.VolId = lId
+        lNewConnection.Source.Member = lTstype
+        lNewConnection.Source.MemSub1 = 1
+        lNewConnection.Ssystem = "ENGL"
+        lNewConnection.Sgapstrg = ""
+        lNewConnection.MFact = aMfact
+        lNewConnection.Tran = lTran
+        lNewConnection.Target.VolName = "RCHRES"
+        lNewConnection.Target.VolId = aTargetId
+        lNewConnection.Target.Group = aTargetGroup
+        lNewConnection.Target.Member = aTargetMember
+        lNewConnection.Target.MemSub1 = aTargetSub1
+        lNewConnection.Target.MemSub2 = aTargetSub2
+        lNewConnection.Comment = ""
+        lNewConnection.Target.Opn = lTargetOper
+        UCIFile.Connections.Add(lNewConnection)
+        lTargetOper.Sources.Add(lNewConnection)
     End Sub
 
     ''' <summary>
@@ -2769,16 +2760,15 @@ Public Module modUCI
     ''' when there is none.
     ''' </summary>
     Public Function GetExtTargetsWDM() As String
-        Dim lArray As String = ""
+        Dim lVolName As String = ""
         For Each lOper As atcUCI.HspfOperation In UCIFile.OpnBlks("RCHRES").Ids
             For Each lConnection As atcUCI.HspfConnection In lOper.Targets
                 If lConnection.Target.VolName.StartsWith("WDM") Then
-                    lArray = lConnection.Target.VolName
+                    lVolName = lConnection.Target.VolName
                     'get the file name and return that
                     Dim lFBlock As atcUCI.HspfFilesBlk = UCIFile.FilesBlock
-                    Dim lFileCount As Integer = lFBlock.Count
-                    For lFileIndex As Integer = 1 To lFileCount
-                        If lFBlock.Value(lFileIndex).Typ = lArray Then
+                    For lFileIndex As Integer = 1 To lFBlock.Count
+                        If lFBlock.Value(lFileIndex).Typ = lVolName Then
                             Return lFBlock.Value(lFileIndex).Name.Trim
                         End If
                     Next
@@ -2792,17 +2782,16 @@ Public Module modUCI
     ''' Returns the file of the first PREC met segment source found on any reach, or "".
     ''' </summary>
     Public Function GetMetWDM() As String
-        Dim lArray As String = ""
+        Dim lVolName As String = ""
         'loop through the met segment records of the reaches
         For Each lOper As atcUCI.HspfOperation In UCIFile.OpnBlks("RCHRES").Ids
             For Each lMetSeg As atcUCI.HspfMetSegRecord In lOper.MetSeg.MetSegRecs
                 If lMetSeg.Name = "PREC" Then
-                    lArray = lMetSeg.Source.VolName
+                    lVolName = lMetSeg.Source.VolName
                     'get the file name and return that
                     Dim lFBlock As atcUCI.HspfFilesBlk = UCIFile.FilesBlock
-                    Dim lFileCount As Integer = lFBlock.Count
-                    For lFileIndex As Integer = 1 To lFileCount
-                        If lFBlock.Value(lFileIndex).Typ = lArray Then
+                    For lFileIndex As Integer = 1 To lFBlock.Count
+                        If lFBlock.Value(lFileIndex).Typ = lVolName Then
                             Return lFBlock.Value(lFileIndex).Name.Trim
                         End If
                     Next
@@ -2817,17 +2806,16 @@ Public Module modUCI
     ''' entries are left unchanged.
     ''' </summary>
     Public Sub SetMetWDM(ByVal aNewMetWDMFileName As String)
-        Dim lArray As String = ""
+        Dim lVolName As String = ""
         'loop through the met segment records of the reaches
         For Each lOper As atcUCI.HspfOperation In UCIFile.OpnBlks("RCHRES").Ids
             For Each lMetSeg As atcUCI.HspfMetSegRecord In lOper.MetSeg.MetSegRecs
                 If lMetSeg.Name = "PREC" Then
-                    lArray = lMetSeg.Source.VolName
+                    lVolName = lMetSeg.Source.VolName
                     'set the file name
                     Dim lFBlock As atcUCI.HspfFilesBlk = UCIFile.FilesBlock
-                    Dim lFileCount As Integer = lFBlock.Count
-                    For lFileIndex As Integer = 1 To lFileCount
-                        If lFBlock.Value(lFileIndex).Typ = lArray Then
+                    For lFileIndex As Integer = 1 To lFBlock.Count
+                        If lFBlock.Value(lFileIndex).Typ = lVolName Then
                             lFBlock.Value(lFileIndex).Name = aNewMetWDMFileName
                             Return
                         End If
