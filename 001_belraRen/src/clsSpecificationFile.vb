@@ -262,12 +262,12 @@ Public Class clsSpecificationFile : Inherits atcWorkbook
             ' contiguous. A reach split over two blocks returns only its first block.
             Dim lRow As Integer = lStartRow 'This relies on BMPs being sorted by subbasin number
             Dim lCurrentReachID As String = ""
-            Dim lChangingReachID As String = ""
-            Dim lBMPname As String = Nothing
+            Dim lCurrentBMPName As String = ""
+            Dim lBMPSiteName As String = Nothing
             Dim lFoundCurrentReachID As Boolean = False
 
             Dim lReachIDtemp As String
-            Dim lEvaluateID As String
+            Dim lRowBMPName As String
             Dim lExpectedEndOfBMPs As String = SectionEnd & SectionBMPs
 
             Do
@@ -292,31 +292,31 @@ Public Class clsSpecificationFile : Inherits atcWorkbook
                 Else
                     lFoundCurrentReachID = True
 
-                    lEvaluateID = SpecificationWorksheet.Value(lRow, BMPColumns.BMPName)
+                    lRowBMPName = SpecificationWorksheet.Value(lRow, BMPColumns.BMPName)
 
                     ' A new name in column 2 marks a BMP header row. Land-use rows repeat the
                     ' same name and heading rows leave it blank, so both fall to the Else
                     ' branch.
-                    If Not String.IsNullOrEmpty(lEvaluateID) AndAlso lEvaluateID <> lChangingReachID Then
-                        lChangingReachID = lEvaluateID
-                        lBMPname = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", lChangingReachID, "cBMPSITE")
-                        ' When no cBMPSITE is found, lBMPname stays empty and every land-use
+                    If Not String.IsNullOrEmpty(lRowBMPName) AndAlso lRowBMPName <> lCurrentBMPName Then
+                        lCurrentBMPName = lRowBMPName
+                        lBMPSiteName = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", lCurrentBMPName, "cBMPSITE")
+                        ' When no cBMPSITE is found, lBMPSiteName stays empty and every land-use
                         ' row under this BMP is skipped.
-                        If String.IsNullOrEmpty(lBMPname) Then
-                            Logger.Dbg("ReadBMPIDs: did not find ID for " & lChangingReachID)
+                        If String.IsNullOrEmpty(lBMPSiteName) Then
+                            Logger.Dbg("ReadBMPIDs: did not find ID for " & lCurrentBMPName)
                         End If
                     Else
                         'Now this should be a land use within the same BMPName as the previous one
-                        If Not String.IsNullOrEmpty(lBMPname) Then
+                        If Not String.IsNullOrEmpty(lBMPSiteName) Then
                             ' The "Reach Total" rows at the end of each reach hold area sums,
                             ' not BMP units.
-                            If lChangingReachID <> SectionReachTotal Then
-                                Dim lDDArea As String = SpecificationWorksheet.Value(lRow, LandUseColumns.MaxBMPUnits)
-                                Dim lDDAreaDbl As Double = 0.0
+                            If lCurrentBMPName <> SectionReachTotal Then
+                                Dim lMaxUnitsText As String = SpecificationWorksheet.Value(lRow, LandUseColumns.MaxBMPUnits)
+                                Dim lMaxUnits As Double = 0.0
                                 ' The heading row holds the text "MaxBMPUnits" in this column,
                                 ' which fails TryParse. Rows with 0 units are left out as
                                 ' well.
-                                If Double.TryParse(lDDArea, lDDAreaDbl) AndAlso lDDAreaDbl > 0.0 Then
+                                If Double.TryParse(lMaxUnitsText, lMaxUnits) AndAlso lMaxUnits > 0.0 Then
                                     ' On land-use rows column 3 is LandUseColumns.LandUseName,
                                     ' the same column as BMPColumns.Downstream. Requiring a
                                     ' colon drops the "LandUseName" heading and the "Total"
@@ -325,7 +325,7 @@ Public Class clsSpecificationFile : Inherits atcWorkbook
                                     If Not String.IsNullOrEmpty(LUName) AndAlso LUName.Contains(":") Then
                                         ' "I:12:Roads" becomes "I:12".
                                         LUName = TrimLandUseDescription(LUName)
-                                        lBmpNames.Add(lChangingReachID & "-" & LUName, lBMPname & "_" & LUName)
+                                        lBmpNames.Add(lCurrentBMPName & "-" & LUName, lBMPSiteName & "_" & LUName)
                                     End If
                                 End If
                             End If
@@ -474,15 +474,15 @@ lSaveAs:
                     .Cells(iRow, iCol) = lColumn
                 Next
 
-                Dim lMaxDrainAreaForBmp As New atcCollection
-                Dim lMaxFootprintForBmp As New atcCollection
-                Dim lLandUseTitle As String = ""
+                Dim lDrainageAreaCells As New atcCollection
+                Dim lFootprintCells As New atcCollection
+                Dim lCellList As String = ""
                 Dim lFirstRowLandUse As Integer = -99
                 Dim lLongestBmpName As Integer = -99
                 Dim lLongestLandUseName As Integer = -99
                 Dim lAreaFormat As String = "0.00"
-                Dim lBmpRow As Integer = -1
-                Dim lLandUseRow As Integer = -1
+                Dim lBmpracID As Integer = -1
+                Dim lRchID As Integer = -1
                 Dim lSubCount As Integer = 0
                 Dim lProgressCount As Integer = 0
                 ' This is a progress estimate with one step per BMP block and per Reach Total
@@ -490,17 +490,17 @@ lSaveAs:
                 Dim lEstimatedCount As Integer = aSelectedSubbasins.Count + aSelectedBMPs.Count
                 If Not BMPSpreadsheet Is Nothing Then
                     For Each lSubBasin As String In aSelectedSubbasins
-                        ' For an integer subbasin lBmpRow is -1, so areas come from the reach
+                        ' For an integer subbasin lBmpracID is -1, so areas come from the reach
                         ' number. For a BMPRAC ID they come from the BMPRAC number.
-                        GetBmpracRchIds(lSubBasin, " ", lBmpRow, lLandUseRow)
-                        Dim lExistingBMPsAndAreas As atcCollection = Nothing
-                        If lBmpRow > 0 Then
-                            lExistingBMPsAndAreas = GetBmpAreas(lBmpRow)
+                        GetBmpracRchIds(lSubBasin, " ", lBmpracID, lRchID)
+                        Dim lUciLandUseAreas As atcCollection = Nothing
+                        If lBmpracID > 0 Then
+                            lUciLandUseAreas = GetBmpAreas(lBmpracID)
                         Else
-                            lExistingBMPsAndAreas = GetBmpAreas(lLandUseRow)
+                            lUciLandUseAreas = GetBmpAreas(lRchID)
                         End If
-                        If Not lExistingBMPsAndAreas Is Nothing Then
-                            lEstimatedCount += lExistingBMPsAndAreas.Count
+                        If Not lUciLandUseAreas Is Nothing Then
+                            lEstimatedCount += lUciLandUseAreas.Count
                         End If
                     Next
                     Dim lSuitableLandUses As List(Of String) = BMPSpreadsheet.GetBMP_Landuse(aSelectedBMPs)
@@ -512,27 +512,26 @@ lSaveAs:
                         If aSelectedSubbasins.Count > 1 Then
                             Logger.Status("Writing subbasin '" & lSubBasin & "' [" & lSubCount & " of " & aSelectedSubbasins.Count & "]", True)
                         End If
-                        GetBmpracRchIds(lSubBasin, " ", lBmpRow, lLandUseRow)
-                        Dim lExistingBMPsAndAreas As atcCollection = Nothing
-                        If lBmpRow > 0 Then
-                            lExistingBMPsAndAreas = GetBmpAreas(lBmpRow)
+                        GetBmpracRchIds(lSubBasin, " ", lBmpracID, lRchID)
+                        Dim lUciLandUseAreas As atcCollection = Nothing
+                        If lBmpracID > 0 Then
+                            lUciLandUseAreas = GetBmpAreas(lBmpracID)
                         Else
-                            lExistingBMPsAndAreas = GetBmpAreas(lLandUseRow)
+                            lUciLandUseAreas = GetBmpAreas(lRchID)
                         End If
                         ' Subbasins without land-use areas get no BMPs rows, but they still
                         ' get Constituents rows.
-                        If lExistingBMPsAndAreas Is Nothing Then
+                        If lUciLandUseAreas Is Nothing Then
                             Continue For
                         End If
-                        Dim lCombinedBMPsAndUnits As New atcCollection
-                        Dim lExistingBMPs As New SortedSet(Of String)
+                        Dim lBmpConnections As New atcCollection
+                        Dim lLandUseNames As New SortedSet(Of String)
                         ' SortedSet sorts the land-use names and drops duplicates. Land-use
                         ' rows are written in this order under every BMP.
-                        For Each lLandUseID As String In lExistingBMPsAndAreas.Keys()
-                            lExistingBMPs.Add(lLandUseID)
+                        For Each lLandUseID As String In lUciLandUseAreas.Keys()
+                            lLandUseNames.Add(lLandUseID)
                         Next
-                        Dim lLandUseAreas As New atcCollection
-                        lLandUseAreas = lExistingBMPsAndAreas.Clone
+                        Dim lLandUseAreas As atcCollection = lUciLandUseAreas.Clone
                         Dim lLandUseDesignations As New atcCollection
                         ' With an available-lands table, every land use's available area
                         ' starts at 0 and is filled from the table. Its fields are used as: 1
@@ -548,7 +547,7 @@ lSaveAs:
                             Dim lLongValue() As Object = {lSubBasin}
                             While aAvailableLands.FindMatch(lField, lString, lLongValue, False, aAvailableLands.CurrentRecord, -1)
                                 Dim lLuName As String = aAvailableLands.Value(3)
-                                For Each landUse As String In lExistingBMPs
+                                For Each landUse As String In lLandUseNames
                                     If landUse.StartsWith(aAvailableLands.Value(2)) AndAlso landUse.Contains(lLuName) Then
                                         lLandUseAreas.ItemByKey(landUse) = CDbl(aAvailableLands.Value(4))
                                         If aAvailableLands.Value(5) = "*" Then
@@ -569,7 +568,7 @@ lSaveAs:
                         End If
                         Dim lBmpsAvailableByLandUse As New atcCollection
                         Dim lMaxBMPsAvailableByLandUse As New atcCollection
-                        Dim lAvailableLandUsesByBMP As New atcCollection
+                        Dim lFittingBMPsByLandUse As New atcCollection
                         Dim lSuitableBMPLUcombos As New atcCollection
                         Dim lLandUsesByBMP As New atcCollection
                         Dim nSuitableBMPsByLandUse As Integer = 0
@@ -578,7 +577,7 @@ lSaveAs:
                         ' BMPs share each land use and how many land uses each BMP has. A BMP
                         ' with no land use gets no block below.
                         For Each lBmpName As String In aSelectedBMPs
-                            For Each lLU As String In lExistingBMPs
+                            For Each lLU As String In lLandUseNames
                                 If BMPIsSuitable(lBmpName, lLU, lSuitableLandUses) Then
                                     ' Designations are tested with String.Contains, so "Pond"
                                     ' also matches a designation that lists only "WetPond".
@@ -597,22 +596,22 @@ lSaveAs:
                         ' an area of 30 shared by 3 BMPs gives each 10. A BMP whose DDAREA
                         ' does not parse is left out of this pass.
                         For Each lBmpName As String In aSelectedBMPs
-                            Dim sDDA As String = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", lBmpName, "DDAREA")
+                            Dim sDDA As String = BMPSpreadsheet.GetColumnValue(clsBMPSpreadsheet.eColumn.DDAreaImpervious, "BMPNAME", lBmpName, "DDAREA")
                             Dim lDDA As Double = 0.0
                             If Double.TryParse(sDDA, lDDA) Then
                                 Dim lFootprint As Double = BMPSpreadsheet.GetBMPFootprint(lBmpName)
-                                For Each lLU As String In lExistingBMPs
+                                For Each lLU As String In lLandUseNames
                                     If BMPIsSuitable(lBmpName, lLU, lSuitableLandUses) Then
-                                        Dim iLU As Integer = lExistingBMPsAndAreas.Keys.IndexOf(lLU)
+                                        Dim iLU As Integer = lUciLandUseAreas.Keys.IndexOf(lLU)
                                         If iLU >= 0 AndAlso lBmpsAvailableByLandUse.Keys.Contains(lLU) Then
                                             ' With a table, lBmpsAvailableByLandUse counts only
                                             ' designated BMPs, so the split is among those.
-                                            Dim lDrainAreaForBMP As Double = lExistingBMPsAndAreas.ItemByIndex(iLU) / lBmpsAvailableByLandUse.ItemByKey(lLU)
+                                            Dim lDrainAreaForBMP As Double = lUciLandUseAreas.ItemByIndex(iLU) / lBmpsAvailableByLandUse.ItemByKey(lLU)
                                             Dim lMaxUnits As Integer = ComputeMaxUnits(lFootprint, lDDA, lDrainAreaForBMP)
                                             If lMaxUnits > 0 Then
                                                 If aAvailableLands Is Nothing Or _
                                                     (lLandUseDesignations.Keys.Contains(lLU) AndAlso lLandUseDesignations.ItemByKey(lLU).ToString.Contains(lBmpName)) Then
-                                                    lAvailableLandUsesByBMP.Increment(lLU)
+                                                    lFittingBMPsByLandUse.Increment(lLU)
                                                     lSuitableBMPLUcombos.Add(lBmpName & lLU)
                                                     lMaxBMPsAvailableByLandUse.Increment(lLU)
                                                 End If
@@ -638,29 +637,29 @@ lSaveAs:
                         ' These collect, per land use, the D and E cell addresses of its rows
                         ' under every BMP of this subbasin, such as "D12,D20,". The Reach
                         ' Total sums below use them.
-                        lMaxDrainAreaForBmp.Clear()
-                        lMaxFootprintForBmp.Clear()
-                        Dim DDARowF As String = ""
-                        Dim FootRowG As String = ""
+                        lDrainageAreaCells.Clear()
+                        lFootprintCells.Clear()
+                        Dim lDDACell As String = ""
+                        Dim lFootprintCell As String = ""
                         For Each BmpName As String In aSelectedBMPs
                             If lLandUsesByBMP.Keys.Contains(BmpName) Then
                                 iRow += 1
                                 If BmpName.Length > lLongestBmpName Then lLongestBmpName = BmpName.Length
-                                Dim sDDA As String = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", BmpName, "DDAREA")
+                                Dim sDDA As String = BMPSpreadsheet.GetColumnValue(clsBMPSpreadsheet.eColumn.DDAreaImpervious, "BMPNAME", BmpName, "DDAREA")
                                 Dim lDDA As Double = 0.0
                                 Double.TryParse(sDDA, lDDA)
                                 Dim lFootprint As Double = BMPSpreadsheet.GetBMPFootprint(BmpName)
                                 .Cells(iRow, BMPColumns.Rchres) = lSubBasin
                                 .Cells(iRow, BMPColumns.BMPName) = BmpName
-                                .Cells(iRow, BMPColumns.Downstream) = BMPDownstreamDefault(BmpName, aSelectedBMPs, lSuitableBMPTrains, lCombinedBMPsAndUnits)
+                                .Cells(iRow, BMPColumns.Downstream) = BMPDownstreamDefault(BmpName, aSelectedBMPs, lSuitableBMPTrains, lBmpConnections)
                                 .Cells(iRow, BMPColumns.BMPUnitArea) = sDDA
                                 .Cells(iRow, BMPColumns.BMPFootprint) = DoubleToString(lFootprint, 8, "0.########", Nothing, "#", 5)
                                 If lLaunchExcel Then
                                     ' These are absolute addresses of this BMP's DDAREA and
                                     ' footprint cells, used by every land-use formula under
                                     ' it.
-                                    DDARowF = "$D$" & iRow
-                                    FootRowG = "$E$" & iRow
+                                    lDDACell = "$D$" & iRow
+                                    lFootprintCell = "$E$" & iRow
                                     ProcessCell(lSpecWorksheet, .Cells(iRow, BMPColumns.BMPUnitArea), "", pCellColorBMPDB)
                                     ProcessCell(lSpecWorksheet, .Cells(iRow, BMPColumns.BMPFootprint), "", pCellColorBMPDB)
                                 End If
@@ -674,7 +673,7 @@ lSaveAs:
                                     iCol += 1
                                     ' Headings start at column 3. Columns 1 and 2 stay blank,
                                     ' so readers carry on the reach and BMP of the row above.
-                                    If iCol > 2 Then
+                                    If iCol > LandUseColumns.BMPName Then
                                         .Cells(iRow, iCol) = lColumn
                                     End If
                                 Next
@@ -682,30 +681,30 @@ lSaveAs:
 
                                 ' Every land use gets a row under every BMP, unsuitable ones
                                 ' included.
-                                For Each lLanduseKey As String In lExistingBMPs
+                                For Each lLanduseKey As String In lLandUseNames
                                     If lLanduseKey.Length > lLongestLandUseName Then lLongestLandUseName = lLanduseKey.Length
                                     iRow += 1
                                     If lFirstRowLandUse < 0 Then
                                         lFirstRowLandUse = iRow
                                     End If
-                                    lLandUseTitle = lMaxDrainAreaForBmp.ItemByKey(lLanduseKey)
-                                    If String.IsNullOrEmpty(lLandUseTitle) Then
-                                        lMaxDrainAreaForBmp.Add(lLanduseKey, "D" & iRow & ",")
+                                    lCellList = lDrainageAreaCells.ItemByKey(lLanduseKey)
+                                    If String.IsNullOrEmpty(lCellList) Then
+                                        lDrainageAreaCells.Add(lLanduseKey, "D" & iRow & ",")
                                     Else
-                                        lMaxDrainAreaForBmp.ItemByKey(lLanduseKey) &= "D" & iRow & ","
+                                        lDrainageAreaCells.ItemByKey(lLanduseKey) &= "D" & iRow & ","
                                     End If
-                                    lLandUseTitle = lMaxFootprintForBmp.ItemByKey(lLanduseKey)
-                                    If String.IsNullOrEmpty(lLandUseTitle) Then
-                                        lMaxFootprintForBmp.Add(lLanduseKey, "E" & iRow & ",")
+                                    lCellList = lFootprintCells.ItemByKey(lLanduseKey)
+                                    If String.IsNullOrEmpty(lCellList) Then
+                                        lFootprintCells.Add(lLanduseKey, "E" & iRow & ",")
                                     Else
-                                        lMaxFootprintForBmp.ItemByKey(lLanduseKey) &= "E" & iRow & ","
+                                        lFootprintCells.ItemByKey(lLanduseKey) &= "E" & iRow & ","
                                     End If
 
                                     .Cells(iRow, BMPColumns.Rchres) = lSubBasin
                                     .Cells(iRow, BMPColumns.BMPName) = BmpName
 
-                                    Dim lLU As Integer = lExistingBMPsAndAreas.Keys.IndexOf(lLanduseKey)
-                                    Dim lLUarea As Double = lExistingBMPsAndAreas.ItemByIndex(lLU)
+                                    Dim iLU As Integer = lUciLandUseAreas.Keys.IndexOf(lLanduseKey)
+                                    Dim lLUarea As Double = lUciLandUseAreas.ItemByIndex(iLU)
                                     Dim lDrainAreaForBMP As Double = lLUarea
                                     Dim lMaxBMPsOnLU As Integer = 0
                                     ' Drainage is split in one of three ways. When some BMP
@@ -714,9 +713,9 @@ lSaveAs:
                                     ' it is divided among the suitable BMPs, or among all
                                     ' selected BMPs when none is suitable. For example, an
                                     ' area of 12 with 3 fitting BMPs gives 4 each.
-                                    If lAvailableLandUsesByBMP.Keys.Contains(lLanduseKey) Then
+                                    If lFittingBMPsByLandUse.Keys.Contains(lLanduseKey) Then
                                         If lSuitableBMPLUcombos.Contains(BmpName & lLanduseKey) Then
-                                            lDrainAreaForBMP = lLUarea / lAvailableLandUsesByBMP.ItemByKey(lLanduseKey)
+                                            lDrainAreaForBMP = lLUarea / lFittingBMPsByLandUse.ItemByKey(lLanduseKey)
                                             lMaxBMPsOnLU = ComputeMaxUnits(lFootprint, lDDA, lDrainAreaForBMP)
                                         End If
                                         If lMaxBMPsOnLU = 0 Then
@@ -767,8 +766,8 @@ lSaveAs:
                                             ' this row's available footprint (E) for the
                                             ' footprint term. D 10, DDAREA 2, E 3 and footprint
                                             ' 0.5 give Floor(Min(5, 6)) = 5.
-                                            ProcessCell(lSpecWorksheet, .Cells(iRow, LandUseColumns.MaxBMPUnits), "=FLOOR(IF(" & FootRowG & ">0,MIN(D" & iRow & "/" & DDARowF & ", E" & _
-                                                        iRow & "/" & FootRowG & "),D" & iRow & "/" & DDARowF & "), 1)", -99, "FORMULA")
+                                            ProcessCell(lSpecWorksheet, .Cells(iRow, LandUseColumns.MaxBMPUnits), "=FLOOR(IF(" & lFootprintCell & ">0,MIN(D" & iRow & "/" & lDDACell & ", E" & _
+                                                        iRow & "/" & lFootprintCell & "),D" & iRow & "/" & lDDACell & "), 1)", -99, "FORMULA")
                                             ' The step is a tenth of the maximum, at least 1: 25
                                             ' units give 2 and 7 give 1.
                                             ProcessCell(lSpecWorksheet, .Cells(iRow, LandUseColumns.StepBMPUnits), "=MAX(FLOOR(G" & iRow & "/10,1),1)", -99, "FORMULA")
@@ -836,7 +835,7 @@ lSaveAs:
                         iCol = 0
                         For Each lColumn As String In [Enum].GetNames(GetType(LandUseColumns))
                             iCol += 1
-                            If iCol >= 3 AndAlso iCol <= 5 Then
+                            If iCol >= LandUseColumns.LandUseName AndAlso iCol <= LandUseColumns.AvailableFootprint Then
                                 .Cells(iRow, iCol) = lColumn
                             End If
                         Next
@@ -848,7 +847,7 @@ lSaveAs:
                         Dim lLandUseTotalFootprintArea As Double = 0.0
                         lFirstRowLandUse = -99
 
-                        For Each lLanduseKey As String In lExistingBMPs
+                        For Each lLanduseKey As String In lLandUseNames
                             iRow += 1
                             If lFirstRowLandUse < 0 Then
                                 lFirstRowLandUse = iRow
@@ -857,34 +856,34 @@ lSaveAs:
                             .Cells(iRow, BMPColumns.Rchres) = lSubBasin
                             .Cells(iRow, BMPColumns.BMPName) = SectionReachTotal
 
-                            Dim lLU As Integer = lExistingBMPsAndAreas.Keys.IndexOf(lLanduseKey)
-                            Dim lLUarea As Double = lExistingBMPsAndAreas.ItemByIndex(lLU)
-                            Dim lLULUarea As Double = lLandUseAreas.ItemByKey(lLanduseKey)
+                            Dim iLU As Integer = lUciLandUseAreas.Keys.IndexOf(lLanduseKey)
+                            Dim lLUarea As Double = lUciLandUseAreas.ItemByIndex(iLU)
+                            Dim lAvailableLUarea As Double = lLandUseAreas.ItemByKey(lLanduseKey)
 
                             lLandUseTotalDrainageArea += lLUarea
                             ' Without a table, the available total equals the UCI area.
                             If aAvailableLands Is Nothing Then
                                 lLandUseTotalFootprintArea += lLUarea
                             Else
-                                lLandUseTotalFootprintArea += lLULUarea
+                                lLandUseTotalFootprintArea += lAvailableLUarea
                             End If
 
                             .Cells(iRow, LandUseColumns.LandUseName) = lLanduseKey
                             If lLaunchExcel Then
-                                ProcessCell(lSpecWorksheet, .Cells(iRow, LandUseColumns.DrainageArea), "=SUM(" & lMaxDrainAreaForBmp.ItemByKey(lLanduseKey).TrimEnd(",") & ")", -99, "FORMULA")
-                                ProcessCell(lSpecWorksheet, .Cells(iRow, LandUseColumns.AvailableFootprint), "=SUM(" & lMaxFootprintForBmp.ItemByKey(lLanduseKey).TrimEnd(",") & ")", -99, "FORMULA")
+                                ProcessCell(lSpecWorksheet, .Cells(iRow, LandUseColumns.DrainageArea), "=SUM(" & lDrainageAreaCells.ItemByKey(lLanduseKey).TrimEnd(",") & ")", -99, "FORMULA")
+                                ProcessCell(lSpecWorksheet, .Cells(iRow, LandUseColumns.AvailableFootprint), "=SUM(" & lFootprintCells.ItemByKey(lLanduseKey).TrimEnd(",") & ")", -99, "FORMULA")
                             Else
                                 .Cells(iRow, LandUseColumns.DrainageArea) = DoubleToString(lLUarea, 10, "0.########", Nothing, "#", 5)
-                                .Cells(iRow, LandUseColumns.AvailableFootprint) = DoubleToString(lLULUarea, 10, "0.########", Nothing, "#", 5)
+                                .Cells(iRow, LandUseColumns.AvailableFootprint) = DoubleToString(lAvailableLUarea, 10, "0.########", Nothing, "#", 5)
                             End If
                             .Cells(iRow, LandUseColumns.MinBMPUnits) = DoubleToString(lLUarea, 10, "0.########", Nothing, "#", 5)
                             ' This yields, for example, =IF(ABS(D40-F40)>0.05,D40-F40,"").
                             ' Rows within 0.05 stay blank, and any value shown is area not
                             ' assigned to a BMP.
-                            Dim ABS_diffCth As String = "=IF(ABS(D" & iRow & "-F" & iRow & ")>0.05,D" & iRow & "-F" & iRow & ",""""" & ")"
+                            Dim lMissingAreaFormula As String = "=IF(ABS(D" & iRow & "-F" & iRow & ")>0.05,D" & iRow & "-F" & iRow & ",""""" & ")"
 
                             If lLaunchExcel Then
-                                ProcessCell(lSpecWorksheet, .Cells(iRow, LandUseColumns.MaxBMPUnits), ABS_diffCth, -99, "FORMULA")
+                                ProcessCell(lSpecWorksheet, .Cells(iRow, LandUseColumns.MaxBMPUnits), lMissingAreaFormula, -99, "FORMULA")
                                 With .Cells(iRow, LandUseColumns.MaxBMPUnits).Characters
                                     .Font.Bold = True
                                     .Font.Color = RGB(255, 0, 0)
@@ -959,7 +958,7 @@ lSaveAs:
                         lSubCount += 1
                         Logger.Progress("Writing Constituents for subbasin " & lSubBasin, lSubCount, aSelectedSubbasins.Count)
                     End If
-                    GetBmpracRchIds(lSubBasin, " ", lBmpRow, lLandUseRow)
+                    GetBmpracRchIds(lSubBasin, " ", lBmpracID, lRchID)
                     For iConstituent As Integer = 0 To aAllConstituents.Count - 1
                         Dim lConstituent As String = aAllConstituents(iConstituent)
                         ' aConstituentBmpNames must have at least as many entries as
@@ -968,57 +967,57 @@ lSaveAs:
                         Dim lPSand, lPSilt, lPClay, lISand, lISilt, lIClay As Double
                         GetSandSiltClayPartitions(lConstituent, lPSand, lPSilt, lPClay, lISand, lISilt, lIClay)
                         iRow += 1
-                        iCol = 1 : .Cells(iRow, iCol) = lSubBasin
-                        iCol = 2 : .Cells(iRow, iCol) = lConstituent
+                        iCol = ConstituentColumns.Rchres : .Cells(iRow, iCol) = lSubBasin
+                        iCol = ConstituentColumns.Constituent : .Cells(iRow, iCol) = lConstituent
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorUCI)
                         End If
-                        iCol = 3 : .Cells(iRow, iCol) = lConstituentBmpName
+                        iCol = ConstituentColumns.NameInBmpDatabase : .Cells(iRow, iCol) = lConstituentBmpName
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorBMPDB)
                         End If
-                        iCol = 4 : .Cells(iRow, iCol) = GetConstituentMultiplierToPounds(lConstituent)
-                        iCol = 5 : .Cells(iRow, iCol) = GetConstituentMultiplierLink(lLandUseRow, lConstituent, False)
+                        iCol = ConstituentColumns.Multiplier : .Cells(iRow, iCol) = GetConstituentMultiplierToPounds(lConstituent)
+                        iCol = ConstituentColumns.MultPervious : .Cells(iRow, iCol) = GetConstituentMultiplierLink(lRchID, lConstituent, False)
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorUser)
                         End If
-                        iCol = 6 : .Cells(iRow, iCol) = GetConstituentMultiplierLink(lLandUseRow, lConstituent, True)
+                        iCol = ConstituentColumns.MultImpervious : .Cells(iRow, iCol) = GetConstituentMultiplierLink(lRchID, lConstituent, True)
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorUser)
                         End If
                         Dim lRemoval As Double = 0.0
                         ' Removal comes from the BMPRAC number when there is one, otherwise
                         ' from the reach.
-                        If lBmpRow > 0 Then
-                            lRemoval = GetBmpRemoval(GetBMP(lBmpRow), lConstituent)
+                        If lBmpracID > 0 Then
+                            lRemoval = GetBmpRemoval(GetBMP(lBmpracID), lConstituent)
                         Else
-                            lRemoval = GetBmpRemoval(GetBMP(lLandUseRow), lConstituent)
+                            lRemoval = GetBmpRemoval(GetBMP(lRchID), lConstituent)
                         End If
-                        iCol = 7 : .Cells(iRow, iCol) = DoubleToString(lRemoval, 10, "0.########", Nothing, "#", 5)
+                        iCol = ConstituentColumns.TargetRemovalFraction : .Cells(iRow, iCol) = DoubleToString(lRemoval, 10, "0.########", Nothing, "#", 5)
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorUser)
                         End If
-                        iCol = 8 : .Cells(iRow, iCol) = DoubleToString(lPSand, 10, "0.########", Nothing, "#", 5)
+                        iCol = ConstituentColumns.PerviousSand : .Cells(iRow, iCol) = DoubleToString(lPSand, 10, "0.########", Nothing, "#", 5)
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorUCI)
                         End If
-                        iCol = 9 : .Cells(iRow, iCol) = DoubleToString(lPSilt, 10, "0.########", Nothing, "#", 5)
+                        iCol = ConstituentColumns.PerviousSilt : .Cells(iRow, iCol) = DoubleToString(lPSilt, 10, "0.########", Nothing, "#", 5)
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorUCI)
                         End If
-                        iCol = 10 : .Cells(iRow, iCol) = DoubleToString(lPClay, 10, "0.########", Nothing, "#", 5)
+                        iCol = ConstituentColumns.PerviousClay : .Cells(iRow, iCol) = DoubleToString(lPClay, 10, "0.########", Nothing, "#", 5)
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorUCI)
                         End If
-                        iCol = 11 : .Cells(iRow, iCol) = DoubleToString(lISand, 10, "0.########", Nothing, "#", 5)
+                        iCol = ConstituentColumns.ImpSand : .Cells(iRow, iCol) = DoubleToString(lISand, 10, "0.########", Nothing, "#", 5)
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorUCI)
                         End If
-                        iCol = 12 : .Cells(iRow, iCol) = DoubleToString(lISilt, 10, "0.########", Nothing, "#", 5)
+                        iCol = ConstituentColumns.ImpSilt : .Cells(iRow, iCol) = DoubleToString(lISilt, 10, "0.########", Nothing, "#", 5)
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorUCI)
                         End If
-                        iCol = 13 : .Cells(iRow, iCol) = DoubleToString(lIClay, 10, "0.########", Nothing, "#", 5)
+                        iCol = ConstituentColumns.ImpClay : .Cells(iRow, iCol) = DoubleToString(lIClay, 10, "0.########", Nothing, "#", 5)
                         If lLaunchExcel Then
                             ProcessCell(lSpecWorksheet, .Cells(iRow, iCol), "", pCellColorUCI)
                         End If
@@ -1053,7 +1052,7 @@ lSaveAs:
                                 If .SDate(3) = 24 Then
                                     Dim lDate() As Integer = {.SDate(0), .SDate(1), .SDate(2), .SDate(3), .SDate(4), .SDate(5)}
                                     Dim lNextDate(5) As Integer
-                                    TIMADD(lDate, 3, 1, 1, lNextDate)
+                                    TIMADD(lDate, atcTimeUnit.TUHour, 1, 1, lNextDate)
                                     lNextDate(3) = 0
                                     lStartDate = New DateTime(lNextDate(0), lNextDate(1), lNextDate(2), lNextDate(3), lNextDate(4), lNextDate(5))
                                 Else
@@ -1062,7 +1061,7 @@ lSaveAs:
                                 If .EDate(3) = 24 Then
                                     Dim lDate() As Integer = {.EDate(0), .EDate(1), .EDate(2), .EDate(3), .EDate(4), .EDate(5)}
                                     Dim lNextDate(5) As Integer
-                                    TIMADD(lDate, 3, 1, 1, lNextDate)
+                                    TIMADD(lDate, atcTimeUnit.TUHour, 1, 1, lNextDate)
                                     lNextDate(3) = 0
                                     lEndDate = New DateTime(lNextDate(0), lNextDate(1), lNextDate(2), lNextDate(3), lNextDate(4), lNextDate(5))
                                 Else
@@ -1198,16 +1197,16 @@ lDoneSaving:
     End Function
 
     'Number of F-MAX BMP Units = largest whole number of BMP units that can fit in the available land area, based on BMP area and Footprint area
-    Private Shared Function ComputeMaxUnits(ByVal lFootprintArea As Double, ByVal lDDArea As Double, ByVal lArea As Double) As Double
-        ' Example: lArea 10, lDDArea 2 and lFootprintArea 0.5 give Floor(Min(5, 20)) = 5
+    Private Shared Function ComputeMaxUnits(ByVal aFootprintArea As Double, ByVal aDDArea As Double, ByVal aArea As Double) As Double
+        ' Example: aArea 10, aDDArea 2 and aFootprintArea 0.5 give Floor(Min(5, 20)) = 5
         ' units. A size that is zero or negative is left out of the limit, and with both
         ' non-positive the result is 0.
-        If lFootprintArea > 0.0 AndAlso lDDArea > 0.0 Then
-            Return Math.Floor(Math.Min(lArea / lDDArea, lArea / lFootprintArea))
-        ElseIf lDDArea > 0.0 Then
-            Return Math.Floor(lArea / lDDArea)
-        ElseIf lFootprintArea > 0.0 Then
-            Return Math.Floor(lArea / lFootprintArea)
+        If aFootprintArea > 0.0 AndAlso aDDArea > 0.0 Then
+            Return Math.Floor(Math.Min(aArea / aDDArea, aArea / aFootprintArea))
+        ElseIf aDDArea > 0.0 Then
+            Return Math.Floor(aArea / aDDArea)
+        ElseIf aFootprintArea > 0.0 Then
+            Return Math.Floor(aArea / aFootprintArea)
         Else
             Return 0.0
         End If
@@ -1346,15 +1345,13 @@ lDoneSaving:
         Dim lExpectedEndOfBMPs As String = SectionEnd & SectionBMPs
         Dim lReachID As String
 
-        Dim lSubTemplateMaxOriginal As Integer
-        Dim lSubTemplateMax As Integer
+        Dim lMaxRow As Integer
         Dim lCount As Integer = 0
         With SpecificationWorksheet
-            lSubTemplateMaxOriginal = .MaxRow
+            lMaxRow = .MaxRow
             ' The array starts at 100 entries per sheet row, capped at
             ' pSubbasinStartPosMaxMax, so a 150-row sheet gives 15000.
-            lSubTemplateMax = Math.Min(pSubbasinStartPosMaxMax, lSubTemplateMaxOriginal * 100)
-            pSubbasinStartPosMax = lSubTemplateMax
+            pSubbasinStartPosMax = Math.Min(pSubbasinStartPosMaxMax, lMaxRow * 100)
             ReDim pSubbasinStartPos(pSubbasinStartPosMax)
 
             For lRow As Integer = 1 To .MaxRow
@@ -1392,7 +1389,7 @@ lDoneSaving:
                                         End If
 
                                     End If
-                                ElseIf lReachID.ToString.StartsWith("BMPRAC ") Then
+                                ElseIf lReachID.StartsWith("BMPRAC ") Then
                                     Dim lBmpracID As Integer = -1
                                     Dim lRchID As Integer = -1
                                     GetBmpracRchIds(lReachID, " ", lBmpracID, lRchID)
@@ -1421,10 +1418,10 @@ lDoneSaving:
                     End If
                 End If
                 lCount += 1
-                Logger.Progress(lCount, lSubTemplateMaxOriginal)
+                Logger.Progress(lCount, lMaxRow)
             Next
         End With
-        Logger.Progress("", lSubTemplateMaxOriginal, lSubTemplateMaxOriginal)
+        Logger.Progress("", lMaxRow, lMaxRow)
         Subbasins.SortByValue()
         Return Subbasins
     End Function
@@ -1437,7 +1434,7 @@ lDoneSaving:
     ''' </summary>
     Public Function ReadConstituents(ByVal aSubbasin As String) As atcCollection
         'Get constituents used in specification file
-        Dim lConstituentsSample As New atcCollection
+        Dim lConstituents As New atcCollection
         Dim lInConstituentSection As Boolean = False
 
         Dim Lastrow As Integer = SpecificationWorksheet.MaxRow
@@ -1475,11 +1472,11 @@ lDoneSaving:
                         Dim lSubIDInt As Integer
                         If Integer.TryParse(lSubID, lSubIDInt) Then 'Prior to BMPRAC
                             If lSubID = aSubbasin Then
-                                lConstituentsSample.Add(lConstituent, lBMPname)
+                                lConstituents.Add(lConstituent, lBMPname)
                             End If
                         Else
                             If Not String.IsNullOrEmpty(lSubID) AndAlso lSubID.StartsWith("BMPRAC") Then
-                                lConstituentsSample.Add(lConstituent, lBMPname)
+                                lConstituents.Add(lConstituent, lBMPname)
                             End If
                         End If
                     End If
@@ -1490,7 +1487,7 @@ lDoneSaving:
                 End If
             End If
         Next 'Read Constituents row
-        Return lConstituentsSample
+        Return lConstituents
     End Function
 
 
@@ -1631,11 +1628,10 @@ lDoneSaving:
                 ' Any error from a row skips that row.
                 Try
                     Dim lBMPName As String = SpecificationWorksheet.Value(lRow, BMPColumns.BMPName)
-                    Dim lDDAtext As String = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", lBMPName, "DDAREA")
+                    Dim lDDAtext As String = BMPSpreadsheet.GetColumnValue(clsBMPSpreadsheet.eColumn.DDAreaImpervious, "BMPNAME", lBMPName, "DDAREA")
                     Dim lDDA As Double = 0.0
                     Double.TryParse(lDDAtext, lDDA)
-                    Dim lUnitFootprint As Double = 0.0
-                    If lDDA > 0.0 OrElse lUnitFootprint > 0.0 Then
+                    If lDDA > 0.0 Then
                         AddUnique(lBMPNames, lBMPName)
                     End If
                 Catch
@@ -1744,13 +1740,13 @@ lDoneSaving:
         Dim lAllSubbasins As atcCollection = ReadSubbasins()
 
         For Each lsubbasin As String In aSelectedSubbasins
-            Dim lsubbasinID As Integer = -1
-            Dim LUID As Integer = -1
-            GetBmpracRchIds(lsubbasin, " ", lsubbasinID, LUID)
+            Dim lBmpracID As Integer = -1
+            Dim lRchID As Integer = -1
+            GetBmpracRchIds(lsubbasin, " ", lBmpracID, lRchID)
 
             ' ReadSubbasins stores integer IDs as Integer, so the reach number from
             ' GetBmpracRchIds is checked as well as the full ID.
-            If lAllSubbasins.Contains(lsubbasin) OrElse lAllSubbasins.Contains(LUID) Then
+            If lAllSubbasins.Contains(lsubbasin) OrElse lAllSubbasins.Contains(lRchID) Then
                 ' Spaces become underscores, so "BMPRAC 3 RCH 5" uses the folder and file name
                 ' "BMPRAC_3_RCH_5".
                 Dim lsubName As String = SafeFilename(lsubbasin, "_").Replace(" ", "_")
@@ -1783,7 +1779,7 @@ lDoneSaving:
                         ' With CompileResults = 1, land responses are read from
                         ' HSPFLandResponses/<name> under the parent of aSaveInFolder.
                         ' Otherwise they are read from the subbasin's own Input folder.
-                        If CompileResults = 1 Then
+                        If CompileResults = eCompileResults.CompileDataOnly Then
                             lRelLandUsePath = IO.Path.Combine(IO.Path.GetDirectoryName(aSaveInFolder), "HSPFLandResponses", lsubName) ' Hspf output file needed 2 level up from current Excel file
                         Else
                             lRelLandUsePath = IO.Path.Combine(lOutLocation, "Input")
