@@ -547,7 +547,7 @@ Public Class InputFile
         Catch ex As Exception
             ' In CompileResults mode 1 the error goes only to the debug log, so no dialog stops
             ' the run.
-            If aSpecificationFile.CompileResults = 1 Then
+            If aSpecificationFile.CompileResults = clsSpecificationFile.eCompileResults.CompileDataOnly Then
                 Logger.Dbg(ex.ToString)
             Else
                 Logger.Msg(ex.ToString, MsgBoxStyle.Exclamation, "Exception in WriteInputTextFile")
@@ -663,13 +663,13 @@ ErrHand:
     Private Sub SaveClimate(ByVal aFileName As String)
         'gather up the daily climate data from the input file and store in Qa.CSV
         Logger.Status("Computing Daily Temperature Min and Max")
-        Dim lEvap As atcTimeseriesGroup = GetAllTimeseriesFromHBN(ReachID, "SEGMENT")
+        Dim lTemperatureGroup As atcTimeseriesGroup = GetAllTimeseriesFromHBN(ReachID, "SEGMENT")
 
         Dim lTMNS As New atcTimeseriesGroup
         Dim lTMXS As New atcTimeseriesGroup
         'get min and max values for each day
         Logger.Status("Computing Daily Temperature Min and Max")
-        For Each lHourlyTemp As atcTimeseries In lEvap
+        For Each lHourlyTemp As atcTimeseries In lTemperatureGroup
             ' This flags the series to be read again from its source on next access, so each
             ' segment's hourly values need not stay loaded.
             lHourlyTemp.ValuesNeedToBeRead = True
@@ -825,7 +825,7 @@ ErrHand:
         Dim lDDAREA As String = ""
 
         For Each lRecord As List(Of String) In SpecificationFile.ReadSection("BMPs", ReachID)
-            Dim lBMPName As String = lRecord(2)
+            Dim lBMPName As String = lRecord(clsSpecificationFile.LandUseColumns.BMPName)
             ' A row with a new non-empty name in field 2 starts a BMP group. Following rows with
             ' an empty or repeated name are its land uses: field 3 is "segment:landuse", field 4
             ' the area, field 6 the total acres and field 7 the aggregate storage.
@@ -836,11 +836,11 @@ ErrHand:
                 lLUSite = BMPSpreadsheet.GetColumnValue(715, "BMPNAME", lPrevBmpName, "cBMPSITE")
 
             ElseIf Not String.IsNullOrEmpty(lPrevBmpName) Then
-                Dim lLandUseDesc As String = lRecord(3)
+                Dim lLandUseDesc As String = lRecord(clsSpecificationFile.LandUseColumns.LandUseName)
                 If Not String.IsNullOrEmpty(lLandUseDesc) Then
                     If lLandUseDesc.Contains(":") Then
                         Dim lLU As String = clsSpecificationFile.TrimLandUseDescription(lLandUseDesc)
-                        lBMPAreaStr = lRecord(4)
+                        lBMPAreaStr = lRecord(clsSpecificationFile.LandUseColumns.DrainageArea)
                         Dim lDArea As Double
                         If Double.TryParse(lBMPAreaStr, lDArea) Then
                             If lPrevBmpName = "Reach Total" Then
@@ -848,26 +848,26 @@ ErrHand:
                                 ' Reach Total rows are only a check, not sites. A gap of more than
                                 ' 1 acre prompts the user, for example 120.4 against 121.9. In
                                 ' CompileResults mode 1 there is no prompt.
-                                If SpecificationFile.CompileResults <> 1 AndAlso Math.Abs(lDArea - ltotalArea) > 1.0 Then
+                                If SpecificationFile.CompileResults <> clsSpecificationFile.eCompileResults.CompileDataOnly AndAlso Math.Abs(lDArea - ltotalArea) > 1.0 Then
                                     If Logger.Msg("Total DrainageArea in BMPs is " & lBMPAreaStr & " but TotalAcresUCI indicates it should be " & lRecord(6), MsgBoxStyle.OkCancel, "Area mismatch for reach " & ReachID & " land use " & lLandUseDesc) = MsgBoxResult.Cancel Then
                                         Throw New ApplicationException("Canceled due to drainage area mismatch")
                                     End If
                                 End If
                             Else
-                                Dim lAggStorage As Integer
+                                Dim lNumUnit As Integer
                                 ' NUMUNIT is 1 only in CompileResults mode 1 with positive
                                 ' aggregate storage; otherwise it is 0.
-                                If SpecificationFile.CompileResults = 1 AndAlso lRecord(7) > 0 Then
-                                    lAggStorage = 1
+                                If SpecificationFile.CompileResults = clsSpecificationFile.eCompileResults.CompileDataOnly AndAlso lRecord(clsSpecificationFile.LandUseColumns.MaxBMPUnits) > 0 Then
+                                    lNumUnit = 1
                                 Else
-                                    lAggStorage = 0
+                                    lNumUnit = 0
                                 End If
                                 ' The site is found by the spreadsheet's cBMPSITE value plus land
                                 ' use, while the written name uses the BMP name. Land uses not in
                                 ' BMPIDs are left out.
                                 Dim lLoc As Integer = BMPIDs.IndexOf(lLUSite & "_" & lLU) + 1
                                 If lLoc > 0 Then
-                                    pFile.WriteLine(lLoc & vbTab & lPrevBmpName & "_" & lLU & vbTab & lBMPTypeStr & vbTab & lBMPAreaStr & vbTab & lAggStorage & vbTab & lDDAREA & vbTab & "1" & vbTab & "0")
+                                    pFile.WriteLine(lLoc & vbTab & lPrevBmpName & "_" & lLU & vbTab & lBMPTypeStr & vbTab & lBMPAreaStr & vbTab & lNumUnit & vbTab & lDDAREA & vbTab & "1" & vbTab & "0")
                                 End If
                             End If
                         End If
@@ -995,21 +995,21 @@ ErrHand:
         pFile.WriteLine("c UniqueID    LANDTYPE     AREA      DS")
         BMPAreas = New atcUtility.atcCollection()
         Dim lPrevBmpName As String = ""
-        Dim LandTypeDesc As String
+        Dim lLandTypeID As String
         Dim lLocCount As Integer = 0
         For Each lRecord As List(Of String) In SpecificationFile.ReadSection("BMPs", ReachID)
-            Dim lBmpName As String = lRecord(2)
+            Dim lBmpName As String = lRecord(clsSpecificationFile.LandUseColumns.BMPName)
             If Not String.IsNullOrEmpty(lBmpName) AndAlso lBmpName <> lPrevBmpName Then
                 lPrevBmpName = lBmpName
             ElseIf Not String.IsNullOrEmpty(lPrevBmpName) AndAlso lPrevBmpName <> "Reach Total" Then
-                Dim lLandUseDesc As String = lRecord(3)
+                Dim lLandUseDesc As String = lRecord(clsSpecificationFile.LandUseColumns.LandUseName)
                 If Not String.IsNullOrEmpty(lLandUseDesc) AndAlso lLandUseDesc.Contains(":") Then
                     ' gLandUseIDs is keyed by the full untrimmed description (see the Add in
                     ' GetLandTypeDetails), so this lookup must come before the trim below. Rows
                     ' whose description has no land type id are skipped without using up a
                     ' UniqueID.
-                    LandTypeDesc = gLandUseIDs.ItemByKey(lLandUseDesc)
-                    If (LandTypeDesc IsNot Nothing) Then
+                    lLandTypeID = gLandUseIDs.ItemByKey(lLandUseDesc)
+                    If (lLandTypeID IsNot Nothing) Then
                         lLandUseDesc = clsSpecificationFile.TrimLandUseDescription(lLandUseDesc)
                         Dim lkey As String = lPrevBmpName & "-" & lLandUseDesc
                         lLocCount += 1
@@ -1017,13 +1017,13 @@ ErrHand:
                         If lLoc > 0 Then
                             ' UniqueID counts every land-use row that has a land type, routed or
                             ' not. Unrouted rows drain to 1000, the outlet.
-                            pFile.WriteLine(lLocCount & vbTab & LandTypeDesc & vbTab & lRecord(4) & vbTab & lLoc)
+                            pFile.WriteLine(lLocCount & vbTab & lLandTypeID & vbTab & lRecord(clsSpecificationFile.LandUseColumns.DrainageArea) & vbTab & lLoc)
                             ' Only routed rows are recorded, so card 795 sees only areas of land
                             ' draining to a BMP.
-                            BMPAreas.Add(lkey, lRecord(4))
+                            BMPAreas.Add(lkey, lRecord(clsSpecificationFile.LandUseColumns.DrainageArea))
                         Else
                             'The following LandUse control/BMP combinations have no appropriate BMP. Land unit flows will not be routed
-                            pFile.WriteLine(lLocCount & vbTab & LandTypeDesc & vbTab & lRecord(4) & vbTab & "1000")
+                            pFile.WriteLine(lLocCount & vbTab & lLandTypeID & vbTab & lRecord(clsSpecificationFile.LandUseColumns.DrainageArea) & vbTab & "1000")
                         End If
                     End If
                 End If
@@ -1046,15 +1046,15 @@ ErrHand:
         ' BMPAreas is filled by WriteCard790, so this card only works after card 790 has run on
         ' the same instance.
         For Each lRecord As List(Of String) In SpecificationFile.ReadSection("BMPs", ReachID)
-            Dim lBmpName As String = lRecord(2)
-            Dim lDestination As String = lRecord(3)
+            Dim lBmpName As String = lRecord(clsSpecificationFile.LandUseColumns.BMPName)
+            Dim lDestination As String = lRecord(clsSpecificationFile.BMPColumns.Downstream)
             ' Everything after the "Reach Total" group is ignored here, so routed BMP groups must
             ' come before it in the BMPs section.
             If lBmpName = "Reach Total" Then
                 Exit For
             ElseIf Not String.IsNullOrEmpty(lBmpName) AndAlso lBmpName <> lPrevBmpName Then
                 lPrevBmpName = lBmpName
-                lDestination = lRecord(3)
+                lDestination = lRecord(clsSpecificationFile.BMPColumns.Downstream)
                 For lLoc As Integer = 1 To BMPIDs.Count
                     If BMPIDs.Keys(lLoc - 1).StartsWith(lPrevBmpName & "-") Then
                         Dim lSite As Integer = 1000
@@ -1147,28 +1147,28 @@ ErrHand:
 
         Dim lPrevBmpName As String = ""
         For Each lRecord As List(Of String) In SpecificationFile.ReadSection("BMPs", ReachID)
-            Dim lBmpName As String = lRecord(2)
+            Dim lBmpName As String = lRecord(clsSpecificationFile.LandUseColumns.BMPName)
             If Not String.IsNullOrEmpty(lBmpName) AndAlso lBmpName <> lPrevBmpName Then
                 lPrevBmpName = lBmpName
-            ElseIf IsNumeric(lRecord(7)) Then 'Aggregate storage > 0
-                Dim lLandUseDesc As String = lRecord(3)
+            ElseIf IsNumeric(lRecord(clsSpecificationFile.LandUseColumns.MaxBMPUnits)) Then 'Aggregate storage > 0
+                Dim lLandUseDesc As String = lRecord(clsSpecificationFile.LandUseColumns.LandUseName)
                 If Not String.IsNullOrEmpty(lLandUseDesc) Then
                     If lLandUseDesc.Contains(":") Then
                         lLandUseDesc = clsSpecificationFile.TrimLandUseDescription(lLandUseDesc)
                         Dim lkey As String = lPrevBmpName & "-" & lLandUseDesc
                         ' Reach Total rows also reach this branch but are written only if their
                         ' key exists in BMPIDs.
-                        Dim aIndex As Integer = BMPIDs.IndexFromKey(lkey) + 1
-                        If aIndex > 0 Then
-                            Dim lAggStorage As Integer = lRecord(7)
+                        Dim lLoc As Integer = BMPIDs.IndexFromKey(lkey) + 1
+                        If lLoc > 0 Then
+                            Dim lAggStorage As Integer = lRecord(clsSpecificationFile.LandUseColumns.MaxBMPUnits)
                             If lAggStorage > 0 Then
-                                Dim lFrom As Integer = lRecord(6)
-                                Dim lTo As Integer = lRecord(8)
-                                If lTo < 1 Then lTo = 1
+                                Dim lFrom As Integer = lRecord(clsSpecificationFile.LandUseColumns.MinBMPUnits)
+                                Dim lStep As Integer = lRecord(clsSpecificationFile.LandUseColumns.StepBMPUnits)
+                                If lStep < 1 Then lStep = 1
                                 ' Columns are FROM = field 6, TO = field 7 (aggregate storage) and
                                 ' STEP = field 8, with STEP raised to at least 1. Example: fields
                                 ' 0, 10, 0 give "NUMUNIT 0 10 1".
-                                pFile.WriteLine(aIndex & vbTab & "NUMUNIT" & vbTab & lFrom & vbTab & lAggStorage & vbTab & lTo)
+                                pFile.WriteLine(lLoc & vbTab & "NUMUNIT" & vbTab & lFrom & vbTab & lAggStorage & vbTab & lStep)
                             End If
                         End If
                     End If
@@ -1229,10 +1229,10 @@ ErrHand:
             ' Each row's FactorGroup is its pollutant ID in card 705, which numbers every row.
             lConstituentCounter += 1
             'assume all constituents have a reduction (or 100% reduction, 1- 0.99 = 0.01
-            Dim lPercentOfExisting As Single = (1.0 - CDbl(lRecord(7))) * 100
+            Dim lPercentOfExisting As Single = (1.0 - CDbl(lRecord(clsSpecificationFile.ConstituentColumns.TargetRemovalFraction))) * 100
             Dim lChangeInPercentOfExisting As Single = -99
             Select Case SpecificationFile.OptimizationMode
-                Case 0 'No Optimization
+                Case clsSpecificationFile.eOptimizationMode.CompileBMPtracking 'No Optimization
                     lPercentOfExisting = -99
                 Case 2 'show curve
                     lPercentOfExisting = 0
@@ -1241,7 +1241,7 @@ ErrHand:
             ' A constituent with no reduction (100 percent) gets no row in mode 1. Mode 0 always
             ' writes, since -99 is below 100.
             If lPercentOfExisting < 100 Then
-                Dim lLoadName As String = lRecord(3).Replace(" ", "_")
+                Dim lLoadName As String = lRecord(clsSpecificationFile.ConstituentColumns.NameInBmpDatabase).Replace(" ", "_")
                 If lLoadName.ToLower.Equals("flow") Then
                     ' When CompileResults is 0, only the outlet junction is assessed. Otherwise
                     ' every BMP site gets the same target.
@@ -1277,8 +1277,8 @@ ErrHand:
         Dim lPollutantID As Integer = 1
         For Each lRecord As List(Of String) In SpecificationFile.ReadSection("Constituents", ReachID)
             ' Spaces become underscores because each field must be one tab-separated token.
-            Dim lSpecName As String = lRecord(2).Replace(" ", "_")
-            lStr &= lPollutantID & vbTab & lSpecName & vbTab & lRecord(4) & vbTab
+            Dim lSpecName As String = lRecord(clsSpecificationFile.ConstituentColumns.Constituent).Replace(" ", "_")
+            lStr &= lPollutantID & vbTab & lSpecName & vbTab & lRecord(clsSpecificationFile.ConstituentColumns.Multiplier) & vbTab
             ' Sediment rows get flag 4 (total), which card 710's sand, silt and clay fractions
             ' split.
             If EnableSustainoptSediment AndAlso lSpecName.ToLower.StartsWith("sed") Then
@@ -1333,20 +1333,19 @@ ErrHand:
         If Not Integer.TryParse(ReachID, lReachNumber) Then clsSpecificationFile.GetBmpracRchIds(ReachID, " ", lSubBasinNumber, lReachNumber)
 
         Dim lLoadingTimeseries As atcTimeseries = Nothing
-        Dim lBmpNames As List(Of List(Of String)) = SpecificationFile.ReadSection("BMPs", ReachID)
-        For Each lRecord As List(Of String) In lBmpNames
-            Dim lLuseDesc As String = lRecord(3)
+        For Each lRecord As List(Of String) In SpecificationFile.ReadSection("BMPs", ReachID)
+            Dim lLuseDesc As String = lRecord(clsSpecificationFile.LandUseColumns.LandUseName)
             If Not String.IsNullOrEmpty(lLuseDesc) AndAlso lLuseDesc.Contains(":") Then
                 ' The spec code names both the land type in card 710 and its timeseries file.
                 Dim lSpecCode As String = clsSpecificationFile.TrimLandUseDescription(lLuseDesc).Replace("_", ":")
                 ' Each land type produces one row and one file, even when it appears under several
                 ' BMPs.
                 If Not lreturn.Contains(vbTab & lSpecCode & vbTab) Then
-                    Dim lVar As Integer = 0 'perv
+                    Dim lImpervious As Integer = 0 'perv
                     ' A description starting with "I" marks impervious land. This flag picks the
                     ' BARI/BARM/BARL fractions instead of the RCOEF ones and is passed to
                     ' ReadMultiplierLink.
-                    If lLuseDesc.StartsWith("I") Then lVar = 1 'imperv
+                    If lLuseDesc.StartsWith("I") Then lImpervious = 1 'imperv
                     Dim BARI As Double = 0.0
                     Dim BARM As Double = 0.0
                     Dim BARL As Double = 0.0
@@ -1375,7 +1374,7 @@ ErrHand:
                             ' The key variable itself is rebound. The lookup, multiplier and log
                             ' text for pervious land all use PERO, while lConstituentName and the
                             ' lLanduseLoads key lConstituentKey still hold the SURO entry.
-                            If lHspfConstituentName = "SURO" AndAlso Not lVar = 1 Then
+                            If lHspfConstituentName = "SURO" AndAlso Not lImpervious = 1 Then
                                 'pervious surface flow
                                 lHspfConstituentName = "PERO"
                             End If
@@ -1477,8 +1476,8 @@ ErrHand:
                     lreturn &= lLUID & vbTab & lSpecCode & vbTab
                     ' Row layout: LANDTYPE, spec code, impervious flag (0 or 1), full timeseries
                     ' path, then the three sediment fractions.
-                    lreturn &= lVar & vbTab & lTSFileName & vbTab
-                    If lVar = 1 Then
+                    lreturn &= lImpervious & vbTab & lTSFileName & vbTab
+                    If lImpervious = 1 Then
                         'impervious
                         lreturn &= DoubleToString(BARI, 10, Nothing, Nothing) & vbTab & DoubleToString(BARM, 10, Nothing, Nothing) & vbTab & DoubleToString(BARL, 10, Nothing, Nothing) & vbCrLf
                     Else
@@ -1495,26 +1494,26 @@ ErrHand:
 
         ' Each accumulated total is written twice: as is, and reduced by field 7 of the
         ' Constituents row whose field 2 equals the key. Example: 100 with 0.3 gives 70. Keys with
-        ' no matching row keep lSandRatio at 0, so both columns are equal.
+        ' no matching row keep lTargetRemovalFraction at 0, so both columns are equal.
         If SpecificationFile.CompileResults <> 0 Then
             For lLoadingIndex As Integer = 0 To lLanduseLoads.Count - 1
-                Dim lSpecCode As String = lLanduseLoads.Keys(lLoadingIndex) 'key for each constituent
-                Dim lHspfConstituentName As String = lSpecCode
+                Dim lConstituentKey As String = lLanduseLoads.Keys(lLoadingIndex) 'key for each constituent
+                Dim lConstituentName As String = lConstituentKey
                 ' Keys found in the constituent list are written under their mapped name; others
                 ' are written under the key.
-                If lAllConstituentNames.Keys.Contains(lSpecCode) Then lHspfConstituentName = lAllConstituentNames.ItemByKey(lSpecCode)
-                Dim lSandRatio As Double = 0.0
+                If lAllConstituentNames.Keys.Contains(lConstituentKey) Then lConstituentName = lAllConstituentNames.ItemByKey(lConstituentKey)
+                Dim lTargetRemovalFraction As Double = 0.0
                 For Each lRecord As List(Of String) In SpecificationFile.ReadSection("Constituents", ReachID)
-                    If lRecord(2) = lSpecCode Then
-                        Double.TryParse(lRecord(7), lSandRatio)
+                    If lRecord(clsSpecificationFile.ConstituentColumns.Constituent) = lConstituentKey Then
+                        Double.TryParse(lRecord(clsSpecificationFile.ConstituentColumns.TargetRemovalFraction), lTargetRemovalFraction)
                         Exit For
                     End If
                 Next
-                Dim lLoadation As Double = lLanduseLoads.ItemByIndex(lLoadingIndex)
+                Dim lCurrentTotalLoad As Double = lLanduseLoads.ItemByIndex(lLoadingIndex)
                 If lSubBasinNumber > 0 Then
-                    PPScenario.SubbasinLoadsTable.AppendLine(lSubBasinNumber, lHspfConstituentName, DoubleToString(lLoadation, 10, Nothing, Nothing), DoubleToString(lLoadation - (lLoadation * lSandRatio), 10, Nothing, Nothing), ConstituentLoadingUnits(lHspfConstituentName) & "/yr")
+                    PPScenario.SubbasinLoadsTable.AppendLine(lSubBasinNumber, lConstituentName, DoubleToString(lCurrentTotalLoad, 10, Nothing, Nothing), DoubleToString(lCurrentTotalLoad - (lCurrentTotalLoad * lTargetRemovalFraction), 10, Nothing, Nothing), ConstituentLoadingUnits(lConstituentName) & "/yr")
                 Else
-                    PPScenario.SubbasinLoadsTable.AppendLine(lReachNumber, lHspfConstituentName, DoubleToString(lLoadation, 10, Nothing, Nothing), DoubleToString(lLoadation - (lLoadation * lSandRatio), 10, Nothing, Nothing), ConstituentLoadingUnits(lHspfConstituentName) & "/yr")
+                    PPScenario.SubbasinLoadsTable.AppendLine(lReachNumber, lConstituentName, DoubleToString(lCurrentTotalLoad, 10, Nothing, Nothing), DoubleToString(lCurrentTotalLoad - (lCurrentTotalLoad * lTargetRemovalFraction), 10, Nothing, Nothing), ConstituentLoadingUnits(lConstituentName) & "/yr")
                 End If
             Next
         End If
@@ -1547,36 +1546,35 @@ ErrHand:
 
     End Function
     Private Function GetPointSourceDetails() As String
-        Dim lPSstr As String = ""
-        Return lPSstr
+        Return ""
     End Function
     ''' <summary>
     ''' Splits on spaces and tabs and drops empty pieces. Example: "a  b" plus tab plus "c" gives a,
     ''' b, c. ByRef: the caller's string gets its spaces replaced by tabs.
     ''' </summary>
-    Public Function CustomSplit(ByRef pString As String) As String()
+    Public Function CustomSplit(ByRef aString As String) As String()
         'Creates Customized split string ..
-        'pString  String to be parsed
+        'aString  String to be parsed
         On Error GoTo ErrHand
 
-        Dim aOutStrArray(0) As String
+        Dim lOutStrArray(0) As String
         ' Blank input returns a one-element array holding an empty string.
-        If Trim(pString) = "" Then Return Split(Trim(pString), " ")
+        If Trim(aString) = "" Then Return Split(Trim(aString), " ")
 
-        pString = Replace(pString, " ", vbTab)
-        Dim pStrArray() As String = Split(pString, vbTab, -1, CompareMethod.Text)
+        aString = Replace(aString, " ", vbTab)
+        Dim lStrArray() As String = Split(aString, vbTab, -1, CompareMethod.Text)
         Dim lCounter As Integer = 0
 
         ' Int16 limits the loop to 32767 pieces. More overflows, and the handler returns Nothing.
         Dim lLoop As Int16
-        For lLoop = 0 To UBound(pStrArray)
-            If Not Trim(pStrArray(lLoop)) = "" Then
-                ReDim Preserve aOutStrArray(lCounter)
-                aOutStrArray(lCounter) = pStrArray(lLoop)
+        For lLoop = 0 To UBound(lStrArray)
+            If Not Trim(lStrArray(lLoop)) = "" Then
+                ReDim Preserve lOutStrArray(lCounter)
+                lOutStrArray(lCounter) = lStrArray(lLoop)
                 lCounter += 1
             End If
         Next
-        CustomSplit = aOutStrArray
+        CustomSplit = lOutStrArray
 
         Exit Function
 ErrHand:
