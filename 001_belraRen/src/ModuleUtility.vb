@@ -10,24 +10,24 @@ Public Module ModuleUtility
 
   Public Sub WriteLandUseAreas(ByVal aSelectedSubbasins As atcCollection, ByVal aSaveInFolder As String)
     PPScenario.LanduseAreasTable.FullPath = IO.Path.Combine(aSaveInFolder, PPScenario.LanduseAreasTable.BaseFileName())
-    Dim BMPStartID As Integer = -1
-    Dim BMPEndID As Integer = -1
+    Dim lBmpracID As Integer = -1
+    Dim lRchID As Integer = -1
     For Each lSubId As String In aSelectedSubbasins
-      BMPStartID = -1
-      BMPEndID = -1
-      ' A plain integer is taken directly as the id; other strings are split into start and end
+      lBmpracID = -1
+      lRchID = -1
+      ' A plain integer is taken directly as the id; other strings are split into BMPRAC and reach
       ' ids.
-      If Not Integer.TryParse(lSubId, BMPEndID) Then
-        Call clsSpecificationFile.GetBmpracRchIds(lSubId, " ", BMPStartID, BMPEndID)
-        ' When the string yields a start id, the end id is cleared so the start id is used for
+      If Not Integer.TryParse(lSubId, lRchID) Then
+        Call clsSpecificationFile.GetBmpracRchIds(lSubId, " ", lBmpracID, lRchID)
+        ' When the string yields a BMPRAC id, the reach id is cleared so the BMPRAC id is used for
         ' lookup and output.
-        If BMPStartID > 0 Then BMPEndID = -1
+        If lBmpracID > 0 Then lRchID = -1
       End If
       Dim lAreas As atcUtility.atcCollection = Nothing ' a lump of urban landuse
-      If BMPEndID > 0 Then
-        lAreas = GetBmpAreas(BMPEndID)
-      ElseIf BMPStartID > 0 Then
-        lAreas = GetBmpAreas(BMPStartID)
+      If lRchID > 0 Then
+        lAreas = GetBmpAreas(lRchID)
+      ElseIf lBmpracID > 0 Then
+        lAreas = GetBmpAreas(lBmpracID)
       Else
         Continue For
       End If
@@ -38,16 +38,16 @@ Public Module ModuleUtility
         locations.Add(lLoc)
       Next
 
-      For Each lgrnd As String In locations
-        Dim lArea As Double = lAreas.ItemByKey(lgrnd)
-        If BMPEndID > 0 Then
+      For Each lLocation As String In locations
+        Dim lArea As Double = lAreas.ItemByKey(lLocation)
+        If lRchID > 0 Then
           ' The colon in the location key becomes a tab, splitting it into two columns; both area
           ' columns get the same value.
-          PPScenario.LanduseAreasTable.AppendLine(BMPEndID, lgrnd.Replace(":", vbTab), _
+          PPScenario.LanduseAreasTable.AppendLine(lRchID, lLocation.Replace(":", vbTab), _
                               DoubleToString(lArea, 10, , , "#", 5), _
                               DoubleToString(lArea, 10, , , "#", 5))
-        ElseIf BMPStartID > 0 Then
-          PPScenario.LanduseAreasTable.AppendLine(BMPStartID, lgrnd.Replace(":", vbTab), _
+        ElseIf lBmpracID > 0 Then
+          PPScenario.LanduseAreasTable.AppendLine(lBmpracID, lLocation.Replace(":", vbTab), _
                               DoubleToString(lArea, 10, , , "#", 5), _
                               DoubleToString(lArea, 10, , , "#", 5))
         End If

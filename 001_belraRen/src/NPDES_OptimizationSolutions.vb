@@ -63,7 +63,7 @@ Public Class clsSolutions
 
     Private pSorted As Boolean = False
 
-    Sub New(ByVal aSolutionFileName As String, ByVal lOptimizeConstituent As String)
+    Sub New(ByVal aSolutionFileName As String, ByVal aOptimizeConstituent As String)
         Dim lineNumber As Integer = 1
         Try
             FileName = aSolutionFileName
@@ -103,7 +103,7 @@ Public Class clsSolutions
                                 ' end in _NUMUNIT. Other columns are only stepped over.
                                 If Headers(column).EndsWith("_1") Then
                                     NumConstituents += 1
-                                    If Headers(column).Contains(lOptimizeConstituent) Then
+                                    If Headers(column).Contains(aOptimizeConstituent) Then
                                         OptimizeConstituentPercentColumn = column
                                     End If 'lOptimizeConstituentPercentColumn not found
                                 ElseIf Headers(column).EndsWith("_NUMUNIT") Then

@@ -97,12 +97,12 @@ Public Class atcWorkbook
     ''' first cell starts with "c" and the number. Nothing when there is none.
     ''' </summary>
     Public Function GetWorksheetByCardNumber(ByVal aCard As Integer) As atcWorksheet
-        Dim lCard As New Text.RegularExpressions.Regex("^[cC]?" & aCard & "(\D|$)")
+        Dim lCardPattern As New Text.RegularExpressions.Regex("^[cC]?" & aCard & "(\D|$)")
         For Each lSheet As atcWorksheet In Worksheets
-            If lCard.IsMatch(lSheet.Name) Then Return lSheet
+            If lCardPattern.IsMatch(lSheet.Name) Then Return lSheet
         Next
         For Each lSheet As atcWorksheet In Worksheets
-            If lSheet.Value(1, 1) IsNot Nothing AndAlso lCard.IsMatch(lSheet.Value(1, 1)) AndAlso lSheet.Value(1, 1).StartsWith("c") Then Return lSheet
+            If lSheet.Value(1, 1) IsNot Nothing AndAlso lCardPattern.IsMatch(lSheet.Value(1, 1)) AndAlso lSheet.Value(1, 1).StartsWith("c") Then Return lSheet
         Next
         Return Nothing
     End Function

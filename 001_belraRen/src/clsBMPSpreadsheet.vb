@@ -202,7 +202,7 @@ Public Class clsBMPSpreadsheet
                                     ' this name, so a repeated name is judged by its first row
                                     ' and is added again. A missing or non-numeric DDAREA
                                     ' counts as 0 and leaves the BMP out.
-                                    Dim lDDArea As String = GetColumnValue(715, "BMPNAME", lBMPName, "DDAREA")  'no data input required if section is done
+                                    Dim lDDArea As String = GetColumnValue(eColumn.DDAreaImpervious, "BMPNAME", lBMPName, "DDAREA")  'no data input required if section is done
                                     Dim lDDAreaD As Double = 0
                                     Double.TryParse(lDDArea, lDDAreaD)
                                     If lDDAreaD > 0 Then

@@ -10,7 +10,7 @@ Public Class clsCECurve
     Private Shared rand As New Random
 
     Public Shared Function GenerateCEGraph(ByVal aOutputDir As String, _
-                                           ByVal aOptimizeConsituent As String, _
+                                           ByVal aOptimizeConstituent As String, _
                                            Optional ByVal args As atcDataAttributes = Nothing, _
                                            Optional ByVal aLegendX As Single = 0.45, _
                                            Optional ByVal aLegendY As Single = 0.55) As String
@@ -32,7 +32,7 @@ Public Class clsCECurve
                 Dim lAllSolutionsFileName As String = IO.Path.Combine(aOutputDir, "AllSolutions.out")
                 lAllSolutionsFileName = args.GetValue("AllSolutionsFile", lAllSolutionsFileName)
                 If File.Exists(lAllSolutionsFileName) Then
-                    lCeSolutionOut.AllSolutions = lCeSolutionOut.OpenSolutionsFile(lAllSolutionsFileName, aOptimizeConsituent)
+                    lCeSolutionOut.AllSolutions = lCeSolutionOut.OpenSolutionsFile(lAllSolutionsFileName, aOptimizeConstituent)
                 End If
             End If
             For i As Integer = 0 To args.Count - 1
@@ -51,7 +51,7 @@ Public Class clsCECurve
                 Dim lBestSolutionsFileName As String = IO.Path.Combine(aOutputDir, "BestSolutions.out")
                 lBestSolutionsFileName = args.GetValue("BestSolutionsFile", lBestSolutionsFileName)
                 If File.Exists(lBestSolutionsFileName) Then
-                    lCeSolutionOut.BestSolutionsList.Add(lCeSolutionOut.OpenSolutionsFile(lBestSolutionsFileName, aOptimizeConsituent))
+                    lCeSolutionOut.BestSolutionsList.Add(lCeSolutionOut.OpenSolutionsFile(lBestSolutionsFileName, aOptimizeConstituent))
                 End If
             End If
         End If
@@ -64,8 +64,8 @@ Public Class clsCECurve
         If Not String.IsNullOrWhiteSpace(lSubId) Then
             lBaseFileName &= "_Sub" & lSubId
         End If
-        If Not String.IsNullOrWhiteSpace(aOptimizeConsituent) Then
-            lBaseFileName &= "_" & aOptimizeConsituent
+        If Not String.IsNullOrWhiteSpace(aOptimizeConstituent) Then
+            lBaseFileName &= "_" & aOptimizeConstituent
         End If
 
         Dim lOutFilename As String = PlotCECurve(lCeSolutionOut, aOutputDir, lBaseFileName, args, aLegendX, aLegendY)
@@ -76,7 +76,7 @@ Public Class clsCECurve
     ''' <summary>
     ''' Generate CE curve graph from multiple scenario solution files
     ''' </summary>
-    Public Shared Function PlotCECurve(ByVal aSolutionOut As SolutionsOut, ByVal aOutputDir As String, ByVal lBaseFileName As String, _
+    Public Shared Function PlotCECurve(ByVal aSolutionOut As SolutionsOut, ByVal aOutputDir As String, ByVal aBaseFileName As String, _
                                        ByVal args As atcDataAttributes, _
                                        Optional ByVal aLegendX As Single = 0.45, _
                                        Optional ByVal aLegendY As Single = 0.55) As String
@@ -138,28 +138,28 @@ Public Class clsCECurve
                 lAllSolutionsLine.Line.IsVisible = False
             End If
 
-            Dim lMiddleOfCommonStart As String = ""
+            Dim lCommonEnd As String = ""
             Dim lRunName As String = ""
             Dim lScenario As String = ""
-            Dim lScenarioMultipleRuns As Boolean = True
-            Dim lRunNameMultiple As Boolean = True
+            Dim lSameScenario As Boolean = True
+            Dim lSameFileName As Boolean = True
             If aSolutionOut.BestSolutionsList.Count > 1 Then
                 Dim lDelimiter As String = " _-.,/\"
 
-                Dim lFirstScenario As String = ScenarioFromPath(aSolutionOut.BestSolutionsList(0).FileName)
+                Dim lThisScenario As String = ScenarioFromPath(aSolutionOut.BestSolutionsList(0).FileName)
                 Dim lFirstFileName As String = Path.GetFileName(aSolutionOut.BestSolutionsList(0).FileName)
                 Dim lFileName As String = lFirstFileName
                 lRunName = Path.GetFileNameWithoutExtension(lFileName)
-                lMiddleOfCommonStart = lFileName
-                lScenario = lFirstScenario
+                lCommonEnd = lFileName
+                lScenario = lThisScenario
                 For Each lSolutions As clsSolutions In aSolutionOut.BestSolutionsList
-                    lFirstScenario = ScenarioFromPath(lSolutions.FileName)
+                    lThisScenario = ScenarioFromPath(lSolutions.FileName)
                     ' Stays True only while every set comes from the same scenario directory.
-                    ' lRunNameMultiple likewise stays True only while every file name is
+                    ' lSameFileName likewise stays True only while every file name is
                     ' identical.
-                    lScenarioMultipleRuns = lScenarioMultipleRuns AndAlso lFirstScenario = lScenario
+                    lSameScenario = lSameScenario AndAlso lThisScenario = lScenario
                     lFileName = Path.GetFileName(lSolutions.FileName)
-                    lRunNameMultiple = lRunNameMultiple AndAlso lFileName = lFirstFileName
+                    lSameFileName = lSameFileName AndAlso lFileName = lFirstFileName
                     ' Cuts lRunName back to the longest common start of all file names that ends
                     ' at a delimiter. With "run_a.out" and "run_b.out", "run_a" becomes "run_",
                     ' because "_" is the last matching delimiter before "a" and "b" differ.
@@ -181,10 +181,10 @@ Public Class clsCECurve
                     End If
                     ' Same cut taken from the end, leaving a common ending that starts at a
                     ' delimiter. The example pair leaves ".out".
-                    If lMiddleOfCommonStart.Length > 0 AndAlso Not lFileName.EndsWith(lMiddleOfCommonStart) Then
+                    If lCommonEnd.Length > 0 AndAlso Not lFileName.EndsWith(lCommonEnd) Then
                         Dim lCommonEndCount As Integer = 0
-                        For lEndCompare As Integer = 1 To Math.Min(lMiddleOfCommonStart.Length, lFileName.Length) - 1
-                            If lFileName.Substring(lFileName.Length - lEndCompare, 1) <> lMiddleOfCommonStart.Substring(lMiddleOfCommonStart.Length - lEndCompare, 1) Then
+                        For lEndCompare As Integer = 1 To Math.Min(lCommonEnd.Length, lFileName.Length) - 1
+                            If lFileName.Substring(lFileName.Length - lEndCompare, 1) <> lCommonEnd.Substring(lCommonEnd.Length - lEndCompare, 1) Then
                                 Exit For
                             End If
                             If lDelimiter.Contains(lFileName.Substring(lFileName.Length - lEndCompare, 1)) Then
@@ -192,9 +192,9 @@ Public Class clsCECurve
                             End If
                         Next
                         If lCommonEndCount = 0 Then
-                            lMiddleOfCommonStart = ""
+                            lCommonEnd = ""
                         Else
-                            lMiddleOfCommonStart = lMiddleOfCommonStart.Substring(lMiddleOfCommonStart.Length - lCommonEndCount)
+                            lCommonEnd = lCommonEnd.Substring(lCommonEnd.Length - lCommonEndCount)
                         End If
                     End If
                 Next
@@ -219,12 +219,12 @@ Public Class clsCECurve
                     lLabel = lSolutions.Headers(lSolutions.OptimizeConstituentPercentColumn).Replace("1000_", "").Replace("_%_1", "").Replace("_1", "").Replace("_AAL", "")
                     ' When file names differ, the file name is appended and the common start and
                     ' ending are removed, so "run_a.out" adds just "a" to the label.
-                    If Not lRunNameMultiple Then
+                    If Not lSameFileName Then
                         lLabel &= " " & Path.GetFileName(lSolutions.FileName)
                         If Not String.IsNullOrEmpty(lRunName) Then lLabel = lLabel.Replace(lRunName, "")
-                        If Not String.IsNullOrEmpty(lMiddleOfCommonStart) Then lLabel = lLabel.Replace(lMiddleOfCommonStart, "")
+                        If Not String.IsNullOrEmpty(lCommonEnd) Then lLabel = lLabel.Replace(lCommonEnd, "")
                     End If
-                    If Not lScenarioMultipleRuns Then
+                    If Not lSameScenario Then
                         lLabel &= " " & ScenarioFromPath(lSolutions.FileName)
                     End If
                     Dim lBestSolutionLine As ZedGraph.LineItem = Nothing
@@ -269,15 +269,15 @@ Public Class clsCECurve
 
             ' Identical file names, which includes the single-set case, add that name once.
             ' Otherwise the common start and ending are appended.
-            If lRunNameMultiple Then
-                If aSolutionOut.BestSolutionsList.Count > 0 Then lBaseFileName &= "_" & Path.GetFileNameWithoutExtension(aSolutionOut.BestSolutionsList(0).FileName)
+            If lSameFileName Then
+                If aSolutionOut.BestSolutionsList.Count > 0 Then aBaseFileName &= "_" & Path.GetFileNameWithoutExtension(aSolutionOut.BestSolutionsList(0).FileName)
             Else
-                If Not String.IsNullOrEmpty(lRunName) Then lBaseFileName &= "_" & lRunName
-                If Not String.IsNullOrEmpty(lMiddleOfCommonStart) Then lBaseFileName &= lMiddleOfCommonStart
+                If Not String.IsNullOrEmpty(lRunName) Then aBaseFileName &= "_" & lRunName
+                If Not String.IsNullOrEmpty(lCommonEnd) Then aBaseFileName &= lCommonEnd
             End If
         End With
 
-        Dim lOutFilename As String = atcUtility.modFile.GetTemporaryFileName(IO.Path.Combine(aOutputDir, lBaseFileName), ".png")
+        Dim lOutFilename As String = atcUtility.modFile.GetTemporaryFileName(IO.Path.Combine(aOutputDir, aBaseFileName), ".png")
         ' The target file must be deletable before saving; otherwise an empty string is returned
         ' instead of a path.
         If Not TryDelete(lOutFilename) Then
@@ -349,7 +349,7 @@ Public Class clsCECurve
         End Sub
 
         Public Shared Sub SolutionsToXY(ByVal aSolutions As clsSolutions, ByRef aTotalCosts() As Double, ByRef aEffectiveness() As Double, ByVal CostDiv As Double)
-            Dim lUniqueTimeseriesCosts As New atcCollection
+            Dim lUniqueCosts As New atcCollection
             Dim lTotalCost As Double
             Dim lEffectiveness As Double
             For Each lSolution As clsSolution In aSolutions.Solutions
@@ -360,28 +360,28 @@ Public Class clsCECurve
                 lEffectiveness = (100 - lEffectiveness) / 100
                 ' Only the first effectiveness seen for each distinct total cost is kept; later
                 ' solutions with an equal cost are dropped.
-                If Not lUniqueTimeseriesCosts.Keys.Contains(lTotalCost) Then
-                    lUniqueTimeseriesCosts.Add(lTotalCost, lEffectiveness)
+                If Not lUniqueCosts.Keys.Contains(lTotalCost) Then
+                    lUniqueCosts.Add(lTotalCost, lEffectiveness)
                 End If
             Next
-            lUniqueTimeseriesCosts.Sort()
-            ReDim aTotalCosts(lUniqueTimeseriesCosts.Count - 1)
-            ReDim aEffectiveness(lUniqueTimeseriesCosts.Count - 1)
-            For lIndex As Integer = 0 To lUniqueTimeseriesCosts.Count - 1
+            lUniqueCosts.Sort()
+            ReDim aTotalCosts(lUniqueCosts.Count - 1)
+            ReDim aEffectiveness(lUniqueCosts.Count - 1)
+            For lIndex As Integer = 0 To lUniqueCosts.Count - 1
                 ' Costs are scaled into the unit chosen by the caller. For example, 2,500,000 with
                 ' CostDiv 1,000,000 plots as 2.5.
-                aTotalCosts(lIndex) = lUniqueTimeseriesCosts.Keys(lIndex) / CostDiv
-                aEffectiveness(lIndex) = lUniqueTimeseriesCosts.ItemByIndex(lIndex)
+                aTotalCosts(lIndex) = lUniqueCosts.Keys(lIndex) / CostDiv
+                aEffectiveness(lIndex) = lUniqueCosts.ItemByIndex(lIndex)
             Next
         End Sub
 
-        Public Function OpenSolutionsFile(ByVal aFileName As String, ByVal aOptimizeConsituent As String) As clsSolutions
+        Public Function OpenSolutionsFile(ByVal aFileName As String, ByVal aOptimizeConstituent As String) As clsSolutions
             If Not FileExists(aFileName, False, True) Then
                 Return Nothing
             End If
 
             Dim lAllSolutions As Boolean = Not aFileName.Contains("AllSolutions")
-            Dim lSolutions As New clsSolutions(aFileName, aOptimizeConsituent)
+            Dim lSolutions As New clsSolutions(aFileName, aOptimizeConstituent)
             ImportCEData(lSolutions)
             Return lSolutions
         End Function

@@ -306,8 +306,7 @@ Public Class clsPostProcessorScenario
     Public Function GetBMPEffectiveness(ByVal aSubBasin As Integer, ByVal aLandUseCode As String, ByVal aBMP As String, ByVal aConstituent As String) As Double
         Dim lMatchString() As String = {aSubBasin.ToString, aLandUseCode, aBMP, aConstituent}
         With BMPEffectivenessTable
-            Dim lStartAtRecord As Integer = 1
-            If .FindMatch(Match4, Equal4, lMatchString, False, lStartAtRecord, -1) Then
+            If .FindMatch(Match4, Equal4, lMatchString, False, 1, -1) Then
                 Return CDbl(.Value(5))
             End If
         End With
@@ -358,22 +357,22 @@ Public Class clsPostProcessorScenario
         ' The old entry is removed first, so a missing folder or an absence of .uci files leaves
         ' no stale "UCI" value behind.
         Metadata.RemoveByKey("UCI")
-        Dim lMetadata As New List(Of String)
+        Dim lUCIFileNames As New List(Of String)
         If Not IO.Directory.Exists(Folder) Then
             Return False
         Else
-            Dim cdi As New DirectoryInfo(Folder)
-            Dim lFiles As FileInfo() = cdi.GetFiles("*.uci")
+            Dim lFolderInfo As New DirectoryInfo(Folder)
+            Dim lFiles As FileInfo() = lFolderInfo.GetFiles("*.uci")
 
             If lFiles.Count = 0 Then
                 Return False
             Else
                 For Each lFile As FileInfo In lFiles
-                    lMetadata.Add(lFile.FullName)
+                    lUCIFileNames.Add(lFile.FullName)
                 Next
                 ' All .uci files found are stored as one list of full paths under a single key,
                 ' not just the first file.
-                Metadata.Add("UCI", lMetadata)
+                Metadata.Add("UCI", lUCIFileNames)
                 Return True
             End If
 
