@@ -72,17 +72,17 @@ Public Class frmMain
         If g_ProgramDir.EndsWith("bin") Then g_ProgramDir = PathNameOnly(g_ProgramDir)
         g_ProgramDir &= g_PathChar
 
-        Dim cachePath As String = g_ProgramDir & "cache"
-        If IO.Directory.Exists(cachePath) Then 'Put log here
-            cachePath &= g_PathChar & "log" & g_PathChar
+        Dim lLogFolder As String = g_ProgramDir & "cache"
+        If IO.Directory.Exists(lLogFolder) Then 'Put log here
+            lLogFolder &= g_PathChar & "log" & g_PathChar
         Else
             ' Without a cache folder beside the program, the log goes to a log folder under My
             ' Documents.
-            cachePath = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, "log") & g_PathChar
+            lLogFolder = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, "log") & g_PathChar
         End If
 
         ' The log name is the date and time in yyyy-MM-ddatHH-mm form, followed by the tool name.
-        Logger.StartToFile(cachePath _
+        Logger.StartToFile(lLogFolder _
                          & Format(Now, "yyyy-MM-dd") & "at" & Format(Now(), "HH-mm") _
                          & "-JALRIBEXEnhancedBMPTool.log", False, True, False)
         Logger.Icon = Me.Icon
@@ -333,8 +333,7 @@ Public Class frmMain
                     lConstituentName = InputBox("Constituent for " & lSolutionsFile, "Graph Constituent", lConstituentName)
                 End If
                 lGraphSolutions += 1
-                Dim lKey As String = "BestSolutionsObject" & lGraphSolutions
-                lAttributes.Add(lKey, New clsSolutions(lSolutionsFile, lConstituentName))
+                lAttributes.Add("BestSolutionsObject" & lGraphSolutions, New clsSolutions(lSolutionsFile, lConstituentName))
             Else
                 lContinue = False
             End If
@@ -399,7 +398,6 @@ Public Class frmMain
                 If lSpecifyGraph.AskUser(lSolutionsOutFiles, lConstituents, lX, lY) Then
                     SaveSetting("BMP_SUSTAIN", "Graph", "LegendX", lX)
                     SaveSetting("BMP_SUSTAIN", "Graph", "LegendY", lY)
-                    Dim lAllConstituents As List(Of String) = lConstituents
                     For Each lSolutionsOutFile As String In lSolutionsOutFiles
                         If FileExists(lSolutionsOutFile, False, True) Then
                             If lPathSource.Length = 0 Then lPathSource = IO.Path.GetDirectoryName(lSolutionsOutFile)
@@ -408,7 +406,7 @@ Public Class frmMain
                                 ' Strips the header decorations to get the bare name, for example
                                 ' "1000_TSS_%_1" becomes "TSS" after the first two replacements.
                                 lConstituentName = lAllSolutions.Headers(lAllSolutions.FirstPercentRemainingField).Replace("1000_", "").Replace("_%_1", "").Replace("_1", "").Replace("_AAL", "")
-                                If lAllConstituents.Contains(lConstituentName) Then
+                                If lConstituents.Contains(lConstituentName) Then
                                     ' Keys are numbered from lAttributes.Count, which already
                                     ' counts AllSolutionsFile, so the first added key is
                                     ' BestSolutionsObject1.
@@ -421,7 +419,7 @@ Public Class frmMain
                                 ' Index n reads header FirstPercentRemainingField + n - 1.
                                 For lConstituentIndex As Integer = 1 To lAllSolutions.NumConstituents
                                     Dim lConstituent As String = lAllSolutions.Headers(lAllSolutions.FirstPercentRemainingField + lConstituentIndex - 1)
-                                    If lAllConstituents.Contains(lConstituent) Then
+                                    If lConstituents.Contains(lConstituent) Then
                                         Dim lLoadSolutions As New clsSolutions(lSolutionsOutFile, lConstituent)
                                         lAttributes.Add("BestSolutionsObject" & lAttributes.Count, lLoadSolutions)
                                     End If

@@ -33,7 +33,7 @@ Public Class frmNewProject
     ''' <summary>
     ''' Cost keys already written to the specs table.
     ''' </summary>
-    Private BMPUnitCost As New atcCollection
+    Private pCostKeysWritten As New atcCollection
     Private CompileMode As Boolean = False
     ''' <summary>
     ''' The model and database the subbasin list was last filled for.
@@ -46,15 +46,15 @@ Public Class frmNewProject
     Private Const pSkipConstituent As String = "[Exclude]"
 
     ''' <summary>
-    ''' This array is parallel to lConstituentsInitEval: entry i here is the database name for entry
+    ''' This array is parallel to pConstituentsInitEval: entry i here is the database name for entry
     ''' i there. Both arrays must keep the same length and order.
     ''' </summary>
-    Private lConstituentsBMP() As String = {"SED", "TSS", "BACT", "CBOD", "ORGN", "NH3N", "NO3N", "ORGP", "ORTHOP", "TN", "TP", "PB", "ZN"}
+    Private pConstituentsBMP() As String = {"SED", "TSS", "BACT", "CBOD", "ORGN", "NH3N", "NO3N", "ORGP", "ORTHOP", "TN", "TP", "PB", "ZN"}
     ''' <summary>
     ''' These are names as they appear in Init_Eval.out, matched against the whole string, not in
     ''' part.
     ''' </summary>
-    Private lConstituentsInitEval() As String = {"sediment_AAL", "TSS", "F.COLIFORM_AAL", "biochemical_oxygen_demand_AAL", "ORGN_AAL", _
+    Private pConstituentsInitEval() As String = {"sediment_AAL", "TSS", "F.COLIFORM_AAL", "biochemical_oxygen_demand_AAL", "ORGN_AAL", _
                                                  "total_ammonia_AAL", "dissolved_nitrate_AAL", "ORGP_AAL", "dissolved_orthophosphate_AAL", _
                                                  "TN", "TP", "Pb_AAL", "Zn_AAL"}
 
@@ -128,9 +128,9 @@ Public Class frmNewProject
         If Me.DialogResult = DialogResult.OK Then
             'Write selections to new spec file
 
-            Dim targetTrackingYears As Integer = 20
-            ' The value in the runs box is what gets passed in the tracking-years argument.
-            Call Integer.TryParse(txtRuns.Text, targetTrackingYears)
+            Dim lRunsPerBmpLandUse As Integer = 20
+            ' The value in the runs box is what gets passed in the runs-per-BMP-and-land-use argument.
+            Call Integer.TryParse(txtRuns.Text, lRunsPerBmpLandUse)
 
             'remove Constituents with no BMPs selected
             Dim lConstitBMPsNames As List(Of String) = ConstituentBmpNames()
@@ -152,7 +152,7 @@ Public Class frmNewProject
                                         AllConstituents, _
                                         lConstitBMPsNames, _
                                         SelectedBMPs(), _
-                                        targetTrackingYears, _
+                                        lRunsPerBmpLandUse, _
                                         radioOptimizeCEV.Checked, _
                                         Nothing)
             Return txtSpecFile.Text
@@ -291,8 +291,8 @@ Public Class frmNewProject
         aListBox.Items.Clear()
         Dim selectedStr As String = GetSetting("BMP_SUSTAIN", aSaveInRegistrySection, "Last", ":All:")
         Dim selectAll As Boolean = selectedStr.Equals(":All:")
-        For Each subbasinID In aListOfItems
-            Dim s As String = subbasinID.ToString
+        For Each lItem In aListOfItems
+            Dim s As String = lItem.ToString
             aListBox.Items.Add(s, selectAll OrElse selectedStr.Contains(":" & s & ":"))
         Next
     End Sub
@@ -304,8 +304,8 @@ Public Class frmNewProject
     Private Sub PopulateComboBox(ByVal aComboBox As ComboBox, ByVal aListOfItems As System.Collections.IEnumerable, ByVal aSaveInRegistrySection As String)
         aComboBox.Items.Clear()
         Dim selectedStr As String = GetSetting("BMP_SUSTAIN", aSaveInRegistrySection, "Last", ":All:")
-        For Each subbasinID In aListOfItems
-            Dim s As String = subbasinID.ToString
+        For Each lItem In aListOfItems
+            Dim s As String = lItem.ToString
             aComboBox.Items.Add(s)
             If selectedStr.Contains(":" & s & ":") Then aComboBox.SelectedIndex = aComboBox.Items.Count - 1
         Next
@@ -329,29 +329,29 @@ Public Class frmNewProject
     ''' </summary>
     Private Sub PopulateConstituentsList()
         'add up effectiveness for all selected BMPs in each selected subbasin
-        Dim lUnitsSelected As New atcUtility.atcCollection
-        Dim lBMPsSelected As atcCollection = SelectedSubbasins()
-        For Each lBMPName As Object In lBMPsSelected
+        Dim lConstituentCounts As New atcUtility.atcCollection
+        Dim lSubbasinsSelected As atcCollection = SelectedSubbasins()
+        For Each lSubbasin As Object In lSubbasinsSelected
             Dim lUnitNames As New SortedSet(Of String)
-            lUnitNames.Add(lBMPName)
+            lUnitNames.Add(lSubbasin)
             For Each lConstituent As String In GetConstituents()
-                lUnitsSelected.Increment(lConstituent) 'increase count for each Constituent occurence
+                lConstituentCounts.Increment(lConstituent) 'increase count for each Constituent occurence
             Next
         Next
 
         'include only those Constituents selected for all subbasins
-        Dim lConstituents As List(Of String) = ConstituentBmpNames()
-        Dim lBMPs As New List(Of String)
-        For lIndex As Integer = 0 To lUnitsSelected.Count - 1
-            If lUnitsSelected(lIndex) = lBMPsSelected.Count Then
+        Dim lConstituentBmpNames As List(Of String) = ConstituentBmpNames()
+        Dim lCommonConstituents As New List(Of String)
+        For lIndex As Integer = 0 To lConstituentCounts.Count - 1
+            If lConstituentCounts(lIndex) = lSubbasinsSelected.Count Then
                 ' The index found in AllConstituents is used on the ConstituentBmpNames list, so
                 ' the database name shown depends on both lists staying index-aligned.
-                Dim figNum As Integer = AllConstituents.IndexOf(lUnitsSelected.Keys(lIndex))
-                lBMPs.Add(lConstituents.Item(figNum))
+                Dim lConstituentIndex As Integer = AllConstituents.IndexOf(lConstituentCounts.Keys(lIndex))
+                lCommonConstituents.Add(lConstituentBmpNames.Item(lConstituentIndex))
             End If
         Next
 
-        PopulateComboBox(cboConstituent, lBMPs, "SelectedConstituent")
+        PopulateComboBox(cboConstituent, lCommonConstituents, "SelectedConstituent")
 
         ' With no common constituent only the CEV-file route is left, so the single choice is
         ' disabled and hidden.
@@ -518,8 +518,8 @@ Public Class frmNewProject
         ' "[Exclude]" is always the last choice in each combo.
         ConstitBMPsNames.Add(pSkipConstituent)
 
-        Dim lLabels As Integer = lblConstituent1.Top
-        Dim lCombos As Integer = cboConstituentBmpName1.Top
+        Dim lLabelTop As Integer = lblConstituent1.Top
+        Dim lComboTop As Integer = cboConstituentBmpName1.Top
         For Each lConstituent As String In AllConstituents
             Select Case AssociateCombos.Count
                 Case 0
@@ -531,11 +531,11 @@ Public Class frmNewProject
                 Case Else
                     lNewLabel = New Label
                     grpConstituentNames.Controls.Add(lNewLabel)
-                    lNewLabel.Top = lLabels
+                    lNewLabel.Top = lLabelTop
                     lNewLabel.Left = lblConstituent1.Left
                     lNewCombobox = New ComboBox
                     grpConstituentNames.Controls.Add(lNewCombobox)
-                    lNewCombobox.Top = lCombos
+                    lNewCombobox.Top = lComboTop
                     lNewCombobox.Left = cboConstituentBmpName1.Left
                     lNewCombobox.Width = cboConstituentBmpName1.Width
             End Select
@@ -544,8 +544,8 @@ Public Class frmNewProject
             lNewLabel.Visible = True
             ' Rows are spaced by the designer gap between rows 1 and 2: 68 - 41 = 27 for labels,
             ' so the third label sits at 41 + 2 × 27 = 95.
-            lLabels += lblConstituent2.Top - lblConstituent1.Top
-            lCombos += cboConstituentBmpName2.Top - cboConstituentBmpName1.Top
+            lLabelTop += lblConstituent2.Top - lblConstituent1.Top
+            lComboTop += cboConstituentBmpName2.Top - cboConstituentBmpName1.Top
 
             lNewCombobox.DropDownStyle = ComboBoxStyle.DropDownList
             'Try to set default constituent associations to BMP database names
@@ -678,7 +678,7 @@ Public Class frmNewProject
         Refresh()
 
         lOutFolder = IO.Path.Combine(lOutFolder, "Compiled")
-        BMPUnitCost.Clear()
+        pCostKeysWritten.Clear()
 
 
         atcUtility.modFile.SaveFileString(IO.Path.Combine(lOutFolder, "Metadata.txt"), "CompileDate" & vbTab & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & _
@@ -693,23 +693,23 @@ Public Class frmNewProject
         ModuleUtility.WriteLandUseAreas(selectedSubs, lOutFolder)
 
         Dim subIndex As Integer = 0
-        For Each sub1 In selectedSubs
+        For Each lSubbasin In selectedSubs
             'For each chosen BMP
             '   Run SustainOpt using generated spec file
             '   Collect resulting loadings
             '       Append one line to bmptracking file with reduction (future/existing/existing-future)
             'Write metadata file listing constituent and date of BMP optimization runs
-            Logger.Progress("Compiling for subbasin " & sub1, subIndex, selectedSubs.Count)
+            Logger.Progress("Compiling for subbasin " & lSubbasin, subIndex, selectedSubs.Count)
 
             Dim lSubIDs As New atcCollection
-            lSubIDs.Add(sub1)
+            lSubIDs.Add(lSubbasin)
 
-            Dim lReachId As Integer = -1
+            Dim lBmpracId As Integer = -1
             Dim lReachNumber As Integer = -1
             ' A numeric subbasin ID is taken as the reach number; other IDs are split by
-            ' GetBmpracRchIds. A reach ID above 0 takes precedence in file names.
-            If Not Integer.TryParse(sub1, lReachNumber) Then
-                clsSpecificationFile.GetBmpracRchIds(sub1, " ", lReachId, lReachNumber)
+            ' GetBmpracRchIds. A BMPRAC ID above 0 takes precedence in file names.
+            If Not Integer.TryParse(lSubbasin, lReachNumber) Then
+                clsSpecificationFile.GetBmpracRchIds(lSubbasin, " ", lBmpracId, lReachNumber)
             End If
 
             Dim bmpIndex As Integer = 0
@@ -721,17 +721,17 @@ Public Class frmNewProject
                     lBMPs.Add(lBMPname)
 
                     Dim lSpecFilePath As String = IO.Path.GetDirectoryName(txtSpecFile.Text)
-                    If lReachId > 0 Then
+                    If lBmpracId > 0 Then
                         ' One spec file is written per subbasin and BMP, e.g.
                         ' proj\12.Bioretention.bmpspec.txt.
-                        lSpecFilePath = IO.Path.Combine(lSpecFilePath, MapWinUtility.modFile.FilenameNoExt(txtSpecFile.Text).Replace(".bmpspec", ""), lReachId & "." & lBMPname & ".bmpspec.txt")
+                        lSpecFilePath = IO.Path.Combine(lSpecFilePath, MapWinUtility.modFile.FilenameNoExt(txtSpecFile.Text).Replace(".bmpspec", ""), lBmpracId & "." & lBMPname & ".bmpspec.txt")
                     Else
                         lSpecFilePath = IO.Path.Combine(lSpecFilePath, MapWinUtility.modFile.FilenameNoExt(txtSpecFile.Text).Replace(".bmpspec", ""), lReachNumber & "." & lBMPname & ".bmpspec.txt")
                     End If
                     MapWinUtility.modFile.MkDirPath(IO.Path.GetDirectoryName(lSpecFilePath))
 
-                    Dim targetTrackingYears As Integer = 20
-                    Call Integer.TryParse(txtRuns.Text, targetTrackingYears)
+                    Dim lRunsPerBmpLandUse As Integer = 20
+                    Call Integer.TryParse(txtRuns.Text, lRunsPerBmpLandUse)
 
                     'remove Constituents with no BMPs selected
                     Dim lConstitBMPsNames As List(Of String) = ConstituentBmpNames()
@@ -753,7 +753,7 @@ Public Class frmNewProject
                                                 lAllConstituents, _
                                                 lNewConstitBMPsNames, _
                                                 lBMPs, _
-                                                targetTrackingYears, _
+                                                lRunsPerBmpLandUse, _
                                                 False, _
                                                 Nothing)
 
@@ -761,7 +761,7 @@ Public Class frmNewProject
                         Dim lSpecFile As New clsSpecificationFile(lSpecFilePath)
                         ' The run folder is the spec path up to ".bmpspec" plus "_Run", e.g.
                         ' proj\12.Bioretention_Run. Without that marker it stays "".
-                        Dim lRunIndex As Integer = lSpecFilePath.ToLower.IndexOf(".bmpspec".ToLower)
+                        Dim lRunIndex As Integer = lSpecFilePath.ToLower.IndexOf(".bmpspec")
                         Dim lRunFolder As String = ""
                         If lRunIndex > 0 Then lRunFolder = lSpecFilePath.Substring(0, lRunIndex) & "_Run"
 
@@ -771,28 +771,28 @@ Public Class frmNewProject
 
                         ' The optimizer input is <run folder>\<subbasin with spaces as
                         ' underscores>\<same>.inp, and that folder is also the working directory.
-                        Dim filePrefix As String = sub1.Replace(" ", "_")
+                        Dim filePrefix As String = lSubbasin.Replace(" ", "_")
 
                         Dim lSustainDir As String = IO.Path.Combine(lRunFolder, filePrefix)
 
 
                         Dim lInpFname As String = IO.Path.Combine(lSustainDir, filePrefix & ".inp")
                         If System.IO.File.Exists(lInpFname) Then
-                            Logger.Status("Running SUSTAINOPT for subbasin " & sub1 & " using " & lInpFname)
+                            Logger.Status("Running SUSTAINOPT for subbasin " & lSubbasin & " using " & lInpFname)
                             Dim runReturnCode As Integer = LaunchProgram(lExecutablePath, lSustainDir, "2 """ & lInpFname & """", True, False, True, Nothing)
                             Logger.Dbg("SUSTAINOPT returned " & runReturnCode)
 
                             'SUSTAINOPT puts results in a subfolder of the folder containing the inp file
                             Dim lSustainOutDir As String = IO.Path.Combine(lSustainDir, "Output")
-                            Dim lBMPIDs As atcCollection = lSpecFile.ReadBMPIDs(sub1)
+                            Dim lBMPIDs As atcCollection = lSpecFile.ReadBMPIDs(lSubbasin)
                             Try 'a failed run is shown, and the spec is still closed below
-                                If lReachId > 0 Then
-                                    CompileUnitRemovals(lSustainOutDir, lReachId, lBMPname, lBMPIDs)
+                                If lBmpracId > 0 Then
+                                    CompileUnitRemovals(lSustainOutDir, lBmpracId, lBMPname, lBMPIDs)
                                 Else
                                     CompileUnitRemovals(lSustainOutDir, lReachNumber, lBMPname, lBMPIDs)
                                 End If
                             Catch ex As Exception
-                                Logger.Msg(ex.Message, MsgBoxStyle.Exclamation, "Compile " & lBMPname & " for subbasin " & sub1)
+                                Logger.Msg(ex.Message, MsgBoxStyle.Exclamation, "Compile " & lBMPname & " for subbasin " & lSubbasin)
                             End Try
                         End If
 
@@ -843,47 +843,47 @@ Public Class frmNewProject
 
         lInsideTable = False
 
-        Dim lLoad1 As Double, lLoad2 As Double
+        Dim lPostDevLoad As Double, lInitLoad As Double
         Dim lNumReductions As Integer = 0
-        Dim lLastReachBMP As String = "" 'Used to count reductions restricted by unit
+        Dim lLastBMPIndex As String = "" 'Used to count reductions restricted by unit
         For Each lLine As String In atcUtility.modFile.LinesInFile(lInitEvalLoadFilename)
             If lInsideTable Then
                 lParse = lLine.Split(vbTab)
-                lLoad1 = lPostDevLoads.ItemByKey(lParse(0) & "-" & lParse(1))
-                lLoad2 = lParse(2)
-                If lLoad1 <> lLoad2 Then
+                lPostDevLoad = lPostDevLoads.ItemByKey(lParse(0) & "-" & lParse(1))
+                lInitLoad = lParse(2)
+                If lPostDevLoad <> lInitLoad Then
                     'we have a reduction
-                    Dim BMP_index As String = aBMPIDs(CInt(lParse(0)) - 1)
-                    Dim lBMPName As String = BMP_index.Substring(BMP_index.IndexOf("_") + 1)
+                    Dim lBMPID As String = aBMPIDs(CInt(lParse(0)) - 1)
+                    Dim lLandUseCode As String = lBMPID.Substring(lBMPID.IndexOf("_") + 1)
                     Dim lConstituentName As String = ConvertInitEvalConstituentNameToBMPDatabaseName(lParse(1))
 
                     ' Sediment loads are both divided by 2000 before the difference is taken, so
                     ' 6000 and 2000 become 3 and 1, giving 2.
                     If lConstituentName.ToUpper.StartsWith("SED") Then
-                        lLoad1 = lLoad1 / 2000
-                        lLoad2 = lLoad2 / 2000
+                        lPostDevLoad = lPostDevLoad / 2000
+                        lInitLoad = lInitLoad / 2000
                     End If
 
                     ' This only matters for names not found in the conversion table; an unmatched
                     ' "foo_AAL" is written as "foo".
-                    Dim lConstituentIndex As Integer = lConstituentName.IndexOf("_")
-                    If lConstituentIndex > 0 Then
+                    Dim lUnderscoreIndex As Integer = lConstituentName.IndexOf("_")
+                    If lUnderscoreIndex > 0 Then
                         'Drop AAL from constituent name
-                        lConstituentName = lConstituentName.Substring(0, lConstituentIndex)
+                        lConstituentName = lConstituentName.Substring(0, lUnderscoreIndex)
                     End If
                     ModuleUtility.PPScenario.BMPEffectivenessTable.AppendLine( _
                         aSubbasin, _
-                        lBMPName, _
+                        lLandUseCode, _
                         aBMP, _
                         lConstituentName, _
-                        DoubleToString(lLoad1 - lLoad2, 10, Nothing, Nothing, "#", 5))
+                        DoubleToString(lPostDevLoad - lInitLoad, 10, Nothing, Nothing, "#", 5))
 
 
                     ' Counts distinct BMP indices, one per run of consecutive reduction rows for
                     ' the same index. Several constituents reduced by one BMP count once.
-                    If lParse(0) <> lLastReachBMP Then
+                    If lParse(0) <> lLastBMPIndex Then
                         lNumReductions += 1
-                        lLastReachBMP = lParse(0)
+                        lLastBMPIndex = lParse(0)
                     End If
                 End If
             ElseIf lLine.StartsWith("Assessment") Then
@@ -896,21 +896,21 @@ Public Class frmNewProject
         ' of 2500, and the variable part written is that average minus the constant cost.
         If lNumReductions > 0 Then
             'find BMP cost
-            Dim lBMP_index As String = aBMPIDs(CInt(lParse(0)) - 1)
-            Dim lBMPFromCostTable As String = lBMP_index.Substring(0, lBMP_index.IndexOf("_"))
+            Dim lBMPID As String = aBMPIDs(CInt(lParse(0)) - 1)
+            Dim lBMPSite As String = lBMPID.Substring(0, lBMPID.IndexOf("_"))
 
-            ' BMPUnitCost limits each cost key to one specs-table line per compile, across all
+            ' pCostKeysWritten limits each cost key to one specs-table line per compile, across all
             ' subbasins and BMPs compiled.
-            If Not BMPUnitCost.Contains(lBMPFromCostTable) Then
+            If Not pCostKeysWritten.Contains(lBMPSite) Then
                 ModuleUtility.PPScenario.BMPSpecsTable.FullPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.IO.Path.GetDirectoryName(System.IO.Path.GetDirectoryName(aOutputFolder))), "Compiled", ModuleUtility.PPScenario.BMPSpecsTable.BaseFileName)
 
-                Dim lDDAREA As Double = ModuleUtility.BMPSpreadsheet.GetColumnValue(clsBMPSpreadsheet.eColumn.DDAreaImpervious, "cBMPSITE", lBMPFromCostTable, "DDAREA")
+                Dim lDDAREA As Double = ModuleUtility.BMPSpreadsheet.GetColumnValue(clsBMPSpreadsheet.eColumn.DDAreaImpervious, "cBMPSITE", lBMPSite, "DDAREA")
                 Dim lAveCost As Double = (CDbl(lParse(3)) / lNumReductions)
-                Dim lConstantCost As Double = ModuleUtility.BMPSpreadsheet.GetColumnValue(clsBMPSpreadsheet.eColumn.ConstantCost, "cBMPSITE", lBMPFromCostTable, "ConstantCost")
-                Dim lBMPNAME As String = ModuleUtility.BMPSpreadsheet.GetColumnValue(clsBMPSpreadsheet.eColumn.DDAreaImpervious, "cBMPSITE", lBMPFromCostTable, "BMPNAME")
+                Dim lConstantCost As Double = ModuleUtility.BMPSpreadsheet.GetColumnValue(clsBMPSpreadsheet.eColumn.ConstantCost, "cBMPSITE", lBMPSite, "ConstantCost")
+                Dim lBMPNAME As String = ModuleUtility.BMPSpreadsheet.GetColumnValue(clsBMPSpreadsheet.eColumn.DDAreaImpervious, "cBMPSITE", lBMPSite, "BMPNAME")
                 ' Falls back to the cost key when the spreadsheet has no name, so the footprint
                 ' lookup still gets a name.
-                If String.IsNullOrEmpty(lBMPNAME) Then lBMPNAME = lBMPFromCostTable
+                If String.IsNullOrEmpty(lBMPNAME) Then lBMPNAME = lBMPSite
                 Dim lBMPFootprint As Double = ModuleUtility.BMPSpreadsheet.GetBMPFootprint(lBMPNAME)
 
 
@@ -920,7 +920,7 @@ Public Class frmNewProject
                     lBMPFootprint, _
                     DoubleToString(lAveCost - lConstantCost, 10, Nothing, Nothing, "#", 5), _
                     DoubleToString(lConstantCost, 10, Nothing, Nothing, "#", 5))
-                BMPUnitCost.Add(lBMPFromCostTable)
+                pCostKeysWritten.Add(lBMPSite)
             End If
         End If
     End Sub
@@ -934,8 +934,8 @@ Public Class frmNewProject
         Dim lOutLine As String
         For Each lLine As String In atcUtility.modFile.LinesInFile(aFileName)
             lOutLine = lLine
-            For lConst As Integer = 0 To lConstituentsInitEval.GetUpperBound(0)
-                lOutLine = lOutLine.Replace(lConstituentsInitEval(lConst), lConstituentsBMP(lConst))
+            For lConst As Integer = 0 To pConstituentsInitEval.GetUpperBound(0)
+                lOutLine = lOutLine.Replace(pConstituentsInitEval(lConst), pConstituentsBMP(lConst))
             Next
             lSw.WriteLine(lOutLine)
         Next
@@ -947,9 +947,9 @@ Public Class frmNewProject
     ''' <returns>constituent name as used in the BMP database, e.g., SED, TSS, CBOD</returns>
     Private Function ConvertInitEvalConstituentNameToBMPDatabaseName(ByVal aInitEvalConstituent As Object) As String
         ' Matches the whole string only; any name not in the table comes back unchanged.
-        Dim lConstituentIndex As Integer = Array.IndexOf(lConstituentsInitEval, aInitEvalConstituent)
+        Dim lConstituentIndex As Integer = Array.IndexOf(pConstituentsInitEval, aInitEvalConstituent)
         If lConstituentIndex > -1 Then
-            Return lConstituentsBMP(lConstituentIndex)
+            Return pConstituentsBMP(lConstituentIndex)
         Else
             Return aInitEvalConstituent
         End If

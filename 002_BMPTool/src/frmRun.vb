@@ -16,7 +16,7 @@ Public Class frmRun
             ' The folder is the spec path up to ".bmpspec" plus "_Run", so "plans\site.bmpspec"
             ' gives "plans\site_Run". The match ignores case, and a match at index 0 falls through
             ' to the else branch.
-            Dim lIndex As Integer = lblSpecification.Text.ToLower.IndexOf(".bmpspec".ToLower)
+            Dim lIndex As Integer = lblSpecification.Text.ToLower.IndexOf(".bmpspec")
             If lIndex > 0 Then
                 txtFolder.Text = lblSpecification.Text.Substring(0, lIndex) & "_Run"
             Else
@@ -100,9 +100,9 @@ Public Class frmRun
             txtReport.Text = ""
             lRunSus.txtReport = txtReport
             Dim lSustainoptReport As String = System.IO.Path.Combine(lPath, "SustainOpt_Report.txt")
-            Dim lSCE As Integer = 20
-            If Not Integer.TryParse(txtSolutionsPerExceedance.Text, lSCE) Then lSCE = 20
-            Dim lSoRunCount As Integer = lRunSus.RunSustainOpt(lPath, lSustainoptReport, lCurSubbasins, lPathSO, SpecificationFile, lSCE)
+            Dim lSolutionsPerExceedance As Integer = 20
+            If Not Integer.TryParse(txtSolutionsPerExceedance.Text, lSolutionsPerExceedance) Then lSolutionsPerExceedance = 20
+            Dim lSoRunCount As Integer = lRunSus.RunSustainOpt(lPath, lSustainoptReport, lCurSubbasins, lPathSO, SpecificationFile, lSolutionsPerExceedance)
             lRunSus = Nothing
             ' Each loaded source is cleared and then the shared list is emptied, so later runs
             ' start with no timeseries held.
@@ -193,15 +193,15 @@ Public Class frmRun
             txtReport.Visible = True
             Refresh()
 
-            Dim lRunSus As New clsRun
-            lRunSus.txtReport = txtReport
+            Dim lRun As New clsRun
+            lRun.txtReport = txtReport
             Dim lSubbasins As atcCollection = SelectedSubbasins()
-            Dim lHspfRunCompleted As Boolean = lRunSus.RunHSPF(lPathHspf, lSubbasins, SpecificationFile, Nothing)
+            Dim lHspfRunCompleted As Boolean = lRun.RunHSPF(lPathHspf, lSubbasins, SpecificationFile, Nothing)
             ' Failures in post-processing or in saving the report are shown here. A
             ' post-processing failure also skips saving the report.
             Try 'to save hspf report
                 If lHspfRunCompleted Then 'postaggregate
-                    lRunSus.PostProcessHSPF(lPathHspf, lSubbasins, SpecificationFile)
+                    lRun.PostProcessHSPF(lPathHspf, lSubbasins, SpecificationFile)
                 End If
 
                 Dim lHspfReport As String = System.IO.Path.Combine(lPathHspf, "HSPF_Report.txt")

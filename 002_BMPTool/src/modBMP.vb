@@ -18,8 +18,8 @@ Module modBMP
     ''' An empty list is left as it is.
     ''' </summary>
     Friend Sub CheckAll(ByVal aList As CheckedListBox, ByVal aCheck As Boolean)
-        For lItem As Integer = aList.Items.Count - 1 To 0 Step -1
-            aList.SetItemChecked(lItem, aCheck)
+        For lIndex As Integer = aList.Items.Count - 1 To 0 Step -1
+            aList.SetItemChecked(lIndex, aCheck)
         Next
     End Sub
 
@@ -66,9 +66,9 @@ Module modBMP
         lSustainOpt = FindFile("Please locate SUSTAINOPT.EXE", "SUSTAINOPT.EXE", "", "", False, False, 1)
         ' Accept the path only if the file exists and its name ends with SUSTAINOPT.EXE, ignoring
         ' case; otherwise ask again with the fifth FindFile argument set to True.
-        If Not IO.File.Exists(lSustainOpt) OrElse Not lSustainOpt.ToUpper.EndsWith("SUSTAINOPT.EXE".ToUpper) Then
+        If Not IO.File.Exists(lSustainOpt) OrElse Not lSustainOpt.ToUpper.EndsWith("SUSTAINOPT.EXE") Then
             lSustainOpt = FindFile("Please locate SUSTAINOPT.EXE", "SUSTAINOPT.EXE", "", "", True, False, 1)
-            If Not IO.File.Exists(lSustainOpt) OrElse Not lSustainOpt.ToUpper.EndsWith("SUSTAINOPT.EXE".ToUpper) Then
+            If Not IO.File.Exists(lSustainOpt) OrElse Not lSustainOpt.ToUpper.EndsWith("SUSTAINOPT.EXE") Then
                 ' Nothing means neither attempt gave a usable path, so callers must check for it.
                 Return Nothing
             End If
